@@ -21,7 +21,7 @@ Public Class ServerActivationItem
     ''' <summary>
     ''' Until ProductId is set, the workstation rule in AllowActivate applies to this product.
     ''' </summary>
-    Private m_ProductId As MELRADEXCommonLib4.MELRADEXCommon.ProductIds = MELRADEXCommonLib4.MELRADEXCommon.ProductIds.CollectionExportTelerik
+    Private m_ProductId As SPICommonLib4.SPICommon.ProductIds = SPICommonLib4.SPICommon.ProductIds.CollectionExportTelerik
     Private m_IsActivated As Boolean = False
     Private m_ComputerName As String = ""
     Private m_Status As String = ""
@@ -29,7 +29,7 @@ Public Class ServerActivationItem
     Private m_DaysRemaining As String = ""
     Private m_BytesRemaining As String = ""
     Private m_Key As String = ""
-    Private _ActivationFlags As MELRADEXLicenseLib4.MELRADEXLicense.Activations_Flags
+    Private _ActivationFlags As SPILicenseLib4.SPILicense.Activations_Flags
     Private _RequestActivation As Boolean
     Private _RequestDectivation As Boolean
     Private _FromPrimaryLicense As Boolean
@@ -55,20 +55,20 @@ Public Class ServerActivationItem
         End Set
     End Property
 
-    Public Property ActivationFlags As MELRADEXLicenseLib4.MELRADEXLicense.Activations_Flags
+    Public Property ActivationFlags As SPILicenseLib4.SPILicense.Activations_Flags
         Get
             Return _ActivationFlags
         End Get
-        Set(value As MELRADEXLicenseLib4.MELRADEXLicense.Activations_Flags)
+        Set(value As SPILicenseLib4.SPILicense.Activations_Flags)
             _ActivationFlags = value
         End Set
     End Property
 
-    Public Property ProductId As MELRADEXCommonLib4.MELRADEXCommon.ProductIds
+    Public Property ProductId As SPICommonLib4.SPICommon.ProductIds
         Get
             Return m_ProductId
         End Get
-        Set(value As MELRADEXCommonLib4.MELRADEXCommon.ProductIds)
+        Set(value As SPICommonLib4.SPICommon.ProductIds)
             ' Both name properties are computed from m_ProductId, so their bindings are notified
             ' here too.
             m_ProductId = value
@@ -80,13 +80,13 @@ Public Class ServerActivationItem
 
     Public ReadOnly Property ProductFullName As String
         Get
-            Return cMELRADEX.MELRADEX_ProductNameAndVersionFromId(Me.m_ProductId)
+            Return cSPI.SPI_ProductNameAndVersionFromId(Me.m_ProductId)
         End Get
     End Property
 
     Public ReadOnly Property ProductShortName As String
         Get
-            Return cMELRADEX.MELRADEX_ProductNameFromId(m_ProductId)
+            Return cSPI.SPI_ProductNameFromId(m_ProductId)
         End Get
     End Property
 
@@ -130,10 +130,10 @@ Public Class ServerActivationItem
             ' comes from the primary licence, and the BlockActivate bit is clear. For example,
             ' Type "Unknown Type" with FromPrimaryLicense False gives False whatever the flags.
             Dim result As Boolean
-            result = (IsActivated = False AndAlso (Type <> "Unknown Type" OrElse FromPrimaryLicense = True) AndAlso (ActivationFlags And MELRADEXLicenseLib4.MELRADEXLicense.Activations_Flags.ANAF_BlockActivate) = 0)
+            result = (IsActivated = False AndAlso (Type <> "Unknown Type" OrElse FromPrimaryLicense = True) AndAlso (ActivationFlags And SPILicenseLib4.SPILicense.Activations_Flags.ANAF_BlockActivate) = 0)
             ' This rule can only turn True into False. Workstation entries of this product are
             ' also blocked by the client-activate bit.
-            If (ProductId = MELRADEXCommonLib4.MELRADEXCommon.ProductIds.CollectionExportTelerik) AndAlso Type = "Workstation" AndAlso (ActivationFlags And MELRADEXLicenseLib4.MELRADEXLicense.Activations_Flags.ANAF_BlockClientActivate) <> 0 Then
+            If (ProductId = SPICommonLib4.SPICommon.ProductIds.CollectionExportTelerik) AndAlso Type = "Workstation" AndAlso (ActivationFlags And SPILicenseLib4.SPILicense.Activations_Flags.ANAF_BlockClientActivate) <> 0 Then
                 result = False
             End If
             Return result
