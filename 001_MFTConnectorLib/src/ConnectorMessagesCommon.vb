@@ -17,9 +17,9 @@ Public Class MFTListenModel
     <DataMember(Order:=4)>
     Public Property ListenPort As Integer
     <DataMember(Order:=5)>
-    Public Property EncryptionType As MFTConnectorEnums.EncryptionTypes
+    Public Property EncryptionType As MFTEnums.EncryptionTypes
     <DataMember(Order:=6)>
-    Public Property Protocol As MFTConnectorEnums.BindingTypes
+    Public Property Protocol As MFTEnums.BindingTypes
     <DataMember(Order:=7)>
     Public Property ForConfigurationExch As Boolean
     <DataMember(Order:=8)>
@@ -63,7 +63,7 @@ Public Class MFTMachineModel
     <DataMember(Order:=2)>
     Public Property ComputerName As String
     <DataMember(Order:=3)>
-    Public Property EnabledState As MFTConnectorEnums.EnabledState
+    Public Property EnabledState As MFTEnums.EnabledState
     <DataMember(Order:=4)>
     Public Property PriorityAdjust As Short
     <DataMember(Order:=5)>

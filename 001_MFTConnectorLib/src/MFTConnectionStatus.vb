@@ -12,7 +12,7 @@ Imports System.Runtime.Serialization
 
     <DataMember(Order:=3)> Public Property ak As ConnectionStatuses
 
-    <DataMember(Order:=4)> Public Property exData As MELRADEXCommonLib4.MELRADEXExceptionData
+    <DataMember(Order:=4)> Public Property exData As SPICommonLib4.SPIExceptionData
 
     ''' <summary>
     ''' Deserialization skips this initializer, so a received value can be Nothing.

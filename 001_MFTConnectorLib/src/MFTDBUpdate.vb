@@ -192,13 +192,13 @@ Public Class MFTDBUpdates
             _DBUpdates = value
         End Set
     End Property
-    Private _RequesterProgramType As MELRADEXCommonLib4.MELRADEXCommon.MELRADEXProgramIds
+    Private _RequesterProgramType As SPICommonLib4.SPICommon.SPIProgramIds
     <DataMember(order:=4)>
-    Public Property RequesterProgramType As MELRADEXCommonLib4.MELRADEXCommon.MELRADEXProgramIds
+    Public Property RequesterProgramType As SPICommonLib4.SPICommon.SPIProgramIds
         Get
             Return _RequesterProgramType
         End Get
-        Set(value As MELRADEXCommonLib4.MELRADEXCommon.MELRADEXProgramIds)
+        Set(value As SPICommonLib4.SPICommon.SPIProgramIds)
             _RequesterProgramType = value
         End Set
     End Property

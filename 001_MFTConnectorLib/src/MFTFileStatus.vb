@@ -1,7 +1,7 @@
 Imports System.IO
 Imports System.Runtime.Serialization
 Imports System.Text
-Imports MELRADEXEnumLib.MFTEnums
+Imports SPIEnumLib.MFTEnums
 
 <DataContract()>
 Public Class MFTFileStatus

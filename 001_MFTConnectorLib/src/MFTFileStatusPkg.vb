@@ -1,5 +1,5 @@
 Imports System.Runtime.Serialization
-Imports MELRADEXCommonLib4
+Imports SPICommonLib4
 
 ''' <summary>
 ''' Status reply data sent between connectors. It can be split into several packets with MoveStatus,
@@ -22,7 +22,7 @@ Public Class MFTFileStatusPkg
     <DataMember(Order:=7)> Public Property FileItems As List(Of MFTFileStatus)
     <DataMember(Order:=8)> Public Property Alerts As List(Of MFTAlert)
     <DataMember(Order:=9)> Public Property CompletedActions As List(Of MFTCompletedAction)
-    <DataMember(Order:=10)> Public Property MELRADEXExData As MELRADEXExceptionData
+    <DataMember(Order:=10)> Public Property SPIExData As SPIExceptionData
     <DataMember(Order:=11)> Public Property SubfolderItems As List(Of MFTSubfolderStatus)
     <DataMember(Order:=12)> Public Property SystemStatistics As MFTRootStats
     <DataMember(Order:=13)> Public Property NumOfflineMachines As Integer
@@ -178,9 +178,9 @@ Public Class MFTFileStatusPkg
         End If
 
         ' The exception data is written without a heading, using its own ToString text.
-        If MELRADEXExData IsNot Nothing Then
+        If SPIExData IsNot Nothing Then
             sb.Append(Environment.NewLine)
-            sb.Append(Me.MELRADEXExData.ToString)
+            sb.Append(Me.SPIExData.ToString)
             sb.Append(Environment.NewLine)
         End If
 
@@ -261,10 +261,10 @@ Public Class MFTFileStatusPkg
             If Me.SystemStatistics IsNot Nothing Then
                 wkint += Me.SystemStatistics.ClassSize
             End If
-            If Me.MELRADEXExData IsNot Nothing Then
+            If Me.SPIExData IsNot Nothing Then
                 ' The exception data is estimated as 256 plus 2 bytes per character of its text. A
                 ' 100-character text gives 456. MoveStatus repeats this formula.
-                wkint += 256 + Len(Me.MELRADEXExData.ToString) * 2
+                wkint += 256 + Len(Me.SPIExData.ToString) * 2
             End If
             Return wkint
         End Get
@@ -300,7 +300,7 @@ Public Class MFTFileStatusPkg
                 Me.CompletedActions = Nothing
                 Me.JobStatistics = Nothing
                 Me.SystemStatistics = Nothing
-                Me.MELRADEXExData = Nothing
+                Me.SPIExData = Nothing
                 ' With nothing left to send, Me is left without StartOfReply or EndOfReply.
                 Me.Flags = MFTFileStatusPkg_Flags.None
                 .Flags = .Flags Or MFTFileStatusPkg_Flags.EndOfReply
@@ -323,7 +323,7 @@ Public Class MFTFileStatusPkg
                 .CompletedActions = Nothing
                 .JobStatistics = Nothing
                 .SystemStatistics = Nothing
-                .MELRADEXExData = Nothing
+                .SPIExData = Nothing
                 ' After the clears, .ClassSize is only the header. With no SystemMessage and a
                 ' 10-byte org name it is 144 + 4 + 10 = 158, so a 1,000-byte budget leaves 842 for
                 ' items.
@@ -528,14 +528,14 @@ Public Class MFTFileStatusPkg
                         BytesAvail -= systemStatsLen
                     End If
                 End If
-                If Me.MELRADEXExData IsNot Nothing Then
+                If Me.SPIExData IsNot Nothing Then
                     ' This estimate must match the one in ClassSize, or the size check and the
                     ' budget subtraction will disagree.
-                    Dim melradexExDataLen As Integer = 256 + Len(Me.MELRADEXExData.ToString) * 2
-                    If melradexExDataLen < BytesAvail Then
-                        .MELRADEXExData = Me.MELRADEXExData
-                        Me.MELRADEXExData = Nothing
-                        BytesAvail -= melradexExDataLen
+                    Dim spiExDataLen As Integer = 256 + Len(Me.SPIExData.ToString) * 2
+                    If spiExDataLen < BytesAvail Then
+                        .SPIExData = Me.SPIExData
+                        Me.SPIExData = Nothing
+                        BytesAvail -= spiExDataLen
                     End If
                 End If
                 ' EndOfReply is set only once every list in Me is Nothing or empty and both single
@@ -553,7 +553,7 @@ Public Class MFTFileStatusPkg
                     (Me.CompletedActions Is Nothing OrElse Me.CompletedActions.Count = 0) AndAlso
                     (Me.JobStatistics Is Nothing OrElse Me.JobStatistics.Count = 0) AndAlso
                     Me.SystemStatistics Is Nothing AndAlso
-                    Me.MELRADEXExData Is Nothing Then
+                    Me.SPIExData Is Nothing Then
                     .Flags = .Flags Or MFTFileStatusPkg_Flags.EndOfReply
                     ' Me now holds nothing more to send, so its flags are reset the same way as in
                     ' the fits-all branch.

@@ -1,7 +1,7 @@
 Imports System.Runtime.Serialization
 Imports System.Text
 
-Imports MELRADEXCommonLib4.MELRADEXCommon
+Imports SPICommonLib4.SPICommon
 
 <DataContract()>
 Public Class MFTFileStatusRequest
@@ -88,7 +88,7 @@ Public Class MFTFileStatusRequest
    <DataMember(Order:=7)> Public Property SubfolderPath As String
    <DataMember(Order:=8)> Public Property Flags As MFTFileStatusRequest_Flags
 
-   <DataMember(Order:=9)> Public Property RequesterProgramType As MELRADEXProgramIds
+   <DataMember(Order:=9)> Public Property RequesterProgramType As SPIProgramIds
    <DataMember(Order:=10)> Public Property RequesterJobId As System.Guid
    <DataMember(Order:=11)> Public Property RequesterUserId As String
    <DataMember(Order:=12)> Public Property RequesterMachine As String

@@ -1,7 +1,7 @@
 Imports System.Runtime.Serialization
 Imports System.ServiceModel
 Imports System.Text
-Imports MELRADEXEnumLib
+Imports SPIEnumLib
 ''' <summary>
 ''' Record sent through WCF with the DataContractSerializer. Only members marked DataMember travel,
 ''' so ClassSize and JournalItemsSkippedDisplay are worked out again on the receiving side from the
@@ -394,13 +394,13 @@ Public Class MFTRootStats
     End Property
 
     '29
-    Private _PermissionsGranted As MELRADEXEnums.PermissionGrantedFlags
+    Private _PermissionsGranted As SPIEnums.PermissionGrantedFlags
     <DataMember(Order:=29)>
-    Public Property PermissionsGranted As MELRADEXEnums.PermissionGrantedFlags
+    Public Property PermissionsGranted As SPIEnums.PermissionGrantedFlags
         Get
             Return _PermissionsGranted
         End Get
-        Set(value As MELRADEXEnums.PermissionGrantedFlags)
+        Set(value As SPIEnums.PermissionGrantedFlags)
             _PermissionsGranted = value
         End Set
     End Property
@@ -454,9 +454,9 @@ Public Class MFTRootStats
     End Property
 
     '34
-    Private _RootPathStatus As MELRADEXEnums.JobObjectStatus
+    Private _RootPathStatus As SPIEnums.JobObjectStatus
     <DataMember(Order:=34)>
-    Public Property RootPathStatus() As MELRADEXEnums.JobObjectStatus
+    Public Property RootPathStatus() As SPIEnums.JobObjectStatus
         Get
             Return _RootPathStatus
         End Get

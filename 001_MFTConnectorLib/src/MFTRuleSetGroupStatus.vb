@@ -49,13 +49,13 @@ Imports System.Text
     End Property
 
     '4
-    Private _GroupFlags As MELRADEXEnumLib.MFTEnums.DesktopFolders_Flags
+    Private _GroupFlags As SPIEnumLib.MFTEnums.DesktopFolders_Flags
     <DataMember(Order:=4)> _
-    Public Property GroupFlags() As MELRADEXEnumLib.MFTEnums.DesktopFolders_Flags
+    Public Property GroupFlags() As SPIEnumLib.MFTEnums.DesktopFolders_Flags
         Get
             Return _GroupFlags
         End Get
-        Set(value As MELRADEXEnumLib.MFTEnums.DesktopFolders_Flags)
+        Set(value As SPIEnumLib.MFTEnums.DesktopFolders_Flags)
             _GroupFlags = value
         End Set
     End Property
@@ -73,25 +73,25 @@ Imports System.Text
     End Property
 
     '6
-    Private _PermissionsGranted As MELRADEXEnumLib.MELRADEXEnums.PermissionGrantedFlags
+    Private _PermissionsGranted As SPIEnumLib.SPIEnums.PermissionGrantedFlags
     <DataMember(Order:=6)> _
-    Public Property PermissionsGranted As MELRADEXEnumLib.MELRADEXEnums.PermissionGrantedFlags
+    Public Property PermissionsGranted As SPIEnumLib.SPIEnums.PermissionGrantedFlags
         Get
             Return _PermissionsGranted
         End Get
-        Set(value As MELRADEXEnumLib.MELRADEXEnums.PermissionGrantedFlags)
+        Set(value As SPIEnumLib.SPIEnums.PermissionGrantedFlags)
             _PermissionsGranted = value
         End Set
     End Property
 
     '7
-    Private _GroupStatus As MELRADEXEnumLib.MELRADEXEnums.JobObjectStatus
+    Private _GroupStatus As SPIEnumLib.SPIEnums.JobObjectStatus
     <DataMember(Order:=7)> _
-    Public Property GroupStatus() As MELRADEXEnumLib.MELRADEXEnums.JobObjectStatus
+    Public Property GroupStatus() As SPIEnumLib.SPIEnums.JobObjectStatus
         Get
             Return _GroupStatus
         End Get
-        Set(value As MELRADEXEnumLib.MELRADEXEnums.JobObjectStatus)
+        Set(value As SPIEnumLib.SPIEnums.JobObjectStatus)
             _GroupStatus = value
         End Set
     End Property

@@ -1,5 +1,5 @@
-Imports MELRADEXEnumLib
-Imports MELRADEXCommonLib
+Imports SPIEnumLib
+Imports SPICommonLib4
 Imports System.Runtime.Serialization
 Imports System.Text
 
@@ -15,14 +15,14 @@ Imports System.Text
     <DataMember(Order:=4)> Public Property RuleSetStatistics As MFTRootStats
 
     <DataMember(Order:=5)> Public Property IsEnabled As Boolean
-    <DataMember(Order:=6)> Public Property PermissionsGranted As MELRADEXEnums.PermissionGrantedFlags
+    <DataMember(Order:=6)> Public Property PermissionsGranted As SPIEnums.PermissionGrantedFlags
 
     <DataMember(Order:=8)> Public Property ResolvedAlerts As Integer
 
     <DataMember(Order:=9)> Public Property NumQueuedStateScans As Integer
     <DataMember(Order:=10)> Public Property NumDelayedStateScans As Integer
 
-    <DataMember(Order:=11)> Public Property RuleSetStatus As MELRADEXEnums.JobObjectStatus
+    <DataMember(Order:=11)> Public Property RuleSetStatus As SPIEnums.JobObjectStatus
     <DataMember(Order:=12)> Public Property DesktopFolderName As String
     <DataMember(Order:=13)> Public Property DesktopFolderId As Guid
 
@@ -59,7 +59,7 @@ Imports System.Text
     End Property
     Private _NextScheduledRunTime As DateTime
 
-    <DataMember(Order:=23)> Public Property JobType As MELRADEXEnums.SyncObjectTypes
+    <DataMember(Order:=23)> Public Property JobType As SPIEnums.SyncObjectTypes
 
     ''' <summary>
     ''' This is a size estimate, not a measured value. The fixed part adds up to 116. For example,

@@ -39,5 +39,11 @@ namespace SPIEnumLib
 			Job_PreExecuteFail, Job_VerificationFailed, Folder_DriveIsNotReady, Folder_FailedScan,
 			Folder_FailedSynchronization, Folder_FreeSpaceCheckFailed
 		}
+
+		public enum EnabledState { None = 0, Enabled, Disabled }
+		[Flags] public enum Alert_Flags { None = 0 }
+		[Flags] public enum CompletedActions_Flags { None = 0 }
+		[Flags] public enum FileState_Flags { None = 0 }
+		public enum QueuedAction_ActionCodes : byte { None = 0 }
 	}
 }

@@ -2,10 +2,10 @@ Imports System.ServiceModel
 Imports System.ServiceModel.Channels
 Imports System.CodeDom.Compiler
 Imports System.Threading.Tasks
-Imports MELRADEXCommonLib4
-Imports MELRADEXFileIOShared
+Imports SPICommonLib4
+Imports SPIFileIOShared
 
-Namespace MELRADEXHubProxy
+Namespace SPIHubProxy
 ''' <summary>
 ''' WCF duplex proxy for ISPIHub; each member forwards to Channel unchanged. The InstanceContext
 ''' passed to every constructor holds the object that receives calls back from the hub.
@@ -50,7 +50,7 @@ Public Class MELRADEXHubClient
    ''' The channel opens on the first call if Open was not called. After a fault every call throws,
    ''' and a new client is needed.
    ''' </summary>
-   Public Function TraceRequest(Request As MFTTraceRequest) As MELRADEXExceptionData _
+   Public Function TraceRequest(Request As MFTTraceRequest) As SPIExceptionData _
                                                                             Implements ISPIHub.TraceRequest
       Return Channel.TraceRequest(Request)
    End Function
@@ -59,27 +59,27 @@ Public Class MELRADEXHubClient
    ''' Async forms return the channel's Task, so communication errors reach the caller through that
    ''' Task.
    ''' </summary>
-   Public Function TraceRequestAsync(Request As MFTTraceRequest) As Task(Of MELRADEXExceptionData) _
+   Public Function TraceRequestAsync(Request As MFTTraceRequest) As Task(Of SPIExceptionData) _
                                                                             Implements ISPIHub.TraceRequestAsync
       Return Channel.TraceRequestAsync(Request)
    End Function
 
-   Public Function FileStatusRequest(Request As MFTFileStatusRequest) As MELRADEXExceptionData _
+   Public Function FileStatusRequest(Request As MFTFileStatusRequest) As SPIExceptionData _
                                                                             Implements ISPIHub.FileStatusRequest
       Return Channel.FileStatusRequest(Request)
    End Function
 
-   Public Function FileStatusRequestAsync(Request As MFTFileStatusRequest) As Task(Of MELRADEXExceptionData) _
+   Public Function FileStatusRequestAsync(Request As MFTFileStatusRequest) As Task(Of SPIExceptionData) _
                                                                             Implements ISPIHub.FileStatusRequestAsync
       Return Channel.FileStatusRequestAsync(Request)
    End Function
 
-   Public Function UIUpdates(MFTDBUpdates As MFTDBUpdates) As MELRADEXExceptionData _
+   Public Function UIUpdates(MFTDBUpdates As MFTDBUpdates) As SPIExceptionData _
                                                                             Implements ISPIHub.UIUpdates
       Return Channel.UIUpdates(MFTDBUpdates)
    End Function
 
-   Public Function UIUpdatesAsync(MFTDBUpdates As MFTDBUpdates) As Task(Of MELRADEXExceptionData) _
+   Public Function UIUpdatesAsync(MFTDBUpdates As MFTDBUpdates) As Task(Of SPIExceptionData) _
                                                                             Implements ISPIHub.UIUpdatesAsync
       Return Channel.UIUpdatesAsync(MFTDBUpdates)
    End Function
@@ -97,12 +97,12 @@ Public Class MELRADEXHubClient
       Return Channel.GetServiceStatusAsync(JobId, RequesterProgramType, RequesterMachine, ClientVersionString, ClientFlags)
    End Function
 
-   Public Function HubRequest(Request As MFTHubRequest) As MELRADEXExceptionData _
+   Public Function HubRequest(Request As MFTHubRequest) As SPIExceptionData _
                                                                             Implements ISPIHub.HubRequest
       Return Channel.HubRequest(Request)
    End Function
 
-   Public Function HubRequestAsync(Request As MFTHubRequest) As Task(Of MELRADEXExceptionData) _
+   Public Function HubRequestAsync(Request As MFTHubRequest) As Task(Of SPIExceptionData) _
                                                                             Implements ISPIHub.HubRequestAsync
       Return Channel.HubRequestAsync(Request)
    End Function
@@ -110,27 +110,27 @@ Public Class MELRADEXHubClient
    ''' <summary>
    ''' No reply value is returned to the caller.
    ''' </summary>
-   Public Sub SendMELRADEXSerialized(MELRADEXSerialized As MELRADEXSerialized) _
-                                                                            Implements ISPIHub.SendMELRADEXSerialized
-      Channel.SendMELRADEXSerialized(MELRADEXSerialized)
+   Public Sub SendSPISerialized(SPISerialized As SPISerialized) _
+                                                                            Implements ISPIHub.SendSPISerialized
+      Channel.SendSPISerialized(SPISerialized)
    End Sub
 
-   Public Sub SendMELRADEXSerializedAsync(MELRADEXSerialized As MELRADEXSerialized) _
-                                                                            Implements ISPIHub.SendMELRADEXSerializedAsync
-      Channel.SendMELRADEXSerializedAsync(MELRADEXSerialized)
+   Public Sub SendSPISerializedAsync(SPISerialized As SPISerialized) _
+                                                                            Implements ISPIHub.SendSPISerializedAsync
+      Channel.SendSPISerializedAsync(SPISerialized)
    End Sub
 
    ''' <summary>
    ''' Returns the hub's reply object.
    ''' </summary>
-   Public Function SendMELRADEXSerializedWithReply(MELRADEXSerialized As MELRADEXSerialized) As MELRADEXSerialized _
-                                                                            Implements ISPIHub.SendMELRADEXSerializedWithReply
-      Return Channel.SendMELRADEXSerializedWithReply(MELRADEXSerialized)
+   Public Function SendSPISerializedWithReply(SPISerialized As SPISerialized) As SPISerialized _
+                                                                            Implements ISPIHub.SendSPISerializedWithReply
+      Return Channel.SendSPISerializedWithReply(SPISerialized)
    End Function
 
-   Public Function SendMELRADEXSerializedWithReplyAsync(MELRADEXSerialized As MELRADEXSerialized) As Task(Of MELRADEXSerialized) _
-                                                                            Implements ISPIHub.SendMELRADEXSerializedWithReplyAsync
-      Return Channel.SendMELRADEXSerializedWithReplyAsync(MELRADEXSerialized)
+   Public Function SendSPISerializedWithReplyAsync(SPISerialized As SPISerialized) As Task(Of SPISerialized) _
+                                                                            Implements ISPIHub.SendSPISerializedWithReplyAsync
+      Return Channel.SendSPISerializedWithReplyAsync(SPISerialized)
    End Function
 
 End Class
