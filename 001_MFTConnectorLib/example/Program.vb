@@ -3,7 +3,10 @@
 '
 '   MFTConnectorExample.exe split [budget] [RuleSet=name | File=folder/name | Alert=message] ...
 '
-' With no records given, a small sample reply is used.
+' With no records given, a small sample reply is used. The hub mode (HubMode.vb) talks to the
+' stand-in MFT hub:
+'
+'   MFTConnectorExample.exe hub [port] [RuleSet=name | Machine=name] ...
 Module Program
 
     Function Main(args As String()) As Integer
@@ -11,8 +14,11 @@ Module Program
         Select Case Mode
             Case "split"
                 Return SplitReply(args.Skip(1).ToArray)
+            Case "hub"
+                Return HubMode.Run(args.Skip(1).ToArray)
             Case Else
-                Console.Error.WriteLine("usage: MFTConnectorExample.exe split [budget] [RuleSet=name | File=folder/name | Alert=message] ...")
+                Console.Error.WriteLine("usage: MFTConnectorExample.exe split [budget] [RuleSet=name | File=folder/name | Alert=message] ..." &
+                                        Environment.NewLine & "       MFTConnectorExample.exe hub [port] [RuleSet=name | Machine=name] ...")
                 Return 2
         End Select
     End Function

@@ -58,7 +58,7 @@ Namespace SPIHubProxy
         ''' This is one-way with no ReplyAction. The call returns once the message is handed to the
         ''' channel, and service errors never reach the caller.
         ''' </summary>
-        <System.ServiceModel.OperationContractAttribute(IsOneWay:=true, Action:="http://BravaDor.com/ISPIHub/ISPIHub/SendSPISerialized"), _
+        <System.ServiceModel.OperationContractAttribute(IsOneWay:=true, Action:="http://BravaDor.com/SPIHub/ISPIHub/SendSPISerialized"), _
          ProtoBuf.ServiceModel.ProtoBehaviorAttribute()> _
         Sub SendSPISerialized(ByVal SPISerialized As SPIFileIOShared.SPISerialized)
         
@@ -66,18 +66,18 @@ Namespace SPIHubProxy
         ''' Despite the suffix, this is a one-way Sub, not a Task. Callers cannot await it, and it
         ''' shares the Action of SendSPISerialized.
         ''' </summary>
-        <System.ServiceModel.OperationContractAttribute(IsOneWay:=true, Action:="http://BravaDor.com/ISPIHub/ISPIHub/SendSPISerialized")>  _
+        <System.ServiceModel.OperationContractAttribute(IsOneWay:=true, Action:="http://BravaDor.com/SPIHub/ISPIHub/SendSPISerialized")>  _
         Sub SendSPISerializedAsync(ByVal SPISerialized As SPIFileIOShared.SPISerialized)
         
         ''' <summary>
         ''' This is the request-reply counterpart: the caller waits for an SPISerialized answer, and
         ''' a service fault surfaces here.
         ''' </summary>
-        <System.ServiceModel.OperationContractAttribute(Action:="http://BravaDor.com/ISPIHub/ISPIHub/SendSPISerializedWithReply", ReplyAction:="http://BravaDor.com/ISPIHub/ISPIHub/SendSPISerializedWithReplyResponse"), _
+        <System.ServiceModel.OperationContractAttribute(Action:="http://BravaDor.com/SPIHub/ISPIHub/SendSPISerializedWithReply", ReplyAction:="http://BravaDor.com/SPIHub/ISPIHub/SendSPISerializedWithReplyResponse"), _
          ProtoBuf.ServiceModel.ProtoBehaviorAttribute()> _
         Function SendSPISerializedWithReply(ByVal SPISerialized As SPIFileIOShared.SPISerialized) As SPIFileIOShared.SPISerialized
         
-        <System.ServiceModel.OperationContractAttribute(Action:="http://BravaDor.com/ISPIHub/ISPIHub/SendSPISerializedWithReply", ReplyAction:="http://BravaDor.com/ISPIHub/ISPIHub/SendSPISerializedWithReplyResponse")>  _
+        <System.ServiceModel.OperationContractAttribute(Action:="http://BravaDor.com/SPIHub/ISPIHub/SendSPISerializedWithReply", ReplyAction:="http://BravaDor.com/SPIHub/ISPIHub/SendSPISerializedWithReplyResponse")>  _
         Function SendSPISerializedWithReplyAsync(ByVal SPISerialized As SPIFileIOShared.SPISerialized) As System.Threading.Tasks.Task(Of SPIFileIOShared.SPISerialized)
     End Interface
     
@@ -112,11 +112,11 @@ Namespace SPIHubProxy
          ProtoBuf.ServiceModel.ProtoBehaviorAttribute()>  _
         Function CallbackHubResponse(ByVal Response As MFTHubResponse) As String
         
-        <System.ServiceModel.OperationContractAttribute(IsOneWay:=true, Action:="http://BravaDor.com/ISPIHub/ISPIHub/CallbackSPISerialized"),  _
+        <System.ServiceModel.OperationContractAttribute(IsOneWay:=true, Action:="http://BravaDor.com/SPIHub/ISPIHub/CallbackSPISerialized"),  _
          ProtoBuf.ServiceModel.ProtoBehaviorAttribute()>  _
         Sub CallbackSPISerialized(ByVal SPISerialized As SPIFileIOShared.SPISerialized)
         
-        <System.ServiceModel.OperationContractAttribute(Action:="http://BravaDor.com/ISPIHub/ISPIHub/CallbackSPISerializedWithReply", ReplyAction:="http://BravaDor.com/ISPIHub/ISPIHub/CallbackSPISerializedWithReplyResponse"),  _
+        <System.ServiceModel.OperationContractAttribute(Action:="http://BravaDor.com/SPIHub/ISPIHub/CallbackSPISerializedWithReply", ReplyAction:="http://BravaDor.com/SPIHub/ISPIHub/CallbackSPISerializedWithReplyResponse"),  _
          ProtoBuf.ServiceModel.ProtoBehaviorAttribute()>  _
         Function CallbackSPISerializedWithReply(ByVal SPISerialized As SPIFileIOShared.SPISerialized) As SPIFileIOShared.SPISerialized
     End Interface
