@@ -19,7 +19,7 @@ Module HubMode
         Public ReadOnly RuleSetsReceived As New List(Of MFTRuleSetStatus)
 
         Public Sub CallbackStatuses(FileStatusPkg As MFTFileStatusPkg) Implements ISPIHubCallback.CallbackStatuses
-            Show("CallbackStatuses", FileStatusPkg)
+            Show("<< CallbackStatuses", FileStatusPkg)
             SyncLock RuleSetsReceived
                 If FileStatusPkg.RuleSets IsNot Nothing Then RuleSetsReceived.AddRange(FileStatusPkg.RuleSets)
             End SyncLock
@@ -27,27 +27,27 @@ Module HubMode
         End Sub
 
         Public Function CallbackStatusesWithReply(FileStatusPkg As MFTFileStatusPkg) As String Implements ISPIHubCallback.CallbackStatusesWithReply
-            Show("CallbackStatusesWithReply", FileStatusPkg)
+            Show("<< CallbackStatusesWithReply", FileStatusPkg)
             Return "received"
         End Function
 
         Public Function CallbackDBUpdates(MFTDBUpdates As MFTDBUpdates) As String Implements ISPIHubCallback.CallbackDBUpdates
-            Show("CallbackDBUpdates", MFTDBUpdates)
+            Show("<< CallbackDBUpdates", MFTDBUpdates)
             Return "received"
         End Function
 
         Public Function CallbackHubResponse(Response As MFTHubResponse) As String Implements ISPIHubCallback.CallbackHubResponse
-            Show("CallbackHubResponse", Response)
+            Show("<< CallbackHubResponse", Response)
             Return "received"
         End Function
 
         Public Sub CallbackSPISerialized(SPISerialized As SPISerialized) Implements ISPIHubCallback.CallbackSPISerialized
-            Show("CallbackSPISerialized " & SPISerialized.ClassName, SerializedForm.Unwrap(SPISerialized))
+            Show("<< CallbackSPISerialized " & SPISerialized.ClassName, SerializedForm.Unwrap(SPISerialized))
             SerializedArrived.Set()
         End Sub
 
         Public Function CallbackSPISerializedWithReply(SPISerialized As SPISerialized) As SPISerialized Implements ISPIHubCallback.CallbackSPISerializedWithReply
-            Show("CallbackSPISerializedWithReply " & SPISerialized.ClassName, SerializedForm.Unwrap(SPISerialized))
+            Show("<< CallbackSPISerializedWithReply " & SPISerialized.ClassName, SerializedForm.Unwrap(SPISerialized))
             Return SPISerialized
         End Function
     End Class
@@ -57,7 +57,7 @@ Module HubMode
     Private Sub Show(Title As String, Item As Object)
         SyncLock PrintLock
             Console.WriteLine()
-            Console.WriteLine("<< {0}", Title)
+            Console.WriteLine(Title)
             Console.WriteLine(If(Item Is Nothing, "(Nothing: acknowledged)", Item.ToString.TrimEnd))
         End SyncLock
     End Sub
@@ -78,7 +78,7 @@ Module HubMode
             Dim Client As New MELRADEXHubClient(New InstanceContext(Callback), New NetTcpBinding(SecurityMode.None), New EndpointAddress(Hub.Address))
             Client.Open()
             Try
-                Show(">> GetServiceStatus", Client.GetServiceStatus(Guid.NewGuid, 0, Environment.MachineName, "8.1.25", 0))
+                Show(">> GetServiceStatus (reply)", Client.GetServiceStatus(Guid.NewGuid, 0, Environment.MachineName, "8.1.25", 0))
 
                 Show(">> FileStatusRequest QueryRuleSets (reply)", Client.FileStatusRequest(New MFTFileStatusRequest With {
                     .RequestId = Guid.NewGuid, .CommandType = MFTFileStatusRequest.CommandTypes.QueryRuleSets}))
