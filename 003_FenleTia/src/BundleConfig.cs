@@ -18,7 +18,7 @@ namespace FenleTia
 			{
 				// Every routine pushes its name here and pops it in finally; the push and pop must
 				// stay paired or the routine stack drifts.
-				iProcId = MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePush(ModuleName + ".RegisterBundles", (int)(MELRADEXCommonLib4.MELRADEXCommonLib.MELRADEX_Rtn_Action.MELRADEX_Rtn_ACT_Asserts | MELRADEXCommonLib4.MELRADEXCommonLib.MELRADEX_Rtn_Action.MELRADEX_Rtn_ACT_Notifys));
+				iProcId = SPIMsgManager.cSPI.SPI_RoutinePush(ModuleName + ".RegisterBundles", (int)(SPICommonLib4.SPICommonLib.SPI_Rtn_Action.SPI_Rtn_ACT_Asserts | SPICommonLib4.SPICommonLib.SPI_Rtn_Action.SPI_Rtn_ACT_Notifys));
 				// {version} picks the jQuery file by version number, so upgrading the script needs
 				// no change here.
 				bundles.Add(new ScriptBundle("~/bundles/jquery").Include("~/Scripts/jquery-{version}.js"));
@@ -46,11 +46,11 @@ namespace FenleTia
 			{
 				// A failure only reports; bundles added before the throw stay registered and later
 				// ones are skipped.
-				MELRADEXMsgManager.MELRADEX_AssertNotify(ex);
+				SPIMsgManager.SPI_AssertNotify(ex);
 			}
 			finally
 			{
-				MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePop(iProcId);
+				SPIMsgManager.cSPI.SPI_RoutinePop(iProcId);
 			}
 		}
 	}

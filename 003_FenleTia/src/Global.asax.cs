@@ -4,7 +4,7 @@ using System.Web.Mvc;
 using System.Web.Optimization;
 using System.Web.Routing;
 using System.Web.UI;
-using MELRADEXCommonLib4;
+using SPICommonLib4;
 using FenleTia.Models;
 
 namespace FenleTia
@@ -18,23 +18,23 @@ namespace FenleTia
 
 		/// <summary>
 		/// The message manager must be created before any routine push, since every later push and
-		/// pop uses cMELRADEX.
+		/// pop uses cSPI.
 		/// </summary>
 		protected void Application_Start()
 		{
-			// initialize the MELRADEXMsgManager instance
-			MELRADEXMsgManager.cMELRADEX = new MELRADEXCommon("MELRADEXSyncWeb", MELRADEXCommon.ProductIds.MELRADEXSyncWeb, "8.1.25",
-				System.Reflection.Assembly.GetExecutingAssembly().GetName().Version.ToString(), false, MELRADEXCommon.MELRADEXProgramIds.MELRADEXSyncMon);
-			MELRADEXMsgManager.cMELRADEX.cMELRADEXLog.LogFileNamePrefix = "SWeb";
-			MELRADEXMsgManager.cMELRADEX.cMELRADEXLog.StartFileNameWithDate = false;
+			// initialize the SPIMsgManager instance
+			SPIMsgManager.cSPI = new SPICommon("MELRADEXSyncWeb", SPICommon.ProductIds.SPISyncWeb, "8.1.25",
+				System.Reflection.Assembly.GetExecutingAssembly().GetName().Version.ToString(), false, SPICommon.SPIProgramIds.SPISyncMon);
+			SPIMsgManager.cSPI.cSPILog.LogFileNamePrefix = "SWeb";
+			SPIMsgManager.cSPI.cSPILog.StartFileNameWithDate = false;
 			// Logging starts before the try, so a failure here is not caught and reported.
-			MELRADEXMsgManager.cMELRADEX.cMELRADEXLog.LogStart(true, true, 1000);
+			SPIMsgManager.cSPI.cSPILog.LogStart(true, true, 1000);
 
 			int iProcId = 0;
 
 			try
 			{
-				iProcId = MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePush(ModuleName + ".Application_Start", (int)(MELRADEXCommonLib4.MELRADEXCommonLib.MELRADEX_Rtn_Action.MELRADEX_Rtn_ACT_Asserts | MELRADEXCommonLib4.MELRADEXCommonLib.MELRADEX_Rtn_Action.MELRADEX_Rtn_ACT_Notifys));
+				iProcId = SPIMsgManager.cSPI.SPI_RoutinePush(ModuleName + ".Application_Start", (int)(SPICommonLib4.SPICommonLib.SPI_Rtn_Action.SPI_Rtn_ACT_Asserts | SPICommonLib4.SPICommonLib.SPI_Rtn_Action.SPI_Rtn_ACT_Notifys));
 
 				// Filters and routes must be registered before the first request is routed.
 				AreaRegistration.RegisterAllAreas();
@@ -46,11 +46,11 @@ namespace FenleTia
 			}
 			catch (System.Exception ex)
 			{
-				MELRADEXMsgManager.MELRADEX_AssertNotify(ex);
+				SPIMsgManager.SPI_AssertNotify(ex);
 			}
 			finally
 			{
-				MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePop(iProcId);
+				SPIMsgManager.cSPI.SPI_RoutinePop(iProcId);
 			}
 		}
 
@@ -63,16 +63,16 @@ namespace FenleTia
 			int iProcId = 0;
 			try
 			{
-				iProcId = MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePush(ModuleName + ".Application_End", (int)(MELRADEXCommonLib4.MELRADEXCommonLib.MELRADEX_Rtn_Action.MELRADEX_Rtn_ACT_Asserts | MELRADEXCommonLib4.MELRADEXCommonLib.MELRADEX_Rtn_Action.MELRADEX_Rtn_ACT_Notifys));
+				iProcId = SPIMsgManager.cSPI.SPI_RoutinePush(ModuleName + ".Application_End", (int)(SPICommonLib4.SPICommonLib.SPI_Rtn_Action.SPI_Rtn_ACT_Asserts | SPICommonLib4.SPICommonLib.SPI_Rtn_Action.SPI_Rtn_ACT_Notifys));
 
 			}
 			catch (System.Exception ex)
 			{
-				MELRADEXMsgManager.MELRADEX_AssertNotify(ex);
+				SPIMsgManager.SPI_AssertNotify(ex);
 			}
 			finally
 			{
-				MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePop(iProcId);
+				SPIMsgManager.cSPI.SPI_RoutinePop(iProcId);
 			}
 		}
 	}

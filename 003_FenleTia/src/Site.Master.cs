@@ -15,7 +15,7 @@ namespace FenleTia
 
 				try
 				{
-					iProcId = MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePush(ModuleName + ".Page_Load", (int)(MELRADEXCommonLib4.MELRADEXCommonLib.MELRADEX_Rtn_Action.MELRADEX_Rtn_ACT_Asserts | MELRADEXCommonLib4.MELRADEXCommonLib.MELRADEX_Rtn_Action.MELRADEX_Rtn_ACT_Notifys));
+					iProcId = SPIMsgManager.cSPI.SPI_RoutinePush(ModuleName + ".Page_Load", (int)(SPICommonLib4.SPICommonLib.SPI_Rtn_Action.SPI_Rtn_ACT_Asserts | SPICommonLib4.SPICommonLib.SPI_Rtn_Action.SPI_Rtn_ACT_Notifys));
 
 					// Set only on the first load; on postbacks the labels keep their values
 					// through view state.
@@ -30,11 +30,11 @@ namespace FenleTia
 				}
 				catch (Exception ex)
 				{
-					MELRADEXMsgManager.MELRADEX_AssertNotify(ex);
+					SPIMsgManager.SPI_AssertNotify(ex);
 				}
 				finally
 				{
-					MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePop(iProcId);
+					SPIMsgManager.cSPI.SPI_RoutinePop(iProcId);
 				}
 			}
     }

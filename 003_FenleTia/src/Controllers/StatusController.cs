@@ -3,14 +3,8 @@ using System.Data.SqlClient;
 using System.Linq;
 using System.Web;
 using System.Web.Mvc;
-using SPIMsgManager;
-using SPIUtilityLib;
+using static SPIMsgManager;
 using FenleTia.Models;
-using FenleTia.ViewModels;
-using SPITransProcessLib;
-using SPISyncRequestLib;
-using SPIModuleLib;
-using SPIVaultLib;
 namespace FenleTia.Controllers
 {
     public class StatusController : Controller

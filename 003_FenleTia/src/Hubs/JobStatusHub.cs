@@ -4,12 +4,12 @@ using System.Linq;
 using Microsoft.AspNet.SignalR;
 using Microsoft.AspNet.SignalR.Hubs;
 using Microsoft.CSharp.RuntimeBinder;
-using MELRADEXCommonLib4;
-using MELRADEXEnumLib;
+using SPICommonLib4;
+using SPIEnumLib;
 using FenleTia.Models;
-using MELRADEXFileIOShared;
-using MELRADEXStatusMonLib;
-using static MELRADEXMsgManager;
+using SPIFileIOShared;
+using SPIStatusMonLib;
+using static SPIMsgManager;
 
 namespace FenleTia.Hubs
 {
@@ -31,7 +31,7 @@ namespace FenleTia.Hubs
         /// AddJobStatus, call RefreshJobStatus, which takes it again, so this lock must allow the
         /// same thread to re-enter it.
         /// </summary>
-        static MELRADEXMutexTraced m_LockUpdates = new MELRADEXMutexTraced("m_LockUpdates");
+        static SPIMutexTraced m_LockUpdates = new SPIMutexTraced("m_LockUpdates");
 
         /// <summary>
         /// Hub instances exist only for one client call, so static methods reach connected clients
@@ -49,8 +49,8 @@ namespace FenleTia.Hubs
             int routineHandle = 0;
             try
             {
-                routineHandle = cMELRADEX.MELRADEX_RoutinePush(ModuleName + ".RefreshJobStatus", -2);
-                using (new MELRADEXMutexWait(m_LockUpdates))
+                routineHandle = cSPI.SPI_RoutinePush(ModuleName + ".RefreshJobStatus", -2);
+                using (new SPIMutexWait(m_LockUpdates))
                 {
                     string key = JobStatus.EntKey;
                     JobStatusItemModel jobModel;
@@ -58,8 +58,8 @@ namespace FenleTia.Hubs
                     {
                         jobModel.Refresh(JobStatus);
 
-                        if (cMELRADEX.cMELRADEXLog.LogIsActive)
-                            cMELRADEX.cMELRADEXLog.InsertMsg(string.Format("Refreshing job for key={0}, AllJobs.Count={1:n0}, IsNewJob={2}", key, AllJobs.Count, IsNewJob));
+                        if (cSPI.cSPILog.LogIsActive)
+                            cSPI.cSPILog.InsertMsg(string.Format("Refreshing job for key={0}, AllJobs.Count={1:n0}, IsNewJob={2}", key, AllJobs.Count, IsNewJob));
 
                         //send the job
                         SendUpdateToClient(jobModel, IsNewJob);
@@ -68,9 +68,9 @@ namespace FenleTia.Hubs
             }
             catch (Exception ex)
             {
-                MELRADEX_AssertErrAttach(ex);
+                SPI_AssertErrAttach(ex);
             }
-            finally { cMELRADEX.MELRADEX_RoutinePop(routineHandle); }
+            finally { cSPI.SPI_RoutinePop(routineHandle); }
         }
 
         /// <summary>
@@ -89,24 +89,24 @@ namespace FenleTia.Hubs
             // nothing.
             if (ListViewStartStop.Count == 0 && ListViewStart.Count == 0 && ListViewStop.Count == 0 && ListOnlyView.Count == 0)
             {
-                if (cMELRADEX.cMELRADEXLog.LogIsActive)
-                    cMELRADEX.cMELRADEXLog.InsertMsg("SendUpdateToClient has no subscribers for: " + JobModel.ToString());
+                if (cSPI.cSPILog.LogIsActive)
+                    cSPI.cSPILog.InsertMsg("SendUpdateToClient has no subscribers for: " + JobModel.ToString());
 
                 return;
             }
 
-            if (cMELRADEX.cMELRADEXLog.LogIsActive)
-                cMELRADEX.cMELRADEXLog.InsertMsg("SendUpdateToClient: " + JobModel.ToString());
+            if (cSPI.cSPILog.LogIsActive)
+                cSPI.cSPILog.InsertMsg("SendUpdateToClient: " + JobModel.ToString());
 
             //access type
-            bool CanStart = JobModel.JobType != MELRADEXEnumLib.MELRADEXEnums.SyncObjectTypes.Schedule;
+            bool CanStart = JobModel.JobType != SPIEnumLib.SPIEnums.SyncObjectTypes.Schedule;
             bool CanStop = CanStart;
 
             //send data
             if (ListViewStartStop.Count > 0)
             {
-                if (cMELRADEX.cMELRADEXLog.LogIsActive)
-                    cMELRADEX.cMELRADEXLog.InsertMsg(string.Format("CanStart={0}, CanStop={1}, IsNewJob={2}, ListViewStartStop=", CanStart, CanStop, IsNewJob) + string.Join(", ", ListViewStartStop));
+                if (cSPI.cSPILog.LogIsActive)
+                    cSPI.cSPILog.InsertMsg(string.Format("CanStart={0}, CanStop={1}, IsNewJob={2}, ListViewStartStop=", CanStart, CanStop, IsNewJob) + string.Join(", ", ListViewStartStop));
 
                 // Each connection sits in one channel list per job, so it gets a single updateJob
                 // carrying the start and stop flags that fit its rights.
@@ -115,24 +115,24 @@ namespace FenleTia.Hubs
 
             if (ListViewStart.Count > 0)
             {
-                if (cMELRADEX.cMELRADEXLog.LogIsActive)
-                    cMELRADEX.cMELRADEXLog.InsertMsg(string.Format("CanStart={0}, CanStop={1}, ListViewStart=", CanStart, false) + string.Join(", ", ListViewStart));
+                if (cSPI.cSPILog.LogIsActive)
+                    cSPI.cSPILog.InsertMsg(string.Format("CanStart={0}, CanStop={1}, ListViewStart=", CanStart, false) + string.Join(", ", ListViewStart));
 
                 Ctx.Clients.Clients(ListViewStart).updateJob(JobModel, CanStart, false);
             }
 
             if (ListViewStop.Count > 0)
             {
-                if (cMELRADEX.cMELRADEXLog.LogIsActive)
-                    cMELRADEX.cMELRADEXLog.InsertMsg(string.Format("CanStart={0}, CanStop={1}, ListViewStop=", false, CanStop) + string.Join(", ", ListViewStop));
+                if (cSPI.cSPILog.LogIsActive)
+                    cSPI.cSPILog.InsertMsg(string.Format("CanStart={0}, CanStop={1}, ListViewStop=", false, CanStop) + string.Join(", ", ListViewStop));
 
                 Ctx.Clients.Clients(ListViewStop).updateJob(JobModel, false, CanStop);
             }
 
             if (ListOnlyView.Count > 0)
             {
-                if (cMELRADEX.cMELRADEXLog.LogIsActive)
-                    cMELRADEX.cMELRADEXLog.InsertMsg(string.Format("CanStart={0}, CanStop={1}, ListOnlyView=", false, false) + string.Join(", ", ListOnlyView));
+                if (cSPI.cSPILog.LogIsActive)
+                    cSPI.cSPILog.InsertMsg(string.Format("CanStart={0}, CanStop={1}, ListOnlyView=", false, false) + string.Join(", ", ListOnlyView));
 
                 Ctx.Clients.Clients(ListOnlyView).updateJob(JobModel, false, false);
             }
@@ -147,19 +147,19 @@ namespace FenleTia.Hubs
             int routineHandle = 0;
             try
             {
-                routineHandle = cMELRADEX.MELRADEX_RoutinePush(ModuleName + ".AddJobStatus", -2);
+                routineHandle = cSPI.SPI_RoutinePush(ModuleName + ".AddJobStatus", -2);
                 string key = JobStatus.EntKey;
                 JobStatusItemModel jobModel = null;
 
-                using (new MELRADEXMutexWait(m_LockUpdates))
+                using (new SPIMutexWait(m_LockUpdates))
                 {
                     bool IsNewJob = false;
                     bool IsUpdatePermissions = false;
 
                     if (AllJobs.TryGetValue(key, out jobModel))
                     {
-                        if (cMELRADEX.cMELRADEXLog.LogIsActive)
-                            cMELRADEX.cMELRADEXLog.InsertMsg(string.Format("Updating existing job for Key={0}, AllJobs.Count={1:n0}", key, AllJobs.Count));
+                        if (cSPI.cSPILog.LogIsActive)
+                            cSPI.cSPILog.InsertMsg(string.Format("Updating existing job for Key={0}, AllJobs.Count={1:n0}", key, AllJobs.Count));
 
                         //if these aren't equal then we need to update all of the permissions for the update connections later
                         if (JobStatus.GroupPermissions != null)
@@ -198,8 +198,8 @@ namespace FenleTia.Hubs
                         // be worked out before the first update is sent.
                         IsUpdatePermissions = true;
 
-                        if (cMELRADEX.cMELRADEXLog.LogIsActive)
-                            cMELRADEX.cMELRADEXLog.InsertMsg(string.Format("Added new job for Key={0}, AllJobs.Count={1:n0}", key, AllJobs.Count));
+                        if (cSPI.cSPILog.LogIsActive)
+                            cSPI.cSPILog.InsertMsg(string.Format("Added new job for Key={0}, AllJobs.Count={1:n0}", key, AllJobs.Count));
                     }
 
                     //update the permissions if needed
@@ -214,9 +214,9 @@ namespace FenleTia.Hubs
             }
             catch (Exception ex)
             {
-                MELRADEX_AssertErrAttach(ex);
+                SPI_AssertErrAttach(ex);
             }
-            finally { cMELRADEX.MELRADEX_RoutinePop(routineHandle); }
+            finally { cSPI.SPI_RoutinePop(routineHandle); }
         }
 
         /// <summary>
@@ -227,8 +227,8 @@ namespace FenleTia.Hubs
             int routineHandle = 0;
             try
             {
-                routineHandle = cMELRADEX.MELRADEX_RoutinePush(ModuleName + ".ClearAllJobs", -2);
-                using (new MELRADEXMutexWait(m_LockUpdates))
+                routineHandle = cSPI.SPI_RoutinePush(ModuleName + ".ClearAllJobs", -2);
+                using (new SPIMutexWait(m_LockUpdates))
                 {
                     //get list since removing items change the list itself.
                     var JobList = new List<JobStatusItemModel>(AllJobs.Values);
@@ -239,16 +239,16 @@ namespace FenleTia.Hubs
                     {
                         Ctx.Clients.All.destroy(job);
 
-                        if (cMELRADEX.cMELRADEXLog.LogIsActive)
-                            cMELRADEX.cMELRADEXLog.InsertMsg(string.Format("Removed Key={0}", job.BoundItem.EntKey));
+                        if (cSPI.cSPILog.LogIsActive)
+                            cSPI.cSPILog.InsertMsg(string.Format("Removed Key={0}", job.BoundItem.EntKey));
                     }
                 }
             }
             catch (Exception ex)
             {
-                MELRADEX_AssertErrAttach(ex);
+                SPI_AssertErrAttach(ex);
             }
-            finally { cMELRADEX.MELRADEX_RoutinePop(routineHandle); }
+            finally { cSPI.SPI_RoutinePop(routineHandle); }
         }
 
         /// <summary>
@@ -260,8 +260,8 @@ namespace FenleTia.Hubs
             int routineHandle = 0;
             try
             {
-                routineHandle = cMELRADEX.MELRADEX_RoutinePush(ModuleName + ".RemoveJobStatus", -2);
-                using (new MELRADEXMutexWait(m_LockUpdates))
+                routineHandle = cSPI.SPI_RoutinePush(ModuleName + ".RemoveJobStatus", -2);
+                using (new SPIMutexWait(m_LockUpdates))
                 {
                     JobStatusItemModel jobModel = null;
                     string key = JobStatus.EntKey;
@@ -269,8 +269,8 @@ namespace FenleTia.Hubs
                     if (AllJobs.TryGetValue(key, out jobModel))
                     {
                         AllJobs.Remove(key);
-                        if (cMELRADEX.cMELRADEXLog.LogIsActive)
-                            cMELRADEX.cMELRADEXLog.InsertMsg(string.Format("Removed job key={0}, AllJobs.Count={1:n0}", key, AllJobs.Count));
+                        if (cSPI.cSPILog.LogIsActive)
+                            cSPI.cSPILog.InsertMsg(string.Format("Removed job key={0}, AllJobs.Count={1:n0}", key, AllJobs.Count));
                     }
 
                     if (jobModel != null)
@@ -283,9 +283,9 @@ namespace FenleTia.Hubs
             }
             catch (Exception ex)
             {
-                MELRADEX_AssertErrAttach(ex);
+                SPI_AssertErrAttach(ex);
             }
-            finally { cMELRADEX.MELRADEX_RoutinePop(routineHandle); }
+            finally { cSPI.SPI_RoutinePop(routineHandle); }
         }
 
         /// <summary>
@@ -297,8 +297,8 @@ namespace FenleTia.Hubs
             List<JobStatusItemModel> FilteredJobs = new List<JobStatusItemModel>();
             try
             {
-                routineHandle = cMELRADEX.MELRADEX_RoutinePush(ModuleName + ".Read", -2);
-                using (new MELRADEXMutexWait(m_LockUpdates))
+                routineHandle = cSPI.SPI_RoutinePush(ModuleName + ".Read", -2);
+                using (new SPIMutexWait(m_LockUpdates))
                 {
                     var CallerContext = SignalRContext.GetInstance(Context);
 
@@ -306,15 +306,15 @@ namespace FenleTia.Hubs
                     //sort by job type, schedule, scheduler
                     foreach (JobStatusItemModel job in AllJobs.Values.OrderBy(j => j.JobIconSort).ThenBy(j => j.ScheduleName).ThenBy(j => j.SchedulerName).ToList())
                     {
-                        var EffectivePermissions = CallerContext.MELRADEXSession.EffectivePermissions(job.BoundItem, CallerContext.ConnectionId);
+                        var EffectivePermissions = CallerContext.SPISession.EffectivePermissions(job.BoundItem, CallerContext.ConnectionId);
                         // A job is returned only when the View bit is set, whatever other bits are
                         // also set.
-                        if ((MELRADEXEnums.PermissionGrantedFlags.ViewPermission & EffectivePermissions) == MELRADEXEnums.PermissionGrantedFlags.ViewPermission)
+                        if ((SPIEnums.PermissionGrantedFlags.ViewPermission & EffectivePermissions) == SPIEnums.PermissionGrantedFlags.ViewPermission)
                             FilteredJobs.Add(job);
                     }
 
-                    if (cMELRADEX.cMELRADEXLog.LogIsActive)
-                        cMELRADEX.cMELRADEXLog.InsertMsg(string.Format("AllJobs={0:n0}, FilteredJobs={1:n0}", AllJobs.Count, FilteredJobs.Count));
+                    if (cSPI.cSPILog.LogIsActive)
+                        cSPI.cSPILog.InsertMsg(string.Format("AllJobs={0:n0}, FilteredJobs={1:n0}", AllJobs.Count, FilteredJobs.Count));
 
                     //do a delay to give client time to wire-up events
                     var ReadCtx = Hubs.JobStatusHub.Ctx;
@@ -326,9 +326,9 @@ namespace FenleTia.Hubs
             }
             catch (Exception ex)
             {
-                MELRADEX_AssertErrAttach(ex);
+                SPI_AssertErrAttach(ex);
             }
-            finally { cMELRADEX.MELRADEX_RoutinePop(routineHandle); }
+            finally { cSPI.SPI_RoutinePop(routineHandle); }
             return FilteredJobs;
         }
 
@@ -337,20 +337,20 @@ namespace FenleTia.Hubs
             int routineHandle = 0;
             try
             {
-                routineHandle = cMELRADEX.MELRADEX_RoutinePush(ModuleName + ".SendInitialUpdate", -2);
+                routineHandle = cSPI.SPI_RoutinePush(ModuleName + ".SendInitialUpdate", -2);
                 // Waits 500 ms outside the lock so the client can wire up its updateJob handler
                 // after Read returns. Updates sent before that would be lost.
-                cMELRADEX.MELRADEX_Sleep(500);
-                using (new MELRADEXMutexWait(m_LockUpdates))
+                cSPI.SPI_Sleep(500);
+                using (new SPIMutexWait(m_LockUpdates))
                 {
-                    if (cMELRADEX.cMELRADEXLog.LogIsActive)
+                    if (cSPI.cSPILog.LogIsActive)
                     {
                         string SendCtxName = "";
                         var SendCtx = SignalRContext.GetSignalRContext(ConnectionId);
                         if (SendCtx != null)
-                            SendCtxName = SendCtx.MELRADEXSession.IdentityName;
+                            SendCtxName = SendCtx.SPISession.IdentityName;
 
-                        cMELRADEX.cMELRADEXLog.InsertMsg(string.Format("JobList.Count={0:n0}, IdentityName={1}, ConnectionId={2}", JobList.Count, SendCtxName, ConnectionId));
+                        cSPI.cSPILog.InsertMsg(string.Format("JobList.Count={0:n0}, IdentityName={1}, ConnectionId={2}", JobList.Count, SendCtxName, ConnectionId));
                     }
 
                     int NumJobsSent = 0;
@@ -363,52 +363,52 @@ namespace FenleTia.Hubs
                         var ListOnlyView = job.GetConnectionsOnlyView();
 
                         //access type
-                        bool CanStart = job.JobType != MELRADEXEnumLib.MELRADEXEnums.SyncObjectTypes.Schedule;
+                        bool CanStart = job.JobType != SPIEnumLib.SPIEnums.SyncObjectTypes.Schedule;
                         bool CanStop = CanStart;
 
                         // Checked from the widest rights to the narrowest, so a connection gets at
                         // most one update per job.
                         if (channels.Contains(ConnectionId))
                         {
-                            if (cMELRADEX.cMELRADEXLog.LogIsActive)
-                                cMELRADEX.cMELRADEXLog.InsertMsg(string.Format("Sending CanStart={0}, CanStop={1}, ScheduleName={2}", CanStart, CanStop, job.ScheduleName));
+                            if (cSPI.cSPILog.LogIsActive)
+                                cSPI.cSPILog.InsertMsg(string.Format("Sending CanStart={0}, CanStop={1}, ScheduleName={2}", CanStart, CanStop, job.ScheduleName));
                             ReadCtx.Clients.Client(ConnectionId).updateJob(job, CanStart, CanStop);
                             NumJobsSent++;
                         }
                         else if (ListViewStart.Contains(ConnectionId))
                         {
-                            if (cMELRADEX.cMELRADEXLog.LogIsActive)
-                                cMELRADEX.cMELRADEXLog.InsertMsg(string.Format("Sending CanStart={0}, CanStop={1}, ScheduleName={2}", CanStart, false, job.ScheduleName));
+                            if (cSPI.cSPILog.LogIsActive)
+                                cSPI.cSPILog.InsertMsg(string.Format("Sending CanStart={0}, CanStop={1}, ScheduleName={2}", CanStart, false, job.ScheduleName));
                             ReadCtx.Clients.Client(ConnectionId).updateJob(job, CanStart, false);
                             NumJobsSent++;
                         }
                         else if (ListViewStop.Contains(ConnectionId))
                         {
-                            if (cMELRADEX.cMELRADEXLog.LogIsActive)
-                                cMELRADEX.cMELRADEXLog.InsertMsg(string.Format("Sending CanStart={0}, CanStop={1}, ScheduleName={2}", false, CanStop, job.ScheduleName));
+                            if (cSPI.cSPILog.LogIsActive)
+                                cSPI.cSPILog.InsertMsg(string.Format("Sending CanStart={0}, CanStop={1}, ScheduleName={2}", false, CanStop, job.ScheduleName));
                             ReadCtx.Clients.Client(ConnectionId).updateJob(job, false, CanStop);
                             NumJobsSent++;
                         }
                         else if (ListOnlyView.Contains(ConnectionId))
                         {
-                            if (cMELRADEX.cMELRADEXLog.LogIsActive)
-                                cMELRADEX.cMELRADEXLog.InsertMsg(string.Format("Sending CanStart={0}, CanStop={1}, ScheduleName={2}", false, false, job.ScheduleName));
+                            if (cSPI.cSPILog.LogIsActive)
+                                cSPI.cSPILog.InsertMsg(string.Format("Sending CanStart={0}, CanStop={1}, ScheduleName={2}", false, false, job.ScheduleName));
                             ReadCtx.Clients.Client(ConnectionId).updateJob(job, false, false);
                             NumJobsSent++;
                         }
                     }
 
-                    if (cMELRADEX.cMELRADEXLog.LogIsActive)
-                        cMELRADEX.cMELRADEXLog.InsertMsg(string.Format("Sent {0:n0} of {1:n0} jobs to ConnectionId={2}", NumJobsSent, JobList.Count, ConnectionId));
+                    if (cSPI.cSPILog.LogIsActive)
+                        cSPI.cSPILog.InsertMsg(string.Format("Sent {0:n0} of {1:n0} jobs to ConnectionId={2}", NumJobsSent, JobList.Count, ConnectionId));
                 }
             }
             catch (Exception ex)
             {
                 // Runs on a background task, so errors are only reported here and never reach the
                 // caller of Read.
-                MELRADEX_AssertNotify(ex);
+                SPI_AssertNotify(ex);
             }
-            finally { cMELRADEX.MELRADEX_RoutinePop(routineHandle); }
+            finally { cSPI.SPI_RoutinePop(routineHandle); }
         }
 
         /// <summary>
@@ -420,13 +420,13 @@ namespace FenleTia.Hubs
             int routineHandle = 0;
             try
             {
-                routineHandle = cMELRADEX.MELRADEX_RoutinePush(ModuleName + ".StartJob", -2);
-                if (cMELRADEX.cMELRADEXLog.LogIsActive)
-                    cMELRADEX.cMELRADEXLog.InsertMsg(string.Format("SchedulerName={0}, ScheduleName={1}, JobKey={2}", SchedulerName, ScheduleName, JobKey));
+                routineHandle = cSPI.SPI_RoutinePush(ModuleName + ".StartJob", -2);
+                if (cSPI.cSPILog.LogIsActive)
+                    cSPI.cSPILog.InsertMsg(string.Format("SchedulerName={0}, ScheduleName={1}, JobKey={2}", SchedulerName, ScheduleName, JobKey));
 
                 var CallerContext = SignalRContext.GetInstance(Context);
                 JobStatusItemModel JobModel = null;
-                using (new MELRADEXMutexWait(m_LockUpdates))
+                using (new SPIMutexWait(m_LockUpdates))
                 {
                     // Only the lookup is done under the lock. The start request below runs without
                     // it, so a slow agent call does not block status updates.
@@ -441,18 +441,18 @@ namespace FenleTia.Hubs
                     // that is already busy is never started again.
                     if (!JobModel.IsBusy && channels.Contains(CallerContext.ConnectionId))
                     {
-                        if (cMELRADEX.cMELRADEXLog.LogIsActive)
-                            cMELRADEX.cMELRADEXLog.InsertMsg(string.Format("StartJob: {0}", JobModel.ScheduleName));
+                        if (cSPI.cSPILog.LogIsActive)
+                            cSPI.cSPILog.InsertMsg(string.Format("StartJob: {0}", JobModel.ScheduleName));
 
                         // Values come from the stored job, not from the ScheduleName and
                         // SchedulerName the client sent, which are only logged.
-                        AgentAccess.StartJob(JobModel.BoundItem.ScheduleName, JobModel.BoundItem.SchedulerName, JobModel.BoundItem.JobType, JobModel.BoundItem.DBGuid, JobModel.BoundItem.ProductId, CallerContext, StartComment, CallerContext.MELRADEXSession.IdentityName);
+                        AgentAccess.StartJob(JobModel.BoundItem.ScheduleName, JobModel.BoundItem.SchedulerName, JobModel.BoundItem.JobType, JobModel.BoundItem.DBGuid, JobModel.BoundItem.ProductId, CallerContext, StartComment, CallerContext.SPISession.IdentityName);
                     }
                 } 
-                else if (cMELRADEX.cMELRADEXLog.LogIsActive)
-                    cMELRADEX.cMELRADEXLog.InsertMsg("Job was not found.");
+                else if (cSPI.cSPILog.LogIsActive)
+                    cSPI.cSPILog.InsertMsg("Job was not found.");
             }
-            finally { cMELRADEX.MELRADEX_RoutinePop(routineHandle); }
+            finally { cSPI.SPI_RoutinePop(routineHandle); }
         }
 
         /// <summary>
@@ -464,13 +464,13 @@ namespace FenleTia.Hubs
             int routineHandle = 0;
             try
             {
-                routineHandle = cMELRADEX.MELRADEX_RoutinePush(ModuleName + ".StopJob", -2);
-                if (cMELRADEX.cMELRADEXLog.LogIsActive)
-                    cMELRADEX.cMELRADEXLog.InsertMsg(string.Format("SchedulerName={0}, ScheduleName={1}, JobKey={2}, StopComment={3}", SchedulerName, ScheduleName, JobKey, StopComment));
+                routineHandle = cSPI.SPI_RoutinePush(ModuleName + ".StopJob", -2);
+                if (cSPI.cSPILog.LogIsActive)
+                    cSPI.cSPILog.InsertMsg(string.Format("SchedulerName={0}, ScheduleName={1}, JobKey={2}, StopComment={3}", SchedulerName, ScheduleName, JobKey, StopComment));
 
                 var CallerContext = SignalRContext.GetInstance(Context);
                 JobStatusItemModel jobModel = null;
-                using (new MELRADEXMutexWait(m_LockUpdates))
+                using (new SPIMutexWait(m_LockUpdates))
                 {
                     AllJobs.TryGetValue(JobKey, out jobModel);
                 }
@@ -479,13 +479,13 @@ namespace FenleTia.Hubs
                     // A stop request for a job that is not busy is only logged.
                     if (jobModel.IsBusy)
                         StopJob(jobModel, StopComment);
-                    else if (cMELRADEX.cMELRADEXLog.LogIsActive)
-                        cMELRADEX.cMELRADEXLog.InsertMsg(string.Format("Job is not busy. JobSTatus={0}", jobModel.JobStatus));
+                    else if (cSPI.cSPILog.LogIsActive)
+                        cSPI.cSPILog.InsertMsg(string.Format("Job is not busy. JobSTatus={0}", jobModel.JobStatus));
                 }
-                else if (cMELRADEX.cMELRADEXLog.LogIsActive)
-                    cMELRADEX.cMELRADEXLog.InsertMsg("Job was not found.");
+                else if (cSPI.cSPILog.LogIsActive)
+                    cSPI.cSPILog.InsertMsg("Job was not found.");
             }
-            finally { cMELRADEX.MELRADEX_RoutinePop(routineHandle); }
+            finally { cSPI.SPI_RoutinePop(routineHandle); }
         }
 
         /// <summary>
@@ -497,7 +497,7 @@ namespace FenleTia.Hubs
             int routineHandle = 0;
             try
             {
-                routineHandle = cMELRADEX.MELRADEX_RoutinePush(ModuleName + ".StopJob", -2);
+                routineHandle = cSPI.SPI_RoutinePush(ModuleName + ".StopJob", -2);
                 var CallerContext = SignalRContext.GetInstance(Context);
 
                 var channels = JobModel.GetConnectionsViewStop();
@@ -506,8 +506,8 @@ namespace FenleTia.Hubs
                 // this overload is also reached from StopAllJobs.
                 if (JobModel.IsBusy && channels.Contains(CallerContext.ConnectionId))
                 {
-                    if (cMELRADEX.cMELRADEXLog.LogIsActive)
-                        cMELRADEX.cMELRADEXLog.InsertMsg(string.Format("StopJob: {0}", JobModel.ScheduleName));
+                    if (cSPI.cSPILog.LogIsActive)
+                        cSPI.cSPILog.InsertMsg(string.Format("StopJob: {0}", JobModel.ScheduleName));
 
                     Guid dbGuid = JobModel.BoundItem.DBGuid;
                     Guid JobId = JobModel.BoundItem.JobId;
@@ -518,9 +518,9 @@ namespace FenleTia.Hubs
             }
             catch (Exception ex)
             {
-                MELRADEX_AssertErrAttach(ex);
+                SPI_AssertErrAttach(ex);
             }
-            finally { cMELRADEX.MELRADEX_RoutinePop(routineHandle); }
+            finally { cSPI.SPI_RoutinePop(routineHandle); }
         }
 
 
@@ -532,8 +532,8 @@ namespace FenleTia.Hubs
             int routineHandle = 0;
             try
             {
-                routineHandle = cMELRADEX.MELRADEX_RoutinePush(ModuleName + ".StopAllJobs", -2);
-                using (new MELRADEXMutexWait(m_LockUpdates))
+                routineHandle = cSPI.SPI_RoutinePush(ModuleName + ".StopAllJobs", -2);
+                using (new SPIMutexWait(m_LockUpdates))
                 {
                     // Iterates the live values under the lock, so StopJob must not add or remove
                     // jobs. Each job has its own catch, so one failure does not skip the rest.
@@ -548,16 +548,16 @@ namespace FenleTia.Hubs
                         }
                         catch (Exception ex)
                         {
-                            MELRADEX_AssertErrAttach(ex);
+                            SPI_AssertErrAttach(ex);
                         }
                     }
                 }
             }
             catch (Exception ex)
             {
-                MELRADEX_AssertErrAttach(ex);
+                SPI_AssertErrAttach(ex);
             }
-            finally { cMELRADEX.MELRADEX_RoutinePop(routineHandle); }
+            finally { cSPI.SPI_RoutinePop(routineHandle); }
         }
 
         public override System.Threading.Tasks.Task OnConnected()
@@ -565,16 +565,16 @@ namespace FenleTia.Hubs
             int routineHandle = 0;
             try
             {
-                routineHandle = cMELRADEX.MELRADEX_RoutinePush(ModuleName + ".OnConnected", -2);
+                routineHandle = cSPI.SPI_RoutinePush(ModuleName + ".OnConnected", -2);
                 // Called for its side effect of creating or looking up the connection's context;
                 // the result is not used.
                 var model = SignalRContext.GetInstance(Context);
             }
             catch (Exception ex)
             {
-                MELRADEX_AssertErrAttach(ex);
+                SPI_AssertErrAttach(ex);
             }
-            finally { cMELRADEX.MELRADEX_RoutinePop(routineHandle); }
+            finally { cSPI.SPI_RoutinePop(routineHandle); }
             return base.OnConnected();
         }
 
@@ -588,16 +588,16 @@ namespace FenleTia.Hubs
             int routineHandle = 0;
             try
             {
-                routineHandle = cMELRADEX.MELRADEX_RoutinePush(ModuleName + ".OnDisconnected", -2);
+                routineHandle = cSPI.SPI_RoutinePush(ModuleName + ".OnDisconnected", -2);
                 // Errors here are logged with a direct call rather than the assert helpers used
                 // elsewhere.
                 SignalRContext.DropConnection(Context.ConnectionId);
             }
             catch (Exception ex)
             {
-                cMELRADEX.MELRADEX_ErrAttach(0, "", true, false, -1, false, MELRADEXCommon.EventSeverity.Error, MELRADEXCommon.EventCategory.Debug, ex);
+                cSPI.SPI_ErrAttach(0, "", true, false, -1, false, SPICommon.EventSeverity.Error, SPICommon.EventCategory.Debug, ex);
             }
-            finally { cMELRADEX.MELRADEX_RoutinePop(routineHandle); }
+            finally { cSPI.SPI_RoutinePop(routineHandle); }
             return base.OnDisconnected(stopCalled);
         }
 
@@ -606,14 +606,14 @@ namespace FenleTia.Hubs
             int routineHandle = 0;
             try
             {
-                routineHandle = cMELRADEX.MELRADEX_RoutinePush(ModuleName + ".OnReconnected", -2);
+                routineHandle = cSPI.SPI_RoutinePush(ModuleName + ".OnReconnected", -2);
                 var model = SignalRContext.GetInstance(Context);
             }
             catch (Exception ex)
             {
-                MELRADEX_AssertErrAttach(ex);
+                SPI_AssertErrAttach(ex);
             }
-            finally { cMELRADEX.MELRADEX_RoutinePop(routineHandle); }
+            finally { cSPI.SPI_RoutinePop(routineHandle); }
             return base.OnReconnected();
         }
 
@@ -629,7 +629,7 @@ namespace FenleTia.Hubs
         public static bool NeedStopComments()
         {
             var ReturnVal = false;
-            using (new MELRADEXMutexWait(m_LockUpdates))
+            using (new SPIMutexWait(m_LockUpdates))
             {
                 // Returns false when no jobs exist or none of them prompts for a stop comment.
                 ReturnVal = AllJobs.Values.Where(s => s.PromptForStopComment).Select(s => true).FirstOrDefault();
@@ -639,7 +639,7 @@ namespace FenleTia.Hubs
 
         public static bool TraceJS()
         {
-            return cMELRADEX.cMELRADEXLog.LogIsOpen();
+            return cSPI.cSPILog.LogIsOpen();
         }
 
         public static void StatusErrorMessagesChanged(string NewMsg)
@@ -647,8 +647,8 @@ namespace FenleTia.Hubs
             int routineHandle = 0;
             try
             {
-                routineHandle = cMELRADEX.MELRADEX_RoutinePush(ModuleName + ".StatusErrorMessagesChanged", -2);
-                using (new MELRADEXMutexWait(m_LockUpdates))
+                routineHandle = cSPI.SPI_RoutinePush(ModuleName + ".StatusErrorMessagesChanged", -2);
+                using (new SPIMutexWait(m_LockUpdates))
                 {
                     //send to all clients
                     Ctx.Clients.All.updateOfflineMsgs(NewMsg);
@@ -656,9 +656,9 @@ namespace FenleTia.Hubs
             }
             catch (Exception ex)
             {
-                MELRADEX_AssertNotify(ex);
+                SPI_AssertNotify(ex);
             }
-            finally { cMELRADEX.MELRADEX_RoutinePop(routineHandle); }
+            finally { cSPI.SPI_RoutinePop(routineHandle); }
         }
 
         /// <summary>
@@ -670,8 +670,8 @@ namespace FenleTia.Hubs
             int routineHandle = 0;
             try
             {
-                routineHandle = cMELRADEX.MELRADEX_RoutinePush(ModuleName + ".StatusItemChanged", -2);
-                using (new MELRADEXMutexWait(m_LockUpdates))
+                routineHandle = cSPI.SPI_RoutinePush(ModuleName + ".StatusItemChanged", -2);
+                using (new SPIMutexWait(m_LockUpdates))
                 {
                     JobStatusItemModel jobModel = null;
                     AllJobs.TryGetValue(StatusItem.EntKey, out jobModel);
@@ -680,15 +680,15 @@ namespace FenleTia.Hubs
                         jobModel.Refresh(StatusItem);
                         SendUpdateToClient(jobModel, false);
                     }
-                    else if (cMELRADEX.cMELRADEXLog.LogIsActive)
-                        cMELRADEX.cMELRADEXLog.InsertMsg(string.Format("Job for Key={0} was not found.", StatusItem.EntKey));
+                    else if (cSPI.cSPILog.LogIsActive)
+                        cSPI.cSPILog.InsertMsg(string.Format("Job for Key={0} was not found.", StatusItem.EntKey));
                 }
             }
             catch (Exception ex)
             {
-                MELRADEX_AssertNotify(ex);
+                SPI_AssertNotify(ex);
             }
-            finally { cMELRADEX.MELRADEX_RoutinePop(routineHandle); }
+            finally { cSPI.SPI_RoutinePop(routineHandle); }
         }
 
         /// <summary>
@@ -699,11 +699,11 @@ namespace FenleTia.Hubs
             int routineHandle = 0;
             try
             {
-                routineHandle = cMELRADEX.MELRADEX_RoutinePush(ModuleName + ".NewSignalRContext", -2);
-                using (new MELRADEXMutexWait(m_LockUpdates))
+                routineHandle = cSPI.SPI_RoutinePush(ModuleName + ".NewSignalRContext", -2);
+                using (new SPIMutexWait(m_LockUpdates))
                 {
-                    if (cMELRADEX.cMELRADEXLog.LogIsActive)
-                        cMELRADEX.cMELRADEXLog.InsertMsg(string.Format("Updating permissions for each job. AllJobs.Count={0:n0}, IdentityName={1}", AllJobs.Count, Context.MELRADEXSession.IdentityName) + Environment.NewLine +
+                    if (cSPI.cSPILog.LogIsActive)
+                        cSPI.cSPILog.InsertMsg(string.Format("Updating permissions for each job. AllJobs.Count={0:n0}, IdentityName={1}", AllJobs.Count, Context.SPISession.IdentityName) + Environment.NewLine +
                                 string.Format("    ConnectionId={0}", Context.ConnectionId));
 
                     int NumJobs = 0;
@@ -715,8 +715,8 @@ namespace FenleTia.Hubs
                             NumJobs++;
                     }
 
-                    if (cMELRADEX.cMELRADEXLog.LogIsActive)
-                        cMELRADEX.cMELRADEXLog.InsertMsg(string.Format("NumJobsSubscribed={0:n0}", NumJobs));
+                    if (cSPI.cSPILog.LogIsActive)
+                        cSPI.cSPILog.InsertMsg(string.Format("NumJobsSubscribed={0:n0}", NumJobs));
 
                     // A new connection gets the current offline messages right away, instead of
                     // waiting for the next change.
@@ -725,9 +725,9 @@ namespace FenleTia.Hubs
             }
             catch (Exception ex)
             {
-                MELRADEX_AssertNotify(ex);
+                SPI_AssertNotify(ex);
             }
-            finally { cMELRADEX.MELRADEX_RoutinePop(routineHandle); }
+            finally { cSPI.SPI_RoutinePop(routineHandle); }
         }
 
         /// <summary>
@@ -739,8 +739,8 @@ namespace FenleTia.Hubs
             int routineHandle = 0;
             try
             {
-                routineHandle = cMELRADEX.MELRADEX_RoutinePush(ModuleName + ".RemoveClientContext", -2);
-                using (new MELRADEXMutexWait(m_LockUpdates))
+                routineHandle = cSPI.SPI_RoutinePush(ModuleName + ".RemoveClientContext", -2);
+                using (new SPIMutexWait(m_LockUpdates))
                 {
                     foreach (JobStatusItemModel job in AllJobs.Values)
                     {
@@ -750,9 +750,9 @@ namespace FenleTia.Hubs
             }
             catch (Exception ex)
             {
-                MELRADEX_AssertNotify(ex);
+                SPI_AssertNotify(ex);
             }
-            finally { cMELRADEX.MELRADEX_RoutinePop(routineHandle); }
+            finally { cSPI.SPI_RoutinePop(routineHandle); }
         }
 
         /// <summary>
@@ -767,8 +767,8 @@ namespace FenleTia.Hubs
             string JobName = "";
             try
             {
-                routineHandle = cMELRADEX.MELRADEX_RoutinePush(ModuleName + ".FindJobName", -2);
-                using (new MELRADEXMutexWait(m_LockUpdates))
+                routineHandle = cSPI.SPI_RoutinePush(ModuleName + ".FindJobName", -2);
+                using (new SPIMutexWait(m_LockUpdates))
                 {
                     if (RuleSetId != Guid.Empty)
                     {
@@ -800,11 +800,11 @@ namespace FenleTia.Hubs
             }
             catch (Exception ex)
             {
-                MELRADEX_AssertErrAttach(ex);
+                SPI_AssertErrAttach(ex);
                 // Unlike the other methods, the error is logged and then rethrown to the caller.
                 throw;
             }
-            finally { cMELRADEX.MELRADEX_RoutinePop(routineHandle); }
+            finally { cSPI.SPI_RoutinePop(routineHandle); }
             return JobName;
         }
     }

@@ -282,12 +282,12 @@ namespace FenleTia.Views.Alerts
                         CommandText = RetryIdList,
                         CommandType = CommandRequest.CommandTypes.AlertRetryIdList,
                         DBGuid = DBGuid,
-                        Flags = CommandRequest.CommandFlags.CommandFlags_None,
+                        Flags = CommandRequest.CommandFlags.None,
                         FolderId = 0,
                         JobId = RuleSetId,
                         JobKey = Guid.Empty,
                         ScheduleId = ScheduleId,
-                        PermissionsGranted = SPIEnums.PermissionGrantedFlags.PGF_None,
+                        PermissionsGranted = SPIEnums.PermissionGrantedFlags.None,
                         RelationId = 0,
                         RequestorGroups = string.Join(",", SPISession.GroupsForUser)
                     };
@@ -327,12 +327,12 @@ namespace FenleTia.Views.Alerts
                         CommandText = ResolveIdList,
                         CommandType = CommandRequest.CommandTypes.AlertResolveIdList,
                         DBGuid = DBGuid,
-                        Flags = CommandRequest.CommandFlags.CommandFlags_None,
+                        Flags = CommandRequest.CommandFlags.None,
                         FolderId = 0,
                         JobId = RuleSetId,
                         JobKey = Guid.Empty,
                         ScheduleId = ScheduleId,
-                        PermissionsGranted = SPIEnums.PermissionGrantedFlags.PGF_None,
+                        PermissionsGranted = SPIEnums.PermissionGrantedFlags.None,
                         RelationId = 0,
                         RequestorGroups = string.Join(",", SPISession.GroupsForUser)
                     };
@@ -481,12 +481,12 @@ namespace FenleTia.Views.Alerts
                 {
                     CommandType = CommandRequest.CommandTypes.AlertsGet,
                     DBGuid = DBGuid,
-                    Flags = CommandRequest.CommandFlags.CommandFlags_None,
+                    Flags = CommandRequest.CommandFlags.None,
                     FolderId = 0,
                     JobId = RuleSetId,
                     JobKey = Guid.Empty,
                     ScheduleId = ScheduleId,
-                    PermissionsGranted = SPIEnums.PermissionGrantedFlags.PGF_None,
+                    PermissionsGranted = SPIEnums.PermissionGrantedFlags.None,
                     RelationId = RelationId,
                     RequestorGroups = string.Join(",", SPISession.GroupsForUser),
                     StatusAlertQuery = SAQ

@@ -253,7 +253,7 @@ namespace FenleTia.Views.JobLog {
         protected void Page_Load(object sender, System.EventArgs e) {
             int iCallID = 0;
             try {
-                iCallID = MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePush(ModuleName + ".Page_Load", -2);
+                iCallID = SPIMsgManager.cSPI.SPI_RoutinePush(ModuleName + ".Page_Load", -2);
                 
                 // Query and route values are read only on the first request. Postbacks rely on the
                 // copies kept in ViewState.
@@ -272,7 +272,7 @@ namespace FenleTia.Views.JobLog {
                     // on to the route values.
                     if ((DBGuidVal == System.Guid.Empty)) {
                         // We can also get the value from route values
-                        System.Guid.TryParse(MELRADEXMsgManager.cMELRADEX.MELRADEX_StringFromObj(this.Page.RouteData.Values["DBGuid"]), out DBGuidVal);
+                        System.Guid.TryParse(SPIMsgManager.cSPI.SPI_StringFromObj(this.Page.RouteData.Values["DBGuid"]), out DBGuidVal);
                     }
                     
                     DBGuid = DBGuidVal;
@@ -286,7 +286,7 @@ namespace FenleTia.Views.JobLog {
                     // one.
                     if ((JobIdVal == 0)) {
                         // We can also get the value from route values
-                        int.TryParse(MELRADEXMsgManager.cMELRADEX.MELRADEX_StringFromObj(this.Page.RouteData.Values["JobId"]), out JobIdVal);
+                        int.TryParse(SPIMsgManager.cSPI.SPI_StringFromObj(this.Page.RouteData.Values["JobId"]), out JobIdVal);
                     }
                     
                     // A negative JobId identifies a relation rather than a job. For example,
@@ -309,7 +309,7 @@ namespace FenleTia.Views.JobLog {
 
                     if (ExecIdVal == 0) {
                         // We can also get the value from route values
-                        long.TryParse(MELRADEXMsgManager.cMELRADEX.MELRADEX_StringFromObj(Page.RouteData.Values["ExecId"]), out ExecIdVal);
+                        long.TryParse(SPIMsgManager.cSPI.SPI_StringFromObj(Page.RouteData.Values["ExecId"]), out ExecIdVal);
                     }
 
                     ExecId = ExecIdVal;
@@ -318,13 +318,13 @@ namespace FenleTia.Views.JobLog {
 
                     if (string.IsNullOrEmpty(SchedulerString)) {
                         // We can also get the value from route values
-                        SchedulerString = MELRADEXMsgManager.cMELRADEX.MELRADEX_StringFromObj(Page.RouteData.Values["Scheduler"]);
+                        SchedulerString = SPIMsgManager.cSPI.SPI_StringFromObj(Page.RouteData.Values["Scheduler"]);
                     }
 
                     Scheduler = SchedulerString;
 
-                    if (MELRADEXMsgManager.cMELRADEX.cMELRADEXLog.LogIsActive) {
-                        MELRADEXMsgManager.cMELRADEX.cMELRADEXLog.InsertMsg((string.Format("Scheduler={0}, ScheduleId={1:n0}, RelationId={2:n0}, ExecId={3:n0}, DBGuid={4}", SchedulerString, JobIdVal, RelationIdVal, ExecIdVal, DBGuidVal)), true, true);
+                    if (SPIMsgManager.cSPI.cSPILog.LogIsActive) {
+                        SPIMsgManager.cSPI.cSPILog.InsertMsg((string.Format("Scheduler={0}, ScheduleId={1:n0}, RelationId={2:n0}, ExecId={3:n0}, DBGuid={4}", SchedulerString, JobIdVal, RelationIdVal, ExecIdVal, DBGuidVal)), true, true);
                     }
                     
                     // The scheduler name comes from the request, so it is HTML-encoded before it
@@ -353,27 +353,27 @@ namespace FenleTia.Views.JobLog {
                 return;
             }
             catch (Exception ex) {
-                MELRADEXMsgManager.MELRADEX_AssertErrAttach(ex, "", "");
+                SPIMsgManager.SPI_AssertErrAttach(ex, "", "");
                 this.WebErrorMessage.Text = ("An unexpected error occurred. " 
-                            + MELRADEXCommonLib4.MELRADEXException.MELRADEX_ExceptionMessage(ex));
+                            + SPICommonLib4.SPIException.SPI_ExceptionMessage(ex));
             }
             finally {
-                MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePop(iCallID);
+                SPIMsgManager.cSPI.SPI_RoutinePop(iCallID);
             }
 		}
         
         protected void gridLog_NeedDataSource(object sender, GridNeedDataSourceEventArgs e) {
             int iCallID = 0;
-            FenleTia.Models.SessionData MELRADEXSession;
+            FenleTia.Models.SessionData SPISession;
             try {
-                iCallID = MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePush(ModuleName + ".gridLog_NeedDataSource", -2);
+                iCallID = SPIMsgManager.cSPI.SPI_RoutinePush(ModuleName + ".gridLog_NeedDataSource", -2);
 
                 // Wait for the asynchronous task to finish
                 using (ManualResetEvent ReqWait = new ManualResetEvent(false)) {
-                    MELRADEXSession = FenleTia.Models.SessionData.FindOrCreateSessionData(Request, Response, User.Identity);
+                    SPISession = FenleTia.Models.SessionData.FindOrCreateSessionData(Request, Response, User.Identity);
 
                     // We need to use this asynch task so the ExecutionContext Flowing Guard Wrapper does not wrap the ASPLOCALCONTEXT (HttpContext), which will thow on us.
-                    Task.Factory.StartNew(() => GetGridData(ReqWait, MELRADEXSession));
+                    Task.Factory.StartNew(() => GetGridData(ReqWait, SPISession));
                     // WaitOne has no timeout, so this relies on GetGridData always calling Set in
                     // its finally block.
                     ReqWait.WaitOne();
@@ -381,19 +381,19 @@ namespace FenleTia.Views.JobLog {
                 return;
             }
             catch (Exception ex) {
-                MELRADEXMsgManager.MELRADEX_AssertErrAttach(ex, "", "");
+                SPIMsgManager.SPI_AssertErrAttach(ex, "", "");
                 this.WebErrorMessage.Text = ("An unexpected error occurred. " 
-                            + MELRADEXCommonLib4.MELRADEXException.MELRADEX_ExceptionMessage(ex));
+                            + SPICommonLib4.SPIException.SPI_ExceptionMessage(ex));
             }
             finally {
-                MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePop(iCallID);
+                SPIMsgManager.cSPI.SPI_RoutinePop(iCallID);
             }
         }
         
-        private void GetGridData(ManualResetEvent ReqWait, FenleTia.Models.SessionData MELRADEXSession) {
+        private void GetGridData(ManualResetEvent ReqWait, FenleTia.Models.SessionData SPISession) {
             int iCallID = 0;
             try {
-                iCallID = MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePush(ModuleName + ".GetGridData", -2);
+                iCallID = SPIMsgManager.cSPI.SPI_RoutinePush(ModuleName + ".GetGridData", -2);
                 // int.MinValue marks a missing cookie. A cookie that is present but unparsable
                 // leaves 0, because TryParse writes 0 when it fails.
                 int ZoneOffsetInMinutes = int.MinValue;
@@ -408,30 +408,30 @@ namespace FenleTia.Views.JobLog {
                     LogId = Convert.ToInt64(comboJobs.SelectedValue);
                 }
 
-                MELRADEXFileIOShared.CommandRequest Command = new MELRADEXFileIOShared.CommandRequest() { CommandType = MELRADEXFileIOShared.CommandRequest.CommandTypes.SPILAgtOpGetLkSchedLogRecs, DBGuid = DBGuid, ExecId = LogId, FolderId = 0, ScheduleId = ScheduleId, PermissionsGranted = MELRADEXEnumLib.MELRADEXEnums.PermissionGrantedFlags.None, RelationId = RelationId, Flags = MELRADEXFileIOShared.CommandRequest.CommandFlags.None, RequestorGroups = String.Join(",", MELRADEXSession.GroupsForUser) };
+                SPIFileIOShared.CommandRequest Command = new SPIFileIOShared.CommandRequest() { CommandType = SPIFileIOShared.CommandRequest.CommandTypes.SPILAgtOpGetLkSchedLogRecs, DBGuid = DBGuid, ExecId = LogId, FolderId = 0, ScheduleId = ScheduleId, PermissionsGranted = SPIEnumLib.SPIEnums.PermissionGrantedFlags.None, RelationId = RelationId, Flags = SPIFileIOShared.CommandRequest.CommandFlags.None, RequestorGroups = String.Join(",", SPISession.GroupsForUser) };
 
                 // The details box sets its bit when checked. The four event-kind boxes below set
                 // their bits when unchecked, so each of those bits means "exclude this kind".
                 if (this.chkShowDetails.Checked) {
-                    Command.Flags |= MELRADEXFileIOShared.CommandRequest.CommandFlags.ReqBit1_1;
+                    Command.Flags |= SPIFileIOShared.CommandRequest.CommandFlags.ShowMatches;
                 }
 
                 // An unchecked box adds this bit, asking the service to leave out added-file
                 // events.
                 if (!(this.chkShowAdds.Checked)) {
-                    Command.Flags |= MELRADEXFileIOShared.CommandRequest.CommandFlags.ReqBit2_1;
+                    Command.Flags |= SPIFileIOShared.CommandRequest.CommandFlags.NoAdds;
                 }
 
                 if (!(this.chkShowReplaces.Checked)) {
-                    Command.Flags |= MELRADEXFileIOShared.CommandRequest.CommandFlags.ReqBit3_1;
+                    Command.Flags |= SPIFileIOShared.CommandRequest.CommandFlags.NoReplaces;
                 }
 
                 if (!(this.chkShowDeletes.Checked)) {
-                    Command.Flags |= MELRADEXFileIOShared.CommandRequest.CommandFlags.ReqBit4_1;
+                    Command.Flags |= SPIFileIOShared.CommandRequest.CommandFlags.NoDeletes;
                 }
 
                 if (!(this.chkShowAlters.Checked)) {
-                    Command.Flags |= MELRADEXFileIOShared.CommandRequest.CommandFlags.ReqBit5_1;
+                    Command.Flags |= SPIFileIOShared.CommandRequest.CommandFlags.NoAlters;
                 }
 
                 // Without a selected segment the request falls back to segment 1, which starts at
@@ -448,7 +448,7 @@ namespace FenleTia.Views.JobLog {
                 Command.RangeCount = this.MaxRecordsPerQuery;
                 // The scheduler is looked up by computer name. An unknown name is raised as an
                 // error and shown on the page.
-                MELRADEXComServiceSetLib.ComServiceItem Service = FenleTia.Models.AgentAccess.SureSyncServiceSet.FindServiceByComputerName(Scheduler);
+                SPIComServiceSetLib.ComServiceItem Service = FenleTia.Models.AgentAccess.SureSyncServiceSet.FindServiceByComputerName(Scheduler);
 
                 if (Service == null) {
                     throw new ApplicationException(string.Format("Scheduler={0} was not found. ", Scheduler));
@@ -465,10 +465,10 @@ namespace FenleTia.Views.JobLog {
                 // With no records returned, the grid is bound to an empty list rather than null.
                 if (Command.LogRecords != null) {
                     List<FenleTia.Models.LogRecordModel> Records = Command.LogRecords.Select(l => new FenleTia.Models.LogRecordModel() { LogRecord = l, TimeZoneOffsetInMinutes = ZoneOffsetInMinutes }).ToList();
-                    if (MELRADEXMsgManager.cMELRADEX.cMELRADEXLog.LogIsActive) {
+                    if (SPIMsgManager.cSPI.cSPILog.LogIsActive) {
                         // Spit all the log records out to the log record
                         foreach (var rec in Records) {
-                            MELRADEXMsgManager.cMELRADEX.cMELRADEXLog.InsertMsg(rec.ToString(), true, true);
+                            SPIMsgManager.cSPI.cSPILog.InsertMsg(rec.ToString(), true, true);
                         }
                     }
                     
@@ -504,12 +504,12 @@ namespace FenleTia.Views.JobLog {
                 }
             }
             catch (Exception ex) {
-                MELRADEXMsgManager.MELRADEX_AssertErrAttach(ex, "", "");
+                SPIMsgManager.SPI_AssertErrAttach(ex, "", "");
                 WebErrorMessage.Text = "An unexpected error occurred. "
-                            + MELRADEXCommonLib4.MELRADEXException.MELRADEX_ExceptionMessage(ex);
+                            + SPICommonLib4.SPIException.SPI_ExceptionMessage(ex);
             }
             finally {
-                MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePop(iCallID);
+                SPIMsgManager.cSPI.SPI_RoutinePop(iCallID);
                 // Set runs in finally so the request thread waiting in gridLog_NeedDataSource
                 // resumes even when the service call or record mapping throws.
                 ReqWait.Set();
@@ -519,7 +519,7 @@ namespace FenleTia.Views.JobLog {
         protected void btnExportExcel_Click(object sender, System.EventArgs e) {
             int iCallID = 0;
             try {
-                iCallID = MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePush(ModuleName + ".btnExportExcel_Click", -2);
+                iCallID = SPIMsgManager.cSPI.SPI_RoutinePush(ModuleName + ".btnExportExcel_Click", -2);
                 // The icon and multi-line time columns are swapped for the single-line time column
                 // and the export-specific description, because a spreadsheet cannot show images or
                 // the on-screen layout.
@@ -532,19 +532,19 @@ namespace FenleTia.Views.JobLog {
                 return;
             }
             catch (Exception ex) {
-                MELRADEXMsgManager.MELRADEX_AssertErrAttach(ex, "", "");
+                SPIMsgManager.SPI_AssertErrAttach(ex, "", "");
                 this.WebErrorMessage.Text = ("An unexpected error occurred. " 
-                            + MELRADEXCommonLib4.MELRADEXException.MELRADEX_ExceptionMessage(ex));
+                            + SPICommonLib4.SPIException.SPI_ExceptionMessage(ex));
             }
             finally {
-                MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePop(iCallID);
+                SPIMsgManager.cSPI.SPI_RoutinePop(iCallID);
             }
         }
         
         protected void btnExportWord_Click(object sender, System.EventArgs e) {
             int iCallID = 0;
             try {
-                iCallID = MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePush(ModuleName + ".btnExportWord_Click", -2);
+                iCallID = SPIMsgManager.cSPI.SPI_RoutinePush(ModuleName + ".btnExportWord_Click", -2);
                 // Word export only hides the icon column and keeps the on-screen description and
                 // time columns.
                 this.gridLog.MasterTableView.GetColumn("EventIconPath").Visible = false;
@@ -552,37 +552,37 @@ namespace FenleTia.Views.JobLog {
                 return;
             }
             catch (Exception ex) {
-                MELRADEXMsgManager.MELRADEX_AssertErrAttach(ex, "", "");
+                SPIMsgManager.SPI_AssertErrAttach(ex, "", "");
                 this.WebErrorMessage.Text = ("An unexpected error occurred. " 
-                            + MELRADEXCommonLib4.MELRADEXException.MELRADEX_ExceptionMessage(ex));
+                            + SPICommonLib4.SPIException.SPI_ExceptionMessage(ex));
             }
             finally {
-                MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePop(iCallID);
+                SPIMsgManager.cSPI.SPI_RoutinePop(iCallID);
             }
         }
         
         protected void btnExportPDF_Click(object sender, System.EventArgs e) {
             int iCallID = 0;
             try {
-                iCallID = MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePush(ModuleName + ".btnExportPDF_Click", -2);
+                iCallID = SPIMsgManager.cSPI.SPI_RoutinePush(ModuleName + ".btnExportPDF_Click", -2);
                 this.gridLog.MasterTableView.GetColumn("EventIconPath").Visible = false;
                 this.gridLog.MasterTableView.ExportToPdf();
                 return;
             }
             catch (Exception ex) {
-                MELRADEXMsgManager.MELRADEX_AssertErrAttach(ex, "", "");
+                SPIMsgManager.SPI_AssertErrAttach(ex, "", "");
                 this.WebErrorMessage.Text = ("An unexpected error occurred. " 
-                            + MELRADEXCommonLib4.MELRADEXException.MELRADEX_ExceptionMessage(ex));
+                            + SPICommonLib4.SPIException.SPI_ExceptionMessage(ex));
             }
             finally {
-                MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePop(iCallID);
+                SPIMsgManager.cSPI.SPI_RoutinePop(iCallID);
             }
         }
         
         protected void btnExportCSV_Click(object sender, System.EventArgs e) {
             int iCallID = 0;
             try {
-                iCallID = MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePush(ModuleName + ".btnExportCSV_Click", -2);
+                iCallID = SPIMsgManager.cSPI.SPI_RoutinePush(ModuleName + ".btnExportCSV_Click", -2);
                 // CSV gets the same column swap as Excel, giving one plain text value per cell.
                 this.gridLog.MasterTableView.GetColumn("EventIconPath").Visible = false;
                 this.gridLog.MasterTableView.GetColumn("EventDesc").Visible = false;
@@ -593,38 +593,38 @@ namespace FenleTia.Views.JobLog {
                 return;
             }
             catch (Exception ex) {
-                MELRADEXMsgManager.MELRADEX_AssertErrAttach(ex, "", "");
+                SPIMsgManager.SPI_AssertErrAttach(ex, "", "");
                 this.WebErrorMessage.Text = ("An unexpected error occurred. " 
-                            + MELRADEXCommonLib4.MELRADEXException.MELRADEX_ExceptionMessage(ex));
+                            + SPICommonLib4.SPIException.SPI_ExceptionMessage(ex));
             }
             finally {
-                MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePop(iCallID);
+                SPIMsgManager.cSPI.SPI_RoutinePop(iCallID);
             }
         }
         
         protected void btnRefresh_Click(object sender, System.EventArgs e) {
             int iCallID = 0;
             try {
-                iCallID = MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePush(ModuleName + ".btnRefresh_Click", -2);
+                iCallID = SPIMsgManager.cSPI.SPI_RoutinePush(ModuleName + ".btnRefresh_Click", -2);
                 // Rebind raises NeedDataSource, which re-reads the filters, the selected job and
                 // the selected segment.
                 this.gridLog.Rebind();
                 return;
             }
             catch (Exception ex) {
-                MELRADEXMsgManager.MELRADEX_AssertErrAttach(ex, "", "");
+                SPIMsgManager.SPI_AssertErrAttach(ex, "", "");
                 this.WebErrorMessage.Text = ("An unexpected error occurred. " 
-                            + MELRADEXCommonLib4.MELRADEXException.MELRADEX_ExceptionMessage(ex));
+                            + SPICommonLib4.SPIException.SPI_ExceptionMessage(ex));
             }
             finally {
-                MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePop(iCallID);
+                SPIMsgManager.cSPI.SPI_RoutinePop(iCallID);
             }
         }
 
         protected void comboJobs_DataBinding(object sender, System.EventArgs e) {
             int iCallID = 0;
             try {
-                iCallID = MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePush(ModuleName + ".comboJobs_DataBinding", -2);
+                iCallID = SPIMsgManager.cSPI.SPI_RoutinePush(ModuleName + ".comboJobs_DataBinding", -2);
 
                 // Wait for the asynchronous task to finish
                 using (ManualResetEvent ReqWait = new ManualResetEvent(false)) {
@@ -638,12 +638,12 @@ namespace FenleTia.Views.JobLog {
                 return;
             }
             catch (Exception ex) {
-                MELRADEXMsgManager.MELRADEX_AssertErrAttach(ex, "", "");
+                SPIMsgManager.SPI_AssertErrAttach(ex, "", "");
                 this.WebErrorMessage.Text = ("An unexpected error occurred. " 
-                            + MELRADEXCommonLib4.MELRADEXException.MELRADEX_ExceptionMessage(ex));
+                            + SPICommonLib4.SPIException.SPI_ExceptionMessage(ex));
             }
             finally {
-                MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePop(iCallID);
+                SPIMsgManager.cSPI.SPI_RoutinePop(iCallID);
             }
         }
         
@@ -651,7 +651,7 @@ namespace FenleTia.Views.JobLog {
             int iCallID = 0;
 
             try {
-                iCallID = MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePush(ModuleName + ".GetJobsList", -2);
+                iCallID = SPIMsgManager.cSPI.SPI_RoutinePush(ModuleName + ".GetJobsList", -2);
 
                 // int.MinValue marks a missing cookie, while a present but unparsable cookie gives
                 // 0. The value travels with each job entry for local time display.
@@ -660,9 +660,9 @@ namespace FenleTia.Views.JobLog {
                     int.TryParse(Request.Cookies["ZoneOffsetMinutes"].Value, out ZoneOffsetInMinutes);
                 }
 
-                MELRADEXFileIOShared.CommandRequest Command = new MELRADEXFileIOShared.CommandRequest() { CommandType = MELRADEXFileIOShared.CommandRequest.CommandTypes.SPILAgtOpGetLkComputerJobLkRelnExecutions, DBGuid = DBGuid, FolderId = 0, ScheduleId = ScheduleId, PermissionsGranted = MELRADEXEnumLib.MELRADEXEnums.PermissionGrantedFlags.None, RelationId = RelationId, NodeId = 0, Flags = MELRADEXFileIOShared.CommandRequest.CommandFlags.None };
+                SPIFileIOShared.CommandRequest Command = new SPIFileIOShared.CommandRequest() { CommandType = SPIFileIOShared.CommandRequest.CommandTypes.SPILAgtOpGetLkComputerJobLkRelnExecutions, DBGuid = DBGuid, FolderId = 0, ScheduleId = ScheduleId, PermissionsGranted = SPIEnumLib.SPIEnums.PermissionGrantedFlags.None, RelationId = RelationId, NodeId = 0, Flags = SPIFileIOShared.CommandRequest.CommandFlags.None };
                     // This only supports one computer
-                MELRADEXComServiceSetLib.ComServiceItem Service = FenleTia.Models.AgentAccess.SureSyncServiceSet.FindServiceByComputerName(Scheduler);
+                SPIComServiceSetLib.ComServiceItem Service = FenleTia.Models.AgentAccess.SureSyncServiceSet.FindServiceByComputerName(Scheduler);
 
                 if (Service == null) {
                     throw new ApplicationException(string.Format("Scheduler={0} was not found. ", Scheduler));
@@ -701,11 +701,11 @@ namespace FenleTia.Views.JobLog {
                 return;
             }
             catch (Exception ex) {
-                MELRADEXMsgManager.MELRADEX_AssertErrAttach(ex, "", "");
-                this.WebErrorMessage.Text = ("An unexpected error occurred. " + MELRADEXCommonLib4.MELRADEXException.MELRADEX_ExceptionMessage(ex));
+                SPIMsgManager.SPI_AssertErrAttach(ex, "", "");
+                this.WebErrorMessage.Text = ("An unexpected error occurred. " + SPICommonLib4.SPIException.SPI_ExceptionMessage(ex));
             }
             finally {
-                MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePop(iCallID);
+                SPIMsgManager.cSPI.SPI_RoutinePop(iCallID);
                 // Set runs in finally so comboJobs_DataBinding is released whether or not the job
                 // list loaded.
                 ReqWait.Set();
@@ -715,7 +715,7 @@ namespace FenleTia.Views.JobLog {
         protected void gridLog_BiffExporting(object sender, Telerik.Web.UI.GridBiffExportingEventArgs e) {
             int iCallID = 0;
             try {
-                iCallID = MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePush(ModuleName + ".gridLog_BiffExporting", -2);
+                iCallID = SPIMsgManager.cSPI.SPI_RoutinePush(ModuleName + ".gridLog_BiffExporting", -2);
                 // Row 1 is the header row of the exported sheet.
                 e.ExportStructure.Tables[0].Rows[1].Style.Font.Bold = true;
                 int DateColNum = 0;
@@ -735,12 +735,12 @@ namespace FenleTia.Views.JobLog {
                 return;
             }
             catch (Exception ex) {
-                MELRADEXMsgManager.MELRADEX_AssertErrAttach(ex, "", "");
+                SPIMsgManager.SPI_AssertErrAttach(ex, "", "");
                 this.WebErrorMessage.Text = ("An unexpected error occurred. " 
-                            + MELRADEXCommonLib4.MELRADEXException.MELRADEX_ExceptionMessage(ex));
+                            + SPICommonLib4.SPIException.SPI_ExceptionMessage(ex));
             }
             finally {
-                MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePop(iCallID);
+                SPIMsgManager.cSPI.SPI_RoutinePop(iCallID);
             }
         }
 
@@ -748,7 +748,7 @@ namespace FenleTia.Views.JobLog {
             int iCallID = 0;
 
             try {
-                iCallID = MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePush(ModuleName + ".gridLog_ItemCommand", -2);
+                iCallID = SPIMsgManager.cSPI.SPI_RoutinePush(ModuleName + ".gridLog_ItemCommand", -2);
 
                 // This mirrors the column swaps of the export buttons for exports started from the
                 // grid's own command items. In the Excel branch the on-screen description column
@@ -771,12 +771,12 @@ namespace FenleTia.Views.JobLog {
                 return;
             }
             catch (Exception ex) {
-                MELRADEXMsgManager.MELRADEX_AssertErrAttach(ex, "", "");
+                SPIMsgManager.SPI_AssertErrAttach(ex, "", "");
                 this.WebErrorMessage.Text = ("An unexpected error occurred. " 
-                            + MELRADEXCommonLib4.MELRADEXException.MELRADEX_ExceptionMessage(ex));
+                            + SPICommonLib4.SPIException.SPI_ExceptionMessage(ex));
             }
             finally {
-                MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePop(iCallID);
+                SPIMsgManager.cSPI.SPI_RoutinePop(iCallID);
             }
         }
         
@@ -784,7 +784,7 @@ namespace FenleTia.Views.JobLog {
             int iCallID = 0;
             try {
                 // Say this is on the first segment
-                iCallID = MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePush(ModuleName + ".comboJobs_SelectedIndexChanged", -2);
+                iCallID = SPIMsgManager.cSPI.SPI_RoutinePush(ModuleName + ".comboJobs_SelectedIndexChanged", -2);
                 // A different job starts again at one segment. This keeps a segment number from
                 // the previous log from being applied to the new one and lets the first-segment
                 // branch in GetGridData rebuild the list.
@@ -802,12 +802,12 @@ namespace FenleTia.Views.JobLog {
                 return;
             }
             catch (Exception ex) {
-                MELRADEXMsgManager.MELRADEX_AssertErrAttach(ex, "", "");
+                SPIMsgManager.SPI_AssertErrAttach(ex, "", "");
                 this.WebErrorMessage.Text = ("An unexpected error occurred. " 
-                            + MELRADEXCommonLib4.MELRADEXException.MELRADEX_ExceptionMessage(ex));
+                            + SPICommonLib4.SPIException.SPI_ExceptionMessage(ex));
             }
             finally {
-                MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePop(iCallID);
+                SPIMsgManager.cSPI.SPI_RoutinePop(iCallID);
             }
         }
     }

@@ -1,6 +1,6 @@
-using MELRADEXCommonLib4;
-using MELRADEXEnumLib.MELRADEXEnums;
-using MELRADEXFileIOShared;
+using SPICommonLib4;
+using SPIEnumLib;
+using SPIFileIOShared;
 using FenleTia.Models;
 using System;
 using System.Collections.Generic;
@@ -68,10 +68,10 @@ namespace FenleTia.Views.JobLog
 
         protected void Page_Load(object sender, EventArgs e)
         {
-            int nMELRADEX = 0;
+            int nSPI = 0;
             try
             {
-                nMELRADEX = MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePush(ModuleName + ".Page_Load");
+                nSPI = SPIMsgManager.cSPI.SPI_RoutinePush(ModuleName + ".Page_Load");
                 if (!IsPostBack)
                 {
                     if (string.IsNullOrEmpty(SessionData.FindOrCreateSessionData(Request, Response, User.Identity).IdentityName))
@@ -88,7 +88,7 @@ namespace FenleTia.Views.JobLog
                     Guid.TryParse(dbguidstr, out gDBGuid);
                     if (gDBGuid == Guid.Empty)
                     {
-                        Guid.TryParse(MELRADEXMsgManager.cMELRADEX.MELRADEX_StringFromObj(this.Page.RouteData.Values["DBGuid"]), out gDBGuid);
+                        Guid.TryParse(SPIMsgManager.cSPI.SPI_StringFromObj(this.Page.RouteData.Values["DBGuid"]), out gDBGuid);
                     }
                     DBGuid = gDBGuid;
 
@@ -97,7 +97,7 @@ namespace FenleTia.Views.JobLog
                     int.TryParse(relationio, out relationInt);
                     if (relationInt == 0)
                     {
-                        int.TryParse(MELRADEXMsgManager.cMELRADEX.MELRADEX_StringFromObj(this.Page.RouteData.Values["JobId"]), out relationInt);
+                        int.TryParse(SPIMsgManager.cSPI.SPI_StringFromObj(this.Page.RouteData.Values["JobId"]), out relationInt);
                     }
                     int relationId = 0;
                     // A negative JobId carries a relation id rather than a schedule id. For
@@ -117,7 +117,7 @@ namespace FenleTia.Views.JobLog
                     long.TryParse(execidstr, out execId);
                     if (execId==0)
                     {
-                        long.TryParse(MELRADEXMsgManager.cMELRADEX.MELRADEX_StringFromObj(this.Page.RouteData.Values["ExecId"]), out execId);
+                        long.TryParse(SPIMsgManager.cSPI.SPI_StringFromObj(this.Page.RouteData.Values["ExecId"]), out execId);
                     }
                     ExecId = execId;
 
@@ -125,13 +125,13 @@ namespace FenleTia.Views.JobLog
                     string scheduler = Request.QueryString["Scheduler"];
                     if (string.IsNullOrEmpty(scheduler))
                     {
-                        scheduler = MELRADEXMsgManager.cMELRADEX.MELRADEX_StringFromObj(this.Page.RouteData.Values["Scheduler"]);
+                        scheduler = SPIMsgManager.cSPI.SPI_StringFromObj(this.Page.RouteData.Values["Scheduler"]);
                     }
                     Scheduler = scheduler;
                     
-                    if (MELRADEXMsgManager.cMELRADEX.cMELRADEXLog.LogIsActive)
+                    if (SPIMsgManager.cSPI.cSPILog.LogIsActive)
                     {
-                        MELRADEXMsgManager.cMELRADEX.cMELRADEXLog.InsertMsg($"Scheduler={scheduler}, ScheduleId={relationInt:n0}, RelationId={relationId:n0}, ExecId={execId:n0}, DBGuid={gDBGuid.ToString()}", true, true);
+                        SPIMsgManager.cSPI.cSPILog.InsertMsg($"Scheduler={scheduler}, ScheduleId={relationInt:n0}, RelationId={relationId:n0}, ExecId={execId:n0}, DBGuid={gDBGuid.ToString()}", true, true);
                     }
 
                     // figure out the display
@@ -157,27 +157,27 @@ namespace FenleTia.Views.JobLog
             catch (System.Threading.ThreadAbortException) { }
             catch (Exception ex)
             {
-                MELRADEXMsgManager.MELRADEX_AssertErrAttach(ex);
-                WebErrorMessage.Text = "An unexpected error occurred. " + MELRADEXException.MELRADEX_ExceptionMessage(ex);
+                SPIMsgManager.SPI_AssertErrAttach(ex);
+                WebErrorMessage.Text = "An unexpected error occurred. " + SPIException.SPI_ExceptionMessage(ex);
             }
-            finally { MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePop(nMELRADEX); }
+            finally { SPIMsgManager.cSPI.SPI_RoutinePop(nSPI); }
         }
 
         protected void gridLog_NeedDataSource(object sender, GridNeedDataSourceEventArgs e)
         {
-            int nMELRADEX = 0;
+            int nSPI = 0;
             try
             {
-                nMELRADEX = MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePush(ModuleName + ".gridLog_NeedDataSource");
+                nSPI = SPIMsgManager.cSPI.SPI_RoutinePush(ModuleName + ".gridLog_NeedDataSource");
                 // The request thread blocks on this event until the background task signals it.
                 // The grid's DataSource must be assigned before this handler returns.
                 using (ManualResetEvent ReqWait = new ManualResetEvent(false))
                 {
-                    SessionData MELRADEXSession = SessionData.FindOrCreateSessionData(Request, Response, User.Identity);
+                    SessionData SPISession = SessionData.FindOrCreateSessionData(Request, Response, User.Identity);
                     // Issue #50887 we need to use a backgroud thread for a reason I don't fully understand and don't wnat to
                     Task.Factory.StartNew(() =>
                     {
-                        GetGridData(ReqWait,MELRADEXSession);
+                        GetGridData(ReqWait,SPISession);
                     });
                     // This returns only because GetGridData always calls Set in its finally block.
                     // A code path that skipped Set would hang the request.
@@ -186,10 +186,10 @@ namespace FenleTia.Views.JobLog
             }
             catch (Exception ex)
             {
-                MELRADEXMsgManager.MELRADEX_AssertErrAttach(ex);
-                WebErrorMessage.Text = "An unexpected error occurred. " + MELRADEXException.MELRADEX_ExceptionMessage(ex);
+                SPIMsgManager.SPI_AssertErrAttach(ex);
+                WebErrorMessage.Text = "An unexpected error occurred. " + SPIException.SPI_ExceptionMessage(ex);
             }
-            finally { MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePop(nMELRADEX); }
+            finally { SPIMsgManager.cSPI.SPI_RoutinePop(nSPI); }
 
         }
 
@@ -198,12 +198,12 @@ namespace FenleTia.Views.JobLog
         /// The reason this is moved into a seperate thread is the settings updated by the "ServiceSet.SentStatusCommand" get SessionSet.  
         /// Telerik uses thread local variables and generates an error if you do it from the main thread.  
         /// I'm not sure why the main thread is marked as not having a session set, but this seems to work
-        private void GetGridData(ManualResetEvent ReqWait, SessionData MELRADEXSession)
+        private void GetGridData(ManualResetEvent ReqWait, SessionData SPISession)
         {
-            int nMELRADEX = 0;
+            int nSPI = 0;
             try
             {
-                nMELRADEX = MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePush(ModuleName + ".GetGridData");
+                nSPI = SPIMsgManager.cSPI.SPI_RoutinePush(ModuleName + ".GetGridData");
 
                 // int.MinValue marks "no cookie sent". A cookie that is present but unparsable
                 // leaves 0 instead, because TryParse writes 0 on failure.
@@ -229,10 +229,10 @@ namespace FenleTia.Views.JobLog
                     ExecId = execId,
                     FolderId = 0,
                     ScheduleId = ScheduleId,
-                    PermissionsGranted = MELRADEXEnums.PermissionGrantedFlags.nada,
+                    PermissionsGranted = SPIEnums.PermissionGrantedFlags.None,
                     RelationId = RelationId,
-                    Flags = CommandRequest.CommandFlags.nada,
-                    RequestorGroups = string.Join(",", MELRADEXSession.GroupsForUser),
+                    Flags = CommandRequest.CommandFlags.None,
+                    RequestorGroups = string.Join(",", SPISession.GroupsForUser),
                 };
                 // Details is opt-in, while each action type is shown by default and is only
                 // excluded when its box is unchecked.
@@ -288,11 +288,11 @@ namespace FenleTia.Views.JobLog
                     // Each record carries the browser's zone offset so that times can be shown in
                     // local time. The offset may be int.MinValue when no cookie was sent.
                     var results = cmdReq.LogRecords.Select(l => { return new LogRecordModel() { LogRecord = l, TimeZoneOffsetInMinutes = ZoneOffsetInMinutes }; }).ToList();
-                    if(MELRADEXMsgManager.cMELRADEX.cMELRADEXLog.LogIsActive)
+                    if(SPIMsgManager.cSPI.cSPILog.LogIsActive)
                     {
                         foreach(var record in results)
                         {
-                            MELRADEXMsgManager.cMELRADEX.cMELRADEXLog.InsertMsg(record.ToString(),true,true);
+                            SPIMsgManager.cSPI.cSPILog.InsertMsg(record.ToString(),true,true);
                         }
                     }
 
@@ -332,20 +332,20 @@ namespace FenleTia.Views.JobLog
             }
             catch (Exception ex)
             {
-                MELRADEXMsgManager.MELRADEX_AssertErrAttach(ex);
-                WebErrorMessage.Text = "An unexpected error occurred. " + MELRADEXException.MELRADEX_ExceptionMessage(ex);
+                SPIMsgManager.SPI_AssertErrAttach(ex);
+                WebErrorMessage.Text = "An unexpected error occurred. " + SPIException.SPI_ExceptionMessage(ex);
             }
-            finally { MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePop(nMELRADEX); ReqWait.Set(); }
+            finally { SPIMsgManager.cSPI.SPI_RoutinePop(nSPI); ReqWait.Set(); }
         }
 
 
 
         protected void btnExportExcel_Click(object sender, EventArgs e)
         {
-            int nMELRADEX = 0;
+            int nSPI = 0;
             try
             {
-                nMELRADEX = MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePush(ModuleName + ".btnExportExcel_Click");
+                nSPI = SPIMsgManager.cSPI.SPI_RoutinePush(ModuleName + ".btnExportExcel_Click");
 
                 // The export shows the single-line time and the plain-text description in place of
                 // the icon, multi-line time and display description columns.
@@ -359,18 +359,18 @@ namespace FenleTia.Views.JobLog
             }
             catch (Exception ex)
             {
-                MELRADEXMsgManager.MELRADEX_AssertErrAttach(ex);
-                WebErrorMessage.Text = "An unexpected error occurred. " + MELRADEXException.MELRADEX_ExceptionMessage(ex);
+                SPIMsgManager.SPI_AssertErrAttach(ex);
+                WebErrorMessage.Text = "An unexpected error occurred. " + SPIException.SPI_ExceptionMessage(ex);
             }
-            finally { MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePop(nMELRADEX); }
+            finally { SPIMsgManager.cSPI.SPI_RoutinePop(nSPI); }
         }
 
     protected void btnExportWord_Click(object sender, EventArgs e)
         {
-            int nMELRADEX = 0;
+            int nSPI = 0;
             try
             {
-                nMELRADEX = MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePush(ModuleName + ".btnExportWord_Click");
+                nSPI = SPIMsgManager.cSPI.SPI_RoutinePush(ModuleName + ".btnExportWord_Click");
 
                 gridLog.MasterTableView.GetColumn("EventIconPath").Visible = false;
                 gridLog.MasterTableView.ExportToWord();
@@ -378,18 +378,18 @@ namespace FenleTia.Views.JobLog
             }
             catch (Exception ex)
             {
-                MELRADEXMsgManager.MELRADEX_AssertErrAttach(ex);
-                WebErrorMessage.Text = "An unexpected error occurred. " + MELRADEXException.MELRADEX_ExceptionMessage(ex);
+                SPIMsgManager.SPI_AssertErrAttach(ex);
+                WebErrorMessage.Text = "An unexpected error occurred. " + SPIException.SPI_ExceptionMessage(ex);
             }
-            finally { MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePop(nMELRADEX); }
+            finally { SPIMsgManager.cSPI.SPI_RoutinePop(nSPI); }
         }
 
         protected void btnExportPDF_Click(object sender, EventArgs e)
         {
-            int nMELRADEX = 0;
+            int nSPI = 0;
             try
             {
-                nMELRADEX = MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePush(ModuleName + ".btnExportPDF_Click");
+                nSPI = SPIMsgManager.cSPI.SPI_RoutinePush(ModuleName + ".btnExportPDF_Click");
 
                 gridLog.MasterTableView.GetColumn("EventIconPath").Visible = false;
                 gridLog.MasterTableView.ExportToPdf();
@@ -397,18 +397,18 @@ namespace FenleTia.Views.JobLog
             }
             catch (Exception ex)
             {
-                MELRADEXMsgManager.MELRADEX_AssertErrAttach(ex);
-                WebErrorMessage.Text = "An unexpected error occurred. " + MELRADEXException.MELRADEX_ExceptionMessage(ex);
+                SPIMsgManager.SPI_AssertErrAttach(ex);
+                WebErrorMessage.Text = "An unexpected error occurred. " + SPIException.SPI_ExceptionMessage(ex);
             }
-            finally { MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePop(nMELRADEX); }
+            finally { SPIMsgManager.cSPI.SPI_RoutinePop(nSPI); }
         }
 
         protected void btnExportCSV_Click(object sender, EventArgs e)
         {
-            int nMELRADEX = 0;
+            int nSPI = 0;
             try
             {
-                nMELRADEX = MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePush(ModuleName + ".btnExportCSV_Click");
+                nSPI = SPIMsgManager.cSPI.SPI_RoutinePush(ModuleName + ".btnExportCSV_Click");
 
                 gridLog.MasterTableView.GetColumn("EventIconPath").Visible = false;
                 gridLog.MasterTableView.GetColumn("EventDesc").Visible = false;
@@ -420,18 +420,18 @@ namespace FenleTia.Views.JobLog
             }
             catch (Exception ex)
             {
-                MELRADEXMsgManager.MELRADEX_AssertErrAttach(ex);
-                WebErrorMessage.Text = "An unexpected error occurred. " + MELRADEXException.MELRADEX_ExceptionMessage(ex);
+                SPIMsgManager.SPI_AssertErrAttach(ex);
+                WebErrorMessage.Text = "An unexpected error occurred. " + SPIException.SPI_ExceptionMessage(ex);
             }
-            finally { MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePop(nMELRADEX); }
+            finally { SPIMsgManager.cSPI.SPI_RoutinePop(nSPI); }
         }
 
         protected void btnRefresh_Click(object sender, EventArgs e)
         {
-            int nMELRADEX = 0;
+            int nSPI = 0;
             try
             {
-                nMELRADEX = MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePush(ModuleName + ".btnRefresh_Click");
+                nSPI = SPIMsgManager.cSPI.SPI_RoutinePush(ModuleName + ".btnRefresh_Click");
                 // Rebind raises NeedDataSource, which queries again with the current filters and
                 // page.
                 gridLog.Rebind();
@@ -439,10 +439,10 @@ namespace FenleTia.Views.JobLog
             }
             catch (Exception ex)
             {
-                MELRADEXMsgManager.MELRADEX_AssertErrAttach(ex);
-                WebErrorMessage.Text = "An unexpected error occurred. " + MELRADEXException.MELRADEX_ExceptionMessage(ex);
+                SPIMsgManager.SPI_AssertErrAttach(ex);
+                WebErrorMessage.Text = "An unexpected error occurred. " + SPIException.SPI_ExceptionMessage(ex);
             }
-            finally { MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePop(nMELRADEX); }
+            finally { SPIMsgManager.cSPI.SPI_RoutinePop(nSPI); }
         }
 
 
@@ -452,10 +452,10 @@ namespace FenleTia.Views.JobLog
         /// </summary>
         protected void comboJobs_DataBinding(object sender, EventArgs e)
         {
-            int nMELRADEX = 0;
+            int nSPI = 0;
             try
             {
-                nMELRADEX = MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePush(ModuleName + ".comboJobs_DataBinding");
+                nSPI = SPIMsgManager.cSPI.SPI_RoutinePush(ModuleName + ".comboJobs_DataBinding");
                 using (ManualResetEvent ReqWait = new ManualResetEvent(false))
                 {
                     // Issue #50887 we need to use a backgroud thread for a reason I don't fully understand and don't wnat to
@@ -468,10 +468,10 @@ namespace FenleTia.Views.JobLog
             }
             catch (Exception ex)
             {
-                MELRADEXMsgManager.MELRADEX_AssertErrAttach(ex);
-                WebErrorMessage.Text = "An unexpected error occurred. " + MELRADEXException.MELRADEX_ExceptionMessage(ex);
+                SPIMsgManager.SPI_AssertErrAttach(ex);
+                WebErrorMessage.Text = "An unexpected error occurred. " + SPIException.SPI_ExceptionMessage(ex);
             }
-            finally { MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePop(nMELRADEX); }
+            finally { SPIMsgManager.cSPI.SPI_RoutinePop(nSPI); }
         }
 
         /// <summary>
@@ -480,10 +480,10 @@ namespace FenleTia.Views.JobLog
         /// </summary>
         private void GetJobsList(ManualResetEvent ReqWait)
         {
-            int nMELRADEX = 0;
+            int nSPI = 0;
             try
             {
-                nMELRADEX = MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePush(ModuleName + ".GetJobsList");
+                nSPI = SPIMsgManager.cSPI.SPI_RoutinePush(ModuleName + ".GetJobsList");
 
                 // first decode the zone offset into something useful
                 int ZoneOffsetInMinutes = int.MinValue;
@@ -499,10 +499,10 @@ namespace FenleTia.Views.JobLog
                     DBGuid = DBGuid,
                     FolderId = 0,
                     ScheduleId = ScheduleId,
-                    PermissionsGranted = MELRADEXEnums.PermissionGrantedFlags.nada,
+                    PermissionsGranted = SPIEnums.PermissionGrantedFlags.None,
                     RelationId = RelationId,
                     NodeId = 0,
-                    Flags = CommandRequest.CommandFlags.nada
+                    Flags = CommandRequest.CommandFlags.None
                 };
 
                 var agentService = AgentAccess.SureSyncServiceSet.FindServiceByComputerName(Scheduler);
@@ -551,18 +551,18 @@ namespace FenleTia.Views.JobLog
             }
             catch (Exception ex)
             {
-                MELRADEXMsgManager.MELRADEX_AssertErrAttach(ex);
-                WebErrorMessage.Text = "An unexpected error occurred. " + MELRADEXException.MELRADEX_ExceptionMessage(ex);
+                SPIMsgManager.SPI_AssertErrAttach(ex);
+                WebErrorMessage.Text = "An unexpected error occurred. " + SPIException.SPI_ExceptionMessage(ex);
             }
-            finally { MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePop(nMELRADEX); ReqWait.Set(); }
+            finally { SPIMsgManager.cSPI.SPI_RoutinePop(nSPI); ReqWait.Set(); }
         }
 
         protected void gridLog_BiffExporting(object sender, GridBiffExportingEventArgs e)
         {
-            int nMELRADEX = 0;
+            int nSPI = 0;
             try
             {
-                nMELRADEX = MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePush(ModuleName + ".gridLog_BiffExporting");
+                nSPI = SPIMsgManager.cSPI.SPI_RoutinePush(ModuleName + ".gridLog_BiffExporting");
 
                 // The export structure is 1-based, so row 1 is the header row.
                 e.ExportStructure.Tables[0].Rows[1].Style.Font.Bold = true;
@@ -586,10 +586,10 @@ namespace FenleTia.Views.JobLog
             }
             catch (Exception ex)
             {
-                MELRADEXMsgManager.MELRADEX_AssertErrAttach(ex);
-                WebErrorMessage.Text = "An unexpected error occurred. " + MELRADEXException.MELRADEX_ExceptionMessage(ex);
+                SPIMsgManager.SPI_AssertErrAttach(ex);
+                WebErrorMessage.Text = "An unexpected error occurred. " + SPIException.SPI_ExceptionMessage(ex);
             }
-            finally { MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePop(nMELRADEX); }
+            finally { SPIMsgManager.cSPI.SPI_RoutinePop(nSPI); }
         }
 
         /// <summary>
@@ -598,10 +598,10 @@ namespace FenleTia.Views.JobLog
         /// </summary>
         protected void gridLog_ItemCommand(object sender, GridCommandEventArgs e)
         {
-            int nMELRADEX = 0;
+            int nSPI = 0;
             try
             {
-                nMELRADEX = MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePush(ModuleName + ".gridLog_ItemCommand");
+                nSPI = SPIMsgManager.cSPI.SPI_RoutinePush(ModuleName + ".gridLog_ItemCommand");
 
                 if (e.CommandName == "ExportToCsv")
                 {
@@ -624,10 +624,10 @@ namespace FenleTia.Views.JobLog
             }
             catch (Exception ex)
             {
-                MELRADEXMsgManager.MELRADEX_AssertErrAttach(ex);
-                WebErrorMessage.Text = "An unexpected error occurred. " + MELRADEXException.MELRADEX_ExceptionMessage(ex);
+                SPIMsgManager.SPI_AssertErrAttach(ex);
+                WebErrorMessage.Text = "An unexpected error occurred. " + SPIException.SPI_ExceptionMessage(ex);
             }
-            finally { MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePop(nMELRADEX); }
+            finally { SPIMsgManager.cSPI.SPI_RoutinePop(nSPI); }
 
         }
 
@@ -637,10 +637,10 @@ namespace FenleTia.Views.JobLog
         /// </summary>
         protected void comboJobs_SelectedIndexChanged(object sender, RadComboBoxSelectedIndexChangedEventArgs e)
         {
-            int nMELRADEX = 0;
+            int nSPI = 0;
             try
             {
-                nMELRADEX = MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePush(ModuleName + ".comboJobs_SelectedIndexChanged");
+                nSPI = SPIMsgManager.cSPI.SPI_RoutinePush(ModuleName + ".comboJobs_SelectedIndexChanged");
                 panelSegments.Visible = false;
                 panelSegments2.Visible = panelSegments.Visible;
                 comboSegments.Items.Clear();
@@ -651,10 +651,10 @@ namespace FenleTia.Views.JobLog
             }
             catch (Exception ex)
             {
-                MELRADEXMsgManager.MELRADEX_AssertErrAttach(ex);
-                WebErrorMessage.Text = "An unexpected error occurred. " + MELRADEXException.MELRADEX_ExceptionMessage(ex);
+                SPIMsgManager.SPI_AssertErrAttach(ex);
+                WebErrorMessage.Text = "An unexpected error occurred. " + SPIException.SPI_ExceptionMessage(ex);
             }
-            finally { MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePop(nMELRADEX); }
+            finally { SPIMsgManager.cSPI.SPI_RoutinePop(nSPI); }
         }
     }
 }

@@ -2,7 +2,7 @@ using System;
 using System.Web;
 using System.Web.UI;
 using System.Web.UI.WebControls;
-using MELRADEXCommonLib4;
+using SPICommonLib4;
 
 namespace FenleTia.Views.Status
 {
@@ -34,7 +34,7 @@ namespace FenleTia.Views.Status
 
 			try
 			{
-				iProcId = MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePush(ModuleName + ".Page_Load", (int)(MELRADEXCommonLib4.MELRADEXCommonLib.MELRADEX_Rtn_Action.MELRADEX_Rtn_ACT_Asserts | MELRADEXCommonLib4.MELRADEXCommonLib.MELRADEX_Rtn_Action.MELRADEX_Rtn_ACT_Notifys));
+				iProcId = SPIMsgManager.cSPI.SPI_RoutinePush(ModuleName + ".Page_Load", (int)(SPICommonLib4.SPICommonLib.SPI_Rtn_Action.SPI_Rtn_ACT_Asserts | SPICommonLib4.SPICommonLib.SPI_Rtn_Action.SPI_Rtn_ACT_Notifys));
 
 				if (!IsPostBack)
 				{
@@ -72,12 +72,12 @@ namespace FenleTia.Views.Status
 			catch (System.Threading.ThreadAbortException) { /* this just occurs after the page redirect; no need to report an ex */}
 			catch (Exception ex)
 			{
-				MELRADEXMsgManager.MELRADEX_AssertErrAttach(ex);
-				WebErrorMessage.Text = "An unexpected error occurred. " + MELRADEXException.MELRADEX_ExceptionMessage(ex);
+				SPIMsgManager.SPI_AssertErrAttach(ex);
+				WebErrorMessage.Text = "An unexpected error occurred. " + SPIException.SPI_ExceptionMessage(ex);
 			}
 			finally
 			{
-				MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePop(iProcId);
+				SPIMsgManager.cSPI.SPI_RoutinePop(iProcId);
 			}
 		}
 		protected void btnCancel_Click(object sender, EventArgs e)
@@ -86,19 +86,19 @@ namespace FenleTia.Views.Status
 
 			try
 			{
-				iProcId = MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePush(ModuleName + ".btnCancel_Click", (int)(MELRADEXCommonLib4.MELRADEXCommonLib.MELRADEX_Rtn_Action.MELRADEX_Rtn_ACT_Asserts | MELRADEXCommonLib4.MELRADEXCommonLib.MELRADEX_Rtn_Action.MELRADEX_Rtn_ACT_Notifys));
+				iProcId = SPIMsgManager.cSPI.SPI_RoutinePush(ModuleName + ".btnCancel_Click", (int)(SPICommonLib4.SPICommonLib.SPI_Rtn_Action.SPI_Rtn_ACT_Asserts | SPICommonLib4.SPICommonLib.SPI_Rtn_Action.SPI_Rtn_ACT_Notifys));
 
 				Response.Redirect(this.ResolveClientUrl("~/" + ReturnPage));
 			}
 			catch (System.Threading.ThreadAbortException) { /* this just occurs after the page redirect; no need to report an ex */}
 			catch (Exception ex)
 			{
-				MELRADEXMsgManager.MELRADEX_AssertErrAttach(ex);
-				WebErrorMessage.Text = "An unexpected error occurred. " + MELRADEXException.MELRADEX_ExceptionMessage(ex);
+				SPIMsgManager.SPI_AssertErrAttach(ex);
+				WebErrorMessage.Text = "An unexpected error occurred. " + SPIException.SPI_ExceptionMessage(ex);
 			}
 			finally
 			{
-				MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePop(iProcId);
+				SPIMsgManager.cSPI.SPI_RoutinePop(iProcId);
 			}
 		}
 		/// <summary>
@@ -110,19 +110,19 @@ namespace FenleTia.Views.Status
 
 			try
 			{
-				iProcId = MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePush(ModuleName + ".btnClearFilter_Click", (int)(MELRADEXCommonLib4.MELRADEXCommonLib.MELRADEX_Rtn_Action.MELRADEX_Rtn_ACT_Asserts | MELRADEXCommonLib4.MELRADEXCommonLib.MELRADEX_Rtn_Action.MELRADEX_Rtn_ACT_Notifys));
+				iProcId = SPIMsgManager.cSPI.SPI_RoutinePush(ModuleName + ".btnClearFilter_Click", (int)(SPICommonLib4.SPICommonLib.SPI_Rtn_Action.SPI_Rtn_ACT_Asserts | SPICommonLib4.SPICommonLib.SPI_Rtn_Action.SPI_Rtn_ACT_Notifys));
 
 				txtGroupFilters.Text = "";
 				txtJobFilters.Text = "";
 			}
 			catch (Exception ex)
 			{
-				MELRADEXMsgManager.MELRADEX_AssertErrAttach(ex);
-				WebErrorMessage.Text = "An unexpected error occurred. " + MELRADEXException.MELRADEX_ExceptionMessage(ex);
+				SPIMsgManager.SPI_AssertErrAttach(ex);
+				WebErrorMessage.Text = "An unexpected error occurred. " + SPIException.SPI_ExceptionMessage(ex);
 			}
 			finally
 			{
-				MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePop(iProcId);
+				SPIMsgManager.cSPI.SPI_RoutinePop(iProcId);
 			}
 		}
 		protected void btnSave_Click(object sender, EventArgs e)
@@ -131,7 +131,7 @@ namespace FenleTia.Views.Status
 
 			try
 			{
-				iProcId = MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePush(ModuleName + ".btnSave_Click", (int)(MELRADEXCommonLib4.MELRADEXCommonLib.MELRADEX_Rtn_Action.MELRADEX_Rtn_ACT_Asserts | MELRADEXCommonLib4.MELRADEXCommonLib.MELRADEX_Rtn_Action.MELRADEX_Rtn_ACT_Notifys));
+				iProcId = SPIMsgManager.cSPI.SPI_RoutinePush(ModuleName + ".btnSave_Click", (int)(SPICommonLib4.SPICommonLib.SPI_Rtn_Action.SPI_Rtn_ACT_Asserts | SPICommonLib4.SPICommonLib.SPI_Rtn_Action.SPI_Rtn_ACT_Notifys));
 
 				Models.SessionData currSess = Models.SessionData.FindOrCreateSessionData(Request, Response, User.Identity);
 				// Handles a null session here, but Page_Load dereferences it without such a check.
@@ -150,12 +150,12 @@ namespace FenleTia.Views.Status
 			catch (System.Threading.ThreadAbortException) { /* this just occurs after the page redirect; no need to report an ex */}
 			catch (Exception ex)
 			{
-				MELRADEXMsgManager.MELRADEX_AssertErrAttach(ex);
-				WebErrorMessage.Text = "An unexpected error occurred. " + MELRADEXException.MELRADEX_ExceptionMessage(ex);
+				SPIMsgManager.SPI_AssertErrAttach(ex);
+				WebErrorMessage.Text = "An unexpected error occurred. " + SPIException.SPI_ExceptionMessage(ex);
 			}
 			finally
 			{
-				MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePop(iProcId);
+				SPIMsgManager.cSPI.SPI_RoutinePop(iProcId);
 			}
 		}
 	}

@@ -1,0 +1,110 @@
+// Stand-in for the schedulers the maker's status monitor talks to: reads them, their jobs and the jobs' group
+// permissions from the XML data file named by the appSetting SchedulerStandInData (see SchedulerStandInData.xml).
+using System;
+using System.Collections.Generic;
+using System.Configuration;
+using System.IO;
+using System.Linq;
+using System.Security.Cryptography;
+using System.Text;
+using System.Xml.Linq;
+using SPICommonLib4;
+using SPIEnumLib;
+
+namespace SPIStatusMonLib
+{
+	/// <summary>Everything the data file holds, as read at one moment.</summary>
+	internal class StandInData
+	{
+		public string LicensedOrgName = "";
+		public List<SchedulerData> Schedulers = new List<SchedulerData>();
+		public List<XElement> ServiceConfigs = new List<XElement>();
+
+		/// <summary>The file named by the appSetting; "~/" and relative paths start at the application's folder.</summary>
+		public static string PathFromSettings()
+		{
+			string setting = ConfigurationManager.AppSettings["SchedulerStandInData"];
+			if (string.IsNullOrEmpty(setting))
+				throw new ConfigurationErrorsException("The appSetting SchedulerStandInData names no scheduler data file.");
+			if (setting.StartsWith("~/")) setting = setting.Substring(2);
+			return Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, setting));
+		}
+
+		public static StandInData Load(string FilePath)
+		{
+			XElement root = XDocument.Load(FilePath).Root;
+			var data = new StandInData { LicensedOrgName = (string)root.Attribute("LicensedOrgName") ?? "" };
+			data.ServiceConfigs.AddRange(root.Elements("ServiceConfig"));
+			foreach (XElement sched in root.Elements("Scheduler"))
+			{
+				var s = new SchedulerData
+				{
+					Name = (string)sched.Attribute("Name") ?? "",
+					ProductId = ParseEnum((string)sched.Attribute("Product"), SPICommon.ProductIds.SPISync),
+					DBGuid = ParseGuid((string)sched.Attribute("DBGuid")),
+					Online = (bool?)sched.Attribute("Online") ?? true,
+					PageSize = (int?)sched.Attribute("PageSize") ?? 1000,
+					Data = sched,
+				};
+				foreach (XElement job in sched.Elements("Job"))
+					s.Jobs.Add(ReadJob(s, job));
+				data.Schedulers.Add(s);
+			}
+			return data;
+		}
+
+		private static JobStatusItem ReadJob(SchedulerData Sched, XElement Job)
+		{
+			string name = (string)Job.Attribute("Name") ?? "";
+			var item = new JobStatusItem
+			{
+				SchedulerName = Sched.Name,
+				ScheduleName = name,
+				ErrorMessage = (string)Job.Attribute("ErrorMessage") ?? "",
+				ProductId = Sched.ProductId,
+				DBGuid = Sched.DBGuid,
+				ScheduleId = (int?)Job.Attribute("ScheduleId") ?? 0,
+				RelationId = (int?)Job.Attribute("RelationId") ?? 0,
+				RuleSetId = ParseGuid((string)Job.Attribute("RuleSetId")),
+				JobType = ParseEnum((string)Job.Attribute("Type"), SPIEnums.SyncObjectTypes.Schedule),
+				JobStatus = ParseEnum((string)Job.Attribute("Status"), SPIEnums.JobObjectStatus.Enabled),
+				IsBusy = (bool?)Job.Attribute("Busy") ?? false,
+				IsSyncEndpoint = (bool?)Job.Attribute("SyncEndpoint") ?? false,
+				PromptForStopComment = (bool?)Job.Attribute("PromptForStopComment") ?? false,
+				GroupPermissions = new Dictionary<string, SPIEnums.PermissionGrantedFlags>(StringComparer.OrdinalIgnoreCase),
+				Data = Job,
+			};
+			// A job without an id keeps the same one on every read: it is made from its scheduler and name.
+			item.JobId = ParseGuid((string)Job.Attribute("JobId"));
+			if (item.JobId == Guid.Empty)
+			{
+				using (var md5 = MD5.Create())
+					item.JobId = new Guid(md5.ComputeHash(Encoding.UTF8.GetBytes(Sched.Name.ToUpperInvariant() + "/" + name)));
+			}
+			foreach (XElement grp in Job.Elements("Group"))
+				item.GroupPermissions[(string)grp.Attribute("Name") ?? ""] = ParseEnum((string)grp.Attribute("Permissions"), SPIEnums.PermissionGrantedFlags.None);
+			return item;
+		}
+
+		internal static T ParseEnum<T>(string Text, T Default) where T : struct
+		{
+			return !string.IsNullOrWhiteSpace(Text) && Enum.TryParse(Text, true, out T value) ? value : Default;
+		}
+
+		internal static Guid ParseGuid(string Text)
+		{
+			return Guid.TryParse(Text, out Guid value) ? value : Guid.Empty;
+		}
+	}
+
+	internal class SchedulerData
+	{
+		public string Name;
+		public SPICommon.ProductIds ProductId;
+		public Guid DBGuid;
+		public bool Online;
+		public int PageSize;
+		public XElement Data;
+		public List<JobStatusItem> Jobs = new List<JobStatusItem>();
+	}
+}
