@@ -4,7 +4,7 @@ namespace FenleTia.Properties
 	/// The application settings of the web part; the values are in Web.config (applicationSettings), the defaults
 	/// below apply when it has none.
 	/// </summary>
-	internal sealed partial class Settings : global::System.Configuration.ApplicationSettingsBase
+	public sealed partial class Settings : global::System.Configuration.ApplicationSettingsBase
 	{
 		private static Settings defaultInstance = ((Settings)(global::System.Configuration.ApplicationSettingsBase.Synchronized(new Settings())));
 
