@@ -5,6 +5,8 @@ using System.Configuration;
 using System.Linq;
 using System.Reflection;
 using System.Web;
+using System.Web.Compilation;
+using System.Web.Hosting;
 using Owin;
 
 namespace Microsoft.Owin.Host.SystemWeb
@@ -49,10 +51,13 @@ namespace Microsoft.Owin.Host.SystemWeb
 			return app;
 		}
 
+		/// <summary>The type of that name in the application's assemblies (those of its bin folder when hosted).</summary>
 		private static Type FindType(string Name)
 		{
-			Type type = Type.GetType(Name)
-				?? AppDomain.CurrentDomain.GetAssemblies().Select(a => a.GetType(Name)).FirstOrDefault(t => t != null);
+			var assemblies = HostingEnvironment.IsHosted
+				? BuildManager.GetReferencedAssemblies().Cast<Assembly>()
+				: AppDomain.CurrentDomain.GetAssemblies();
+			Type type = Type.GetType(Name) ?? assemblies.Select(a => a.GetType(Name)).FirstOrDefault(t => t != null);
 			return type ?? throw new TypeLoadException("The OWIN startup class " + Name + " was not found.");
 		}
 	}
