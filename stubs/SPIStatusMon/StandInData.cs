@@ -10,6 +10,7 @@ using System.Text;
 using System.Xml.Linq;
 using SPICommonLib4;
 using SPIEnumLib;
+using SPIFileIOShared;
 
 namespace SPIStatusMonLib
 {
@@ -95,6 +96,47 @@ namespace SPIStatusMonLib
 		{
 			return Guid.TryParse(Text, out Guid value) ? value : Guid.Empty;
 		}
+
+		/// <summary>The runs of a job (its Execution elements), oldest first, each with its log records.</summary>
+		internal static List<ExecutionData> ReadExecutions(XElement Job)
+		{
+			var list = new List<ExecutionData>();
+			foreach (XElement exec in Job.Elements("Execution"))
+			{
+				var e = new ExecutionData
+				{
+					ExecId = (long?)exec.Attribute("ExecId") ?? 0,
+					SchedFlags = (int?)exec.Attribute("SchedFlags") ?? 0,
+					EventTime = ParseUtc((string)exec.Attribute("Time")),
+				};
+				foreach (XElement log in exec.Elements("Log"))
+					e.LogRecords.Add(new LogRecord
+					{
+						ExecId = e.ExecId,
+						EventTime = ParseUtc((string)log.Attribute("Time")),
+						EventType = ParseEnum((string)log.Attribute("Event"), LogRecord.LogEventTypes.Detail),
+						Description = log.Value,
+					});
+				list.Add(e);
+			}
+			return list.OrderBy(e => e.EventTime).ToList();
+		}
+
+		/// <summary>A time of the data file, read as UTC when it names no zone.</summary>
+		internal static DateTime ParseUtc(string Text)
+		{
+			return DateTime.TryParse(Text, System.Globalization.CultureInfo.InvariantCulture,
+				System.Globalization.DateTimeStyles.AssumeUniversal | System.Globalization.DateTimeStyles.AdjustToUniversal, out DateTime value) ? value : DateTime.MinValue;
+		}
+	}
+
+	/// <summary>One run of a job: when it ran and the records of its log (times in UTC).</summary>
+	internal class ExecutionData
+	{
+		public long ExecId;
+		public int SchedFlags;
+		public DateTime EventTime;
+		public List<LogRecord> LogRecords = new List<LogRecord>();
 	}
 
 	internal class SchedulerData
