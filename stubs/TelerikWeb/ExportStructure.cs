@@ -1,7 +1,12 @@
 // Stand-in for Telerik.Web.UI.ExportInfrastructure: the sheet a grid's Excel export builds before writing it,
 // and the event args of RadGrid.BiffExporting that hand it to the page. Rows, columns and cells are 1-based.
+// The sheet is written out as an Excel 2003 XML spreadsheet (SpreadsheetML).
 using System;
 using System.Collections.Generic;
+using System.Globalization;
+using System.Linq;
+using System.Text;
+using System.Xml;
 using Telerik.Web.UI.ExportInfrastructure;
 
 namespace Telerik.Web.UI
@@ -19,6 +24,106 @@ namespace Telerik.Web.UI.ExportInfrastructure
 	{
 		/// <summary>0-based list of sheets.</summary>
 		public List<Table> Tables { get; } = new List<Table>();
+
+		/// <summary>
+		/// The sheets as an Excel 2003 XML spreadsheet: column widths, bold rows, each cell's number format, and
+		/// dates and numbers typed as such (other values as their text).
+		/// </summary>
+		public string ToSpreadsheetXml()
+		{
+			const string ss = "urn:schemas-microsoft-com:office:spreadsheet";
+			// One style for each mix of bold row and number format the cells use.
+			var styles = new List<(bool Bold, string Format)>();
+			foreach (Table table in Tables)
+				for (int row = 1; row <= table.RowCount; row++)
+					for (int col = 1; col <= table.ColumnCount; col++)
+					{
+						var style = (RowBold(table, row), CellAt(table, col, row).Format);
+						if ((style.Item1 || style.Item2.Length > 0) && !styles.Contains(style)) styles.Add(style);
+					}
+
+			var text = new System.IO.MemoryStream();
+			var settings = new XmlWriterSettings { Indent = true, Encoding = new UTF8Encoding(false) };
+			using (XmlWriter x = XmlWriter.Create(text, settings))
+			{
+				x.WriteStartDocument();
+				x.WriteProcessingInstruction("mso-application", "progid=\"Excel.Sheet\"");
+				x.WriteStartElement("", "Workbook", ss);
+				x.WriteAttributeString("xmlns", "ss", null, ss);
+				x.WriteStartElement("", "Styles", ss);
+				for (int i = 0; i < styles.Count; i++)
+				{
+					x.WriteStartElement("", "Style", ss);
+					x.WriteAttributeString("ss", "ID", ss, "s" + (i + 1));
+					if (styles[i].Bold)
+					{
+						x.WriteStartElement("", "Font", ss);
+						x.WriteAttributeString("ss", "Bold", ss, "1");
+						x.WriteEndElement();
+					}
+					if (styles[i].Format.Length > 0)
+					{
+						x.WriteStartElement("", "NumberFormat", ss);
+						x.WriteAttributeString("ss", "Format", ss, styles[i].Format);
+						x.WriteEndElement();
+					}
+					x.WriteEndElement();
+				}
+				x.WriteEndElement();
+				foreach (Table table in Tables)
+				{
+					x.WriteStartElement("", "Worksheet", ss);
+					x.WriteAttributeString("ss", "Name", ss, table.Title ?? "Sheet");
+					x.WriteStartElement("", "Table", ss);
+					for (int col = 1; col <= table.ColumnCount; col++)
+					{
+						x.WriteStartElement("", "Column", ss);
+						double width = table.ColumnMap.TryGetValue(col, out Column column) ? column.Width : new Column().Width;
+						x.WriteAttributeString("ss", "Width", ss, width.ToString(CultureInfo.InvariantCulture));
+						x.WriteEndElement();
+					}
+					for (int row = 1; row <= table.RowCount; row++)
+					{
+						x.WriteStartElement("", "Row", ss);
+						for (int col = 1; col <= table.ColumnCount; col++)
+						{
+							Cell cell = CellAt(table, col, row);
+							x.WriteStartElement("", "Cell", ss);
+							int style = styles.IndexOf((RowBold(table, row), cell.Format));
+							if (style >= 0) x.WriteAttributeString("ss", "StyleID", ss, "s" + (style + 1));
+							x.WriteStartElement("", "Data", ss);
+							object value = cell.Value;
+							if (value is DateTime date)
+							{
+								x.WriteAttributeString("ss", "Type", ss, "DateTime");
+								x.WriteString(date.ToString("yyyy-MM-ddTHH:mm:ss.fff", CultureInfo.InvariantCulture));
+							}
+							else if (value is int || value is long || value is short || value is double || value is float || value is decimal)
+							{
+								x.WriteAttributeString("ss", "Type", ss, "Number");
+								x.WriteString(Convert.ToString(value, CultureInfo.InvariantCulture));
+							}
+							else
+							{
+								x.WriteAttributeString("ss", "Type", ss, "String");
+								x.WriteString(cell.Text ?? "");
+							}
+							x.WriteEndElement();
+							x.WriteEndElement();
+						}
+						x.WriteEndElement();
+					}
+					x.WriteEndElement();
+					x.WriteEndElement();
+				}
+				x.WriteEndElement();
+			}
+			return Encoding.UTF8.GetString(text.ToArray());
+		}
+
+		private static bool RowBold(Table Table, int Row) => Table.RowMap.TryGetValue(Row, out Row r) && r.Style.Font.Bold;
+
+		private static Cell CellAt(Table Table, int Column, int Row) => Table.CellMap.TryGetValue((Column, Row), out Cell cell) ? cell : new Cell();
 	}
 
 	public class Table
