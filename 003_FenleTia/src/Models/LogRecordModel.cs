@@ -23,11 +23,11 @@ namespace FenleTia.Models
 			}
 		}
 
-		/// <summary>Date and time on two lines, for the screen.</summary>
-		public string EventTimeMultiLine => string.Format("{0:d}\n{0:T}", EventTime);
+		/// <summary>Date and time on two lines, for the screen (HTML).</summary>
+		public string EventTimeMultiLine => string.Format("{0:d}<br />{0:T}", EventTime);
 
-		/// <summary>The icon of the record's kind of event.</summary>
-		public string EventIconPath => "~/Content/images/log" + LogRecord.EventType.ToString().ToLowerInvariant() + ".png";
+		/// <summary>The icon of the record's kind of event (Views/JobLog/Images).</summary>
+		public string EventIconPath => "~/Views/JobLog/Images/log" + LogRecord.EventType.ToString().ToLowerInvariant() + ".svg";
 
 		public string EventTypeText => LogRecord.EventType.ToString();
 
