@@ -63,7 +63,8 @@ namespace SPIStatusMonLib
 				ErrorMessage = (string)Job.Attribute("ErrorMessage") ?? "",
 				ProductId = Sched.ProductId,
 				DBGuid = Sched.DBGuid,
-				ScheduleId = (int?)Job.Attribute("ScheduleId") ?? 0,
+				// A relation's job without a schedule id goes by the relation id negated, as the web part reads it.
+				ScheduleId = (int?)Job.Attribute("ScheduleId") ?? -((int?)Job.Attribute("RelationId") ?? 0),
 				RelationId = (int?)Job.Attribute("RelationId") ?? 0,
 				RuleSetId = ParseGuid((string)Job.Attribute("RuleSetId")),
 				JobType = ParseEnum((string)Job.Attribute("Type"), SPIEnums.SyncObjectTypes.Schedule),

@@ -6,6 +6,7 @@ using System.Collections.Generic;
 using System.Collections.Specialized;
 using System.ComponentModel;
 using System.Linq;
+using System.Threading;
 using SPICommonLib4;
 using SPIComServiceSetLib;
 
@@ -84,7 +85,7 @@ namespace SPIStatusMonLib
 							if (!m_Jobs.ContainsKey(job.EntKey))
 							{
 								m_Jobs.Add(job.EntKey, job);
-								added.Add(job);
+								added.Add(job.Clone());
 							}
 						}
 					}
@@ -106,7 +107,13 @@ namespace SPIStatusMonLib
 				m_StatusErrorMessages = errors;
 				PropertyChanged?.Invoke(this, new PropertyChangedEventArgs("StatusErrorMessages"));
 			}
+			Interlocked.Increment(ref m_AnswersHandedOn);
 		}
+
+		private int m_AnswersHandedOn;
+
+		/// <summary>How many times the schedulers were asked and their answers handed to the listeners (for the host to wait on).</summary>
+		public int AnswersHandedOn => Volatile.Read(ref m_AnswersHandedOn);
 
 		/// <summary>The held job of this scheduler matching the test, or null.</summary>
 		internal JobStatusItem FindJob(string SchedulerName, Func<JobStatusItem, bool> Match)
@@ -115,11 +122,16 @@ namespace SPIStatusMonLib
 				return m_Jobs.Values.FirstOrDefault(j => string.Equals(j.SchedulerName, SchedulerName, StringComparison.OrdinalIgnoreCase) && Match(j));
 		}
 
-		/// <summary>Changes a held job under the lock and tells the listeners.</summary>
+		/// <summary>Changes a held job under the lock and tells the listeners (each report is a copy, as from a scheduler).</summary>
 		internal void ChangeJob(JobStatusItem Job, Action<JobStatusItem> Change)
 		{
-			lock (m_Lock) Change(Job);
-			StatusItemChanged?.Invoke(Job);
+			JobStatusItem report;
+			lock (m_Lock)
+			{
+				Change(Job);
+				report = Job.Clone();
+			}
+			StatusItemChanged?.Invoke(report);
 		}
 
 		public void Dispose()

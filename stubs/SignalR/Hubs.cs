@@ -1,6 +1,7 @@
 // Plain stand-in for Microsoft.AspNet.SignalR(.Hubs): the hub base class, its caller context, the hub name
 // attribute and the hub contexts whose dynamic client calls are recorded per connection for the host's part to
-// read (ConnectionManager.TakeCalls). It does not talk to browsers.
+// read (ConnectionManager.TakeCalls), with their arguments in JSON as a browser would get them. It does not talk
+// to browsers.
 using System;
 using System.Collections.Generic;
 using System.Dynamic;
@@ -8,6 +9,7 @@ using System.Linq;
 using System.Security.Principal;
 using System.Threading.Tasks;
 using Microsoft.AspNet.SignalR.Hubs;
+using Newtonsoft.Json;
 
 namespace Microsoft.AspNet.SignalR
 {
@@ -50,13 +52,22 @@ namespace Microsoft.AspNet.SignalR
 		IHubConnectionContext<dynamic> Clients { get; }
 	}
 
-	/// <summary>One call the server made on a client: the method name and its arguments.</summary>
+	/// <summary>
+	/// One call the server made on a client: the method name, its arguments and, as the client receives them, the
+	/// arguments in JSON taken at the time of the call.
+	/// </summary>
 	public class ClientCall
 	{
-		public ClientCall(string Method, object[] Args) { this.Method = Method; this.Args = Args; }
+		public ClientCall(string Method, object[] Args)
+		{
+			this.Method = Method;
+			this.Args = Args;
+			Json = Args.Select(a => JsonConvert.SerializeObject(a)).ToArray();
+		}
 		public string Method { get; }
 		public object[] Args { get; }
-		public override string ToString() => Method + "(" + string.Join(", ", Args.Select(a => a?.ToString() ?? "null")) + ")";
+		public string[] Json { get; }
+		public override string ToString() => Method + "(" + string.Join(", ", Json) + ")";
 	}
 
 	/// <summary>The connections the host's part connected, and the client calls each received.</summary>
