@@ -1,8 +1,10 @@
 // Stand-in for the schedulers the maker's status monitor talks to: reads them, their jobs and the jobs' group
 // permissions from the XML data file named by the appSetting SchedulerStandInData (see SchedulerStandInData.xml).
+// Also reads the alerts each job raised (ReadAlerts).
 using System;
 using System.Collections.Generic;
 using System.Configuration;
+using System.Globalization;
 using System.IO;
 using System.Linq;
 using System.Security.Cryptography;
@@ -10,6 +12,7 @@ using System.Text;
 using System.Xml.Linq;
 using SPICommonLib4;
 using SPIEnumLib;
+using SPIFileIOShared;
 
 namespace SPIStatusMonLib
 {
@@ -84,6 +87,37 @@ namespace SPIStatusMonLib
 			foreach (XElement grp in Job.Elements("Group"))
 				item.GroupPermissions[(string)grp.Attribute("Name") ?? ""] = ParseEnum((string)grp.Attribute("Permissions"), SPIEnums.PermissionGrantedFlags.None);
 			return item;
+		}
+
+		/// <summary>
+		/// The alerts of all the jobs of a scheduler's element, as the file holds them (event times in UTC), each with
+		/// the ids of the job it belongs to.
+		/// </summary>
+		internal static List<StatusAlert> ReadAlerts(XElement Scheduler)
+		{
+			var alerts = new List<StatusAlert>();
+			if (Scheduler == null) return alerts;
+			foreach (XElement job in Scheduler.Elements("Job"))
+			{
+				foreach (XElement alert in job.Elements("Alert"))
+				{
+					alerts.Add(new StatusAlert
+					{
+						AlertId = (int?)alert.Attribute("Id") ?? 0,
+						MFTAlertId = ParseGuid((string)alert.Attribute("Guid")),
+						AlertType = ParseEnum((string)alert.Attribute("Type"), MFTEnums.AlertFilter_FilterTypes.None),
+						EventTime = DateTime.Parse((string)alert.Attribute("EventTime") ?? "", CultureInfo.InvariantCulture, DateTimeStyles.AssumeUniversal | DateTimeStyles.AdjustToUniversal),
+						IsResolved = (bool?)alert.Attribute("Resolved") ?? false,
+						ResolvedByUser = (string)alert.Attribute("ResolvedBy") ?? "",
+						Message = (string)alert.Attribute("Message") ?? "",
+						ExecId = (long?)alert.Attribute("ExecId") ?? 0,
+						ScheduleId = (int?)job.Attribute("ScheduleId") ?? 0,
+						RelationId = (int?)job.Attribute("RelationId") ?? 0,
+						RuleSetId = ParseGuid((string)job.Attribute("RuleSetId")),
+					});
+				}
+			}
+			return alerts;
 		}
 
 		internal static T ParseEnum<T>(string Text, T Default) where T : struct
