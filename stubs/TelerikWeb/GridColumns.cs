@@ -1,4 +1,5 @@
-// Stand-in for the Telerik.Web.UI grid columns: bound columns (a data field, formatted) and template columns.
+// Stand-in for the Telerik.Web.UI grid columns: bound columns (a data field or a path like "A.B", formatted) and
+// template columns.
 using System;
 using System.Collections.ObjectModel;
 using System.ComponentModel;
@@ -47,7 +48,7 @@ namespace Telerik.Web.UI
 			var cell = new TableCell();
 			cell.DataBinding += (sender, e) =>
 			{
-				object value = DataBinder.GetPropertyValue(Item.DataItem, DataField);
+				object value = DataBinder.Eval(Item.DataItem, DataField);
 				string text = string.Format(string.IsNullOrEmpty(DataFormatString) ? "{0}" : DataFormatString, value);
 				cell.Text = HtmlEncode ? HttpUtility.HtmlEncode(text) : text;
 			};

@@ -13,6 +13,8 @@ namespace Telerik.Web.UI
 		protected GridItem(GridTableView OwnerTableView, int ItemIndex)
 		{
 			this.OwnerTableView = OwnerTableView; this.ItemIndex = ItemIndex;
+			// A fixed id, so the controls of a row have the same names again when the row is made anew on a postback.
+			ID = "i" + ItemIndex.ToString();
 		}
 
 		public GridTableView OwnerTableView { get; }
@@ -41,6 +43,11 @@ namespace Telerik.Web.UI
 		protected override void CreateChildControls()
 		{
 			foreach (TableCell cell in Cells) Controls.Add(cell);
+		}
+
+		internal void AddCells()
+		{
+			EnsureChildControls();
 		}
 
 		public override void DataBind()

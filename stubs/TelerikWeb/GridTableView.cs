@@ -40,23 +40,53 @@ namespace Telerik.Web.UI
 				?? throw new ArgumentException("No column has the unique name " + ColumnUniqueName + ".", nameof(ColumnUniqueName));
 		}
 
-		/// <summary>Makes one row a record of the data, with its data keys and its columns' cells.</summary>
+		/// <summary>
+		/// Makes one row a record of the data, with its data keys and its columns' cells. The rows' data keys are kept in
+		/// the view state, so that a postback finds the same rows (LoadViewState) with what their cells held.
+		/// </summary>
 		internal void DataBindRows(object DataSource)
 		{
 			Controls.Clear();
 			Items.Clear();
 			DataKeyValues.Clear();
-			if (!(DataSource is IEnumerable rows)) return;
-			int index = 0;
-			foreach (object row in rows)
+			var keptKeys = new List<object[]>();
+			if (DataSource is IEnumerable rows)
 			{
-				var item = new GridDataItem(this, index++, row);
-				DataKeyValues.Add(DataKeyNames.ToDictionary(k => k, k => DataBinder.GetPropertyValue(row, k)));
-				foreach (GridColumn column in Columns)
-					item.Cells.Add(column.CreateCell(item));
-				Items.Add(item);
-				Controls.Add(item);
-				item.DataBind();
+				foreach (object row in rows)
+				{
+					object[] keys = DataKeyNames.Select(k => DataBinder.GetPropertyValue(row, k)).ToArray();
+					GridDataItem item = AddRow(row, keys);
+					keptKeys.Add(keys);
+					item.DataBind();
+				}
+			}
+			ViewState["RowKeys"] = keptKeys.ToArray();
+		}
+
+		private GridDataItem AddRow(object DataItem, object[] Keys)
+		{
+			var item = new GridDataItem(this, Items.Count, DataItem);
+			var keyValues = new Dictionary<string, object>();
+			for (int i = 0; i < DataKeyNames.Length; i++)
+				keyValues[DataKeyNames[i]] = Keys[i];
+			DataKeyValues.Add(keyValues);
+			foreach (GridColumn column in Columns)
+				item.Cells.Add(column.CreateCell(item));
+			Items.Add(item);
+			Controls.Add(item);
+			item.AddCells();
+			return item;
+		}
+
+		/// <summary>On a postback: the rows of the last binding again, without their data; their cells and the controls
+		/// in them then take back their own view state (and posted values).</summary>
+		protected override void LoadViewState(object savedState)
+		{
+			base.LoadViewState(savedState);
+			if (Items.Count == 0 && ViewState["RowKeys"] is object[] keptKeys)
+			{
+				foreach (object[] keys in keptKeys)
+					AddRow(null, keys);
 			}
 		}
 

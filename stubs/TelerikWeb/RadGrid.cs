@@ -1,5 +1,5 @@
 // Stand-in for Telerik.Web.UI.RadGrid: a data grid bound through its NeedDataSource event (on the first load and
-// on Rebind), showing its MasterTableView's columns. Rows: GridItems.cs; columns: GridColumns.cs; export:
+// on Rebind), showing its MasterTableView's columns; on other postbacks its rows come back from the view state. Rows: GridItems.cs; columns: GridColumns.cs; export:
 // RadGrid.Export.cs.
 using System;
 using System.ComponentModel;
@@ -34,6 +34,13 @@ namespace Telerik.Web.UI
 		public void Rebind()
 		{
 			BindGrid(GridRebindReason.ExplicitRebind);
+		}
+
+		/// <summary>The table is in the control tree from the start, so its rows come back with the view state.</summary>
+		protected override void OnInit(EventArgs e)
+		{
+			base.OnInit(e);
+			EnsureChildControls();
 		}
 
 		protected override void OnPreRender(EventArgs e)
