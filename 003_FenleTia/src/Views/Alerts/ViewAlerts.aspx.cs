@@ -289,6 +289,7 @@ namespace FenleTia.Views.Alerts
                         ScheduleId = ScheduleId,
                         PermissionsGranted = SPIEnums.PermissionGrantedFlags.None,
                         RelationId = 0,
+                        RequestorUserId = SPISession.IdentityName,
                         RequestorGroups = string.Join(",", SPISession.GroupsForUser)
                     };
 
@@ -334,6 +335,7 @@ namespace FenleTia.Views.Alerts
                         ScheduleId = ScheduleId,
                         PermissionsGranted = SPIEnums.PermissionGrantedFlags.None,
                         RelationId = 0,
+                        RequestorUserId = SPISession.IdentityName,
                         RequestorGroups = string.Join(",", SPISession.GroupsForUser)
                     };
 
