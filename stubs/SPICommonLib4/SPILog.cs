@@ -28,7 +28,8 @@ namespace SPICommonLib4
 				Directory.CreateDirectory(LogFolder);
 				string name = (StartFileNameWithDate ? DateTime.Now.ToString("yyyyMMdd") + "_" : "") + LogFileNamePrefix + ".log";
 				LogFilePath = Path.Combine(LogFolder, name);
-				m_Writer = new StreamWriter(LogFilePath, Append) { AutoFlush = AutoFlush };
+				// Shared, so that another application (domain) of the same program can append to the same log.
+				m_Writer = new StreamWriter(new FileStream(LogFilePath, Append ? FileMode.Append : FileMode.Create, FileAccess.Write, FileShare.ReadWrite)) { AutoFlush = AutoFlush };
 			}
 		}
 
