@@ -24,7 +24,7 @@ namespace FenleTia.Tests
 		[InlineData("MFTLog")]
 		public void LogPageListsRunsShowsSegmentsFiltersAndResetsOnAnotherRun(string Page)
 		{
-			var browser = new Browser();
+			var browser = new LogBrowser();
 			string path = LogPath(Page, 1);
 			Reply page = browser.Get(path);
 
@@ -56,7 +56,7 @@ namespace FenleTia.Tests
 		[InlineData(5, 3, "r7")]
 		public void LogLongerThanAPageGetsOneSegmentPerPageAndTheLastStartsAtItsRange(int JobId, int Segments, string LastStartsWith)
 		{
-			var browser = new Browser();
+			var browser = new LogBrowser();
 			string path = LogPath("JobLog", JobId);
 			Reply page = browser.Get(path);
 			Assert.Equal(Segments, page.Options("comboSegments").Count);
@@ -70,7 +70,7 @@ namespace FenleTia.Tests
 		public void RunListLineWithFewerThanSixFieldsIsSkipped()
 		{
 			// The job's name holds a line break, so its run comes back as a one-field line and a six-field one.
-			Reply page = new Browser().Get(LogPath("JobLog", 6));
+			Reply page = new LogBrowser().Get(LogPath("JobLog", 6));
 			Assert.Equal("", page.ErrorMessage);
 			Assert.Equal("*106 Name", page.Options("comboJobs").Single().Substring(0, 9));
 			Assert.EndsWith("|b1", page.Rows().Single());
@@ -81,7 +81,7 @@ namespace FenleTia.Tests
 		[InlineData("MFTLog")]
 		public void UnknownSchedulerShowsTheErrorInsteadOfAList(string Page)
 		{
-			Reply page = new Browser().Get(LogPath(Page, 1, "NOSUCHHOST"));
+			Reply page = new LogBrowser().Get(LogPath(Page, 1, "NOSUCHHOST"));
 			Assert.Equal("An unexpected error occurred. Scheduler=NOSUCHHOST was not found.", page.ErrorMessage);
 			Assert.Empty(page.Options("comboJobs"));
 		}
@@ -91,7 +91,7 @@ namespace FenleTia.Tests
 		[InlineData("MFTLog")]
 		public void ExportCsvSendsTheGridsRecordsInTheExportColumns(string Page)
 		{
-			var browser = new Browser();
+			var browser = new LogBrowser();
 			browser.SetCookie("ZoneOffsetMinutes", "60");
 			string path = LogPath(Page, 1);
 			Reply page = browser.Get(path);
@@ -107,7 +107,7 @@ namespace FenleTia.Tests
 		[InlineData("MFTLog")]
 		public void ExportExcelSendsTheSheetAsBiffExportingFormattedIt(string Page)
 		{
-			var browser = new Browser();
+			var browser = new LogBrowser();
 			string path = LogPath(Page, 1);
 			Reply page = browser.Get(path);
 			Reply xls = browser.PostBack(path, page, AllKinds.Concat(With(("btnExportExcel", "Export Excel"), ("comboJobs", "12"), ("comboSegments", "3"))).ToArray());

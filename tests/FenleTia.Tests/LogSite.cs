@@ -122,12 +122,12 @@ namespace FenleTia.Tests
 	}
 
 	/// <summary>A signed-in browser on the site: keeps its cookies and posts pages back with their hidden fields.</summary>
-	class Browser
+	class LogBrowser
 	{
 		public const string Prefix = "ctl00$ContentPlaceHolder1$";
 		readonly Dictionary<string, string> m_Cookies = new Dictionary<string, string>();
 
-		public Browser(string User = "alice", string Password = "alice-pass")
+		public LogBrowser(string User = "alice", string Password = "alice-pass")
 		{
 			Reply signIn = Send("POST", "Account/Login", Form(("UserName", User), ("Password", Password), ("ReturnUrl", "")));
 			if (signIn.Status != 302) throw new InvalidOperationException("Sign-in failed: " + signIn.Status);
