@@ -24,9 +24,9 @@ namespace FenleTia.Tests
 		[InlineData("http://example.com/Status", "~/Status")]
 		public void ListedUserIsSignedInAndSentOn(string ReturnUrl, string SentTo)
 		{
-			Hosted.Run((ReturnUrl, SentTo) =>
+			PageHost.Run((ReturnUrl, SentTo) =>
 			{
-				HttpContext context = Hosted.NewRequest();
+				HttpContext context = PageHost.NewRequest();
 
 				var result = Assert.IsType<RedirectResult>(Controller(context).Login("carol", "carol-pass", ReturnUrl));
 
@@ -42,9 +42,9 @@ namespace FenleTia.Tests
 		[InlineData("nobody", "carol-pass")]
 		public void WrongOrEmptyNameOrPasswordShowsAnErrorAndDoesNotSignIn(string UserName, string Password)
 		{
-			Hosted.Run((UserName, Password) =>
+			PageHost.Run((UserName, Password) =>
 			{
-				HttpContext context = Hosted.NewRequest();
+				HttpContext context = PageHost.NewRequest();
 
 				var view = Assert.IsType<ViewResult>(Controller(context).Login(UserName, Password, "/Status"));
 

@@ -23,7 +23,8 @@ namespace FenleTia.Tests
 
 		static Browser Open(string Url, params KeyValuePair<string, string>[] Cookies)
 		{
-			var browser = new Browser("alice", Cookies);
+			var browser = new Browser();
+			foreach (var c in Cookies) browser.SetCookie(c.Key, c.Value);
 			Assert.Equal(200, browser.Get(Url).Status);
 			return browser;
 		}
@@ -53,7 +54,7 @@ namespace FenleTia.Tests
 			Browser page = Open(Payroll);
 			page.Post("chkIncludeResolved", IncludeResolved ? "on" : null, "chkOnlyLastExec", OnlyLastExec ? "on" : null,
 				"timeLow", Now.AddDays(LowDays).ToString(DateFormat), "timeHigh", "9999-12-30 00:00:00", "btnRefresh", "Refresh");
-			Assert.Equal("", page.Message);
+			Assert.Equal("", page.Last.Message);
 			Assert.Equal(Expected.Split('|'), Rows(page));
 		}
 
@@ -68,7 +69,7 @@ namespace FenleTia.Tests
 		{
 			Browser page = Open(Payroll);
 			page.Post("chkOnlyLastExec", OnlyLastExec, "timeLow", Low, "timeHigh", High, "btnRefresh", "Refresh");
-			Assert.Equal(Error.Trim(), page.Message);
+			Assert.Equal(Error.Trim(), page.Last.Message);
 			Assert.Equal(Error == "" ? 1 : 0, Rows(page).Length);
 		}
 
@@ -94,7 +95,7 @@ namespace FenleTia.Tests
 			page.Post("timeLow", "2000-01-01 00:00:00", "timeHigh", "9999-12-30 00:00:00",
 				"gridAlerts$ctl00$i0$chkRetry", "on", "gridAlerts$ctl00$i1$chkResolved", "on", "btnPerformActions", "Perform actions");
 			Assert.Equal("Retry requested for 1 alert(s) at Scheduler=SCHED1: " + FirstKey + ".\n" +
-				"Resolved 1 alert(s) at Scheduler=SCHED1: " + SecondKey + ".", page.Message);
+				"Resolved 1 alert(s) at Scheduler=SCHED1: " + SecondKey + ".", page.Last.Message);
 			Assert.Empty(Rows(page));
 
 			page.Post("chkIncludeResolved", "on", "timeLow", "2000-01-01 00:00:00", "timeHigh", "9999-12-30 00:00:00", "btnRefresh", "Refresh");
@@ -106,7 +107,7 @@ namespace FenleTia.Tests
 		{
 			Browser page = Open(Payroll);
 			page.Post("timeLow", "2000-01-01 00:00:00", "timeHigh", "9999-12-30 00:00:00", "btnPerformActions", "Perform actions");
-			Assert.Equal("No items have been marks with actions.", page.Message);
+			Assert.Equal("No items have been marks with actions.", page.Last.Message);
 			Assert.Equal(2, Rows(page).Length);
 		}
 

@@ -1,5 +1,4 @@
 using System;
-using System.Collections.Generic;
 using System.Text.RegularExpressions;
 using Xunit;
 
@@ -14,7 +13,7 @@ namespace FenleTia.Tests
 		/// <summary>A browser that has saved these filters.</summary>
 		static Browser Saved(string JobFilters, string GroupFilters)
 		{
-			var browser = new Browser("alice");
+			var browser = new Browser();
 			browser.Get(FilterPage);
 			PageHost.Answer saved = browser.Post("txtJobFilters", JobFilters, "txtGroupFilters", GroupFilters, "btnSave", "Save");
 			Assert.Equal(302, saved.Status);
@@ -27,18 +26,18 @@ namespace FenleTia.Tests
 		{
 			Browser browser = Saved("Payroll*\r\n\r\n  Mirror ?ales \r\n", "Operators");
 			browser.Get(FilterPage);
-			Assert.Equal("Payroll*" + Environment.NewLine + "Mirror ?ales", browser.TextArea("txtJobFilters"));
-			Assert.Equal("Operators", browser.TextArea("txtGroupFilters"));
+			Assert.Equal("Payroll*" + Environment.NewLine + "Mirror ?ales", browser.Last.TextArea("txtJobFilters"));
+			Assert.Equal("Operators", browser.Last.TextArea("txtGroupFilters"));
 
 			browser.Get("/Status");
 			Assert.Contains("3 Filters Active", browser.Last.Body);
 
 			// Another visit of that browser (a new session) reads them back from its cookies.
-			var later = new Browser("alice",
-				new KeyValuePair<string, string>("SPIJobFilters", browser.Cookie("SPIJobFilters")),
-				new KeyValuePair<string, string>("SPIGroupFilters", browser.Cookie("SPIGroupFilters")));
+			var later = new Browser();
+			later.SetCookie("SPIJobFilters", browser.Cookie("SPIJobFilters"));
+			later.SetCookie("SPIGroupFilters", browser.Cookie("SPIGroupFilters"));
 			later.Get(FilterPage);
-			Assert.Equal("Payroll*" + Environment.NewLine + "Mirror ?ales", later.TextArea("txtJobFilters"));
+			Assert.Equal("Payroll*" + Environment.NewLine + "Mirror ?ales", later.Last.TextArea("txtJobFilters"));
 		}
 
 		[Theory]
@@ -52,14 +51,14 @@ namespace FenleTia.Tests
 			PageHost.Answer answer = browser.Post("txtJobFilters", "Other*", "txtGroupFilters", "Viewers", Button, Text);
 			Assert.Equal(Status, answer.Status);
 			if (Status == 200)
-				Assert.Equal(new[] { "", "" }, new[] { browser.TextArea("txtJobFilters"), browser.TextArea("txtGroupFilters") });
+				Assert.Equal(new[] { "", "" }, new[] { browser.Last.TextArea("txtJobFilters"), browser.Last.TextArea("txtGroupFilters") });
 			else
 				Assert.EndsWith("/Status", answer.Location);
 
 			Assert.Equal(cookie, browser.Cookie("SPIJobFilters"));
 			browser.Get(FilterPage);
-			Assert.Equal("Payroll*", browser.TextArea("txtJobFilters"));
-			Assert.Equal("", browser.TextArea("txtGroupFilters"));
+			Assert.Equal("Payroll*", browser.Last.TextArea("txtJobFilters"));
+			Assert.Equal("", browser.Last.TextArea("txtGroupFilters"));
 		}
 	}
 }

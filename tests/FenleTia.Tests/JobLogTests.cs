@@ -12,21 +12,21 @@ namespace FenleTia.Tests
 	public class JobLogTests
 	{
 		const string Guid = "6f1d3c2a-0b7e-4d55-9a61-2c3e8f0a1b99";
-		static readonly (string, string)[] AllKinds = { ("chkShowAdds", "on"), ("chkShowReplaces", "on"), ("chkShowDeletes", "on"), ("chkShowAlters", "on") };
+		static readonly string[] AllKinds = { "chkShowAdds", "on", "chkShowReplaces", "on", "chkShowDeletes", "on", "chkShowAlters", "on" };
 
 		static string LogPath(string Page, int JobId, string Scheduler = "SCHED") =>
 			Page == "JobLog" ? $"JobLog/{Guid}/{JobId}/0/{Scheduler}" : $"MFTLog/{Guid}/{JobId}/{Scheduler}";
 
-		static (string, string)[] With(params (string, string)[] Fields) => Fields;
+		/// <summary>The fields of a post back with every kind of record shown.</summary>
+		static string[] With(params string[] Fields) => AllKinds.Concat(Fields).ToArray();
 
 		[Theory]
 		[InlineData("JobLog")]
 		[InlineData("MFTLog")]
 		public void LogPageListsRunsShowsSegmentsFiltersAndResetsOnAnotherRun(string Page)
 		{
-			var browser = new LogBrowser();
-			string path = LogPath(Page, 1);
-			Reply page = browser.Get(path);
+			var browser = new Browser(PageHost.LogData);
+			PageHost.Answer page = browser.Get(LogPath(Page, 1));
 
 			Assert.Equal(new[] { "11 Daily", "*12 Daily" }, page.Options("comboJobs").Select(o => o.Substring(0, o.IndexOf(' ') + 6)));
 			Assert.Contains("There are 8 records in this log.", page.Body);
@@ -34,15 +34,15 @@ namespace FenleTia.Tests
 			Assert.Equal(new[] { "Add", "Add", "Replace" }, page.Rows().Select(r => r.Split('|')[0]));
 			Assert.EndsWith("|r2", page.Rows()[0]);
 
-			Reply last = browser.PostBack(path, page, AllKinds.Concat(With(("__EVENTTARGET", "$comboSegments"), ("comboJobs", "12"), ("comboSegments", "3"))).ToArray());
+			PageHost.Answer last = browser.PostBack(page, With("__EVENTTARGET", "$comboSegments", "comboJobs", "12", "comboSegments", "3"));
 			Assert.Equal(new[] { "r8", "r9" }, last.Rows().Select(r => r.Split('|').Last()));
 
-			Reply noAdds = browser.PostBack(path, page, ("btnRefresh", "Refresh"), ("comboJobs", "12"), ("comboSegments", "1"),
-				("chkShowReplaces", "on"), ("chkShowDeletes", "on"), ("chkShowAlters", "on"));
+			PageHost.Answer noAdds = browser.PostBack(page, "btnRefresh", "Refresh", "comboJobs", "12", "comboSegments", "1",
+				"chkShowReplaces", "on", "chkShowDeletes", "on", "chkShowAlters", "on");
 			Assert.Contains("There are 4 records in this log.", noAdds.Body);
 			Assert.Equal(new[] { "r4", "r5", "r7" }, noAdds.Rows().Select(r => r.Split('|').Last()));
 
-			Reply other = browser.PostBack(path, last, AllKinds.Concat(With(("__EVENTTARGET", "$comboJobs"), ("comboJobs", "11"), ("comboSegments", "3"))).ToArray());
+			PageHost.Answer other = browser.PostBack(last, With("__EVENTTARGET", "$comboJobs", "comboJobs", "11", "comboSegments", "3"));
 			Assert.Equal("*11", other.Options("comboJobs")[0].Split(' ')[0]);
 			Assert.DoesNotContain("records in this log", other.Body);
 			Assert.Empty(other.Options("comboSegments"));
@@ -56,13 +56,12 @@ namespace FenleTia.Tests
 		[InlineData(5, 3, "r7")]
 		public void LogLongerThanAPageGetsOneSegmentPerPageAndTheLastStartsAtItsRange(int JobId, int Segments, string LastStartsWith)
 		{
-			var browser = new LogBrowser();
-			string path = LogPath("JobLog", JobId);
-			Reply page = browser.Get(path);
+			var browser = new Browser(PageHost.LogData);
+			PageHost.Answer page = browser.Get(LogPath("JobLog", JobId));
 			Assert.Equal(Segments, page.Options("comboSegments").Count);
 			if (Segments == 0) return;
 
-			Reply last = browser.PostBack(path, page, AllKinds.Concat(With(("__EVENTTARGET", "$comboSegments"), ("comboJobs", (100 + JobId).ToString()), ("comboSegments", Segments.ToString()))).ToArray());
+			PageHost.Answer last = browser.PostBack(page, With("__EVENTTARGET", "$comboSegments", "comboJobs", (100 + JobId).ToString(), "comboSegments", Segments.ToString()));
 			Assert.EndsWith("|" + LastStartsWith, last.Rows()[0]);
 		}
 
@@ -70,8 +69,8 @@ namespace FenleTia.Tests
 		public void RunListLineWithFewerThanSixFieldsIsSkipped()
 		{
 			// The job's name holds a line break, so its run comes back as a one-field line and a six-field one.
-			Reply page = new LogBrowser().Get(LogPath("JobLog", 6));
-			Assert.Equal("", page.ErrorMessage);
+			PageHost.Answer page = new Browser(PageHost.LogData).Get(LogPath("JobLog", 6));
+			Assert.Equal("", page.Message);
 			Assert.Equal("*106 Name", page.Options("comboJobs").Single().Substring(0, 9));
 			Assert.EndsWith("|b1", page.Rows().Single());
 		}
@@ -81,8 +80,8 @@ namespace FenleTia.Tests
 		[InlineData("MFTLog")]
 		public void UnknownSchedulerShowsTheErrorInsteadOfAList(string Page)
 		{
-			Reply page = new LogBrowser().Get(LogPath(Page, 1, "NOSUCHHOST"));
-			Assert.Equal("An unexpected error occurred. Scheduler=NOSUCHHOST was not found.", page.ErrorMessage);
+			PageHost.Answer page = new Browser(PageHost.LogData).Get(LogPath(Page, 1, "NOSUCHHOST"));
+			Assert.Equal("An unexpected error occurred. Scheduler=NOSUCHHOST was not found.", page.Message);
 			Assert.Empty(page.Options("comboJobs"));
 		}
 
@@ -91,11 +90,10 @@ namespace FenleTia.Tests
 		[InlineData("MFTLog")]
 		public void ExportCsvSendsTheGridsRecordsInTheExportColumns(string Page)
 		{
-			var browser = new LogBrowser();
+			var browser = new Browser(PageHost.LogData);
 			browser.SetCookie("ZoneOffsetMinutes", "60");
-			string path = LogPath(Page, 1);
-			Reply page = browser.Get(path);
-			Reply csv = browser.PostBack(path, page, AllKinds.Concat(With(("btnExportCSV", "Export CSV"), ("comboJobs", "12"), ("comboSegments", "1"))).ToArray());
+			PageHost.Answer page = browser.Get(LogPath(Page, 1));
+			PageHost.Answer csv = browser.PostBack(page, With("btnExportCSV", "Export CSV", "comboJobs", "12", "comboSegments", "1"));
 
 			Assert.Equal("attachment; filename=\"gridLog.csv\"", csv.Header("Content-Disposition"));
 			Assert.Equal(new[] { "\"Local Time\",\"Event\"", $"\"{new DateTime(2025, 6, 2, 3, 0, 2)}\",\"Add: r2\"", $"\"{new DateTime(2025, 6, 2, 3, 0, 3)}\",\"Add: r3\"", $"\"{new DateTime(2025, 6, 2, 3, 0, 4)}\",\"Replace: r4\"" },
@@ -107,10 +105,9 @@ namespace FenleTia.Tests
 		[InlineData("MFTLog")]
 		public void ExportExcelSendsTheSheetAsBiffExportingFormattedIt(string Page)
 		{
-			var browser = new LogBrowser();
-			string path = LogPath(Page, 1);
-			Reply page = browser.Get(path);
-			Reply xls = browser.PostBack(path, page, AllKinds.Concat(With(("btnExportExcel", "Export Excel"), ("comboJobs", "12"), ("comboSegments", "3"))).ToArray());
+			var browser = new Browser(PageHost.LogData);
+			PageHost.Answer page = browser.Get(LogPath(Page, 1));
+			PageHost.Answer xls = browser.PostBack(page, With("btnExportExcel", "Export Excel", "comboJobs", "12", "comboSegments", "3"));
 
 			Assert.Equal("attachment; filename=\"gridLog.xls\"", xls.Header("Content-Disposition"));
 			XNamespace ss = "urn:schemas-microsoft-com:office:spreadsheet";

@@ -13,7 +13,7 @@ namespace FenleTia.Tests
 		[Fact]
 		public void BrowserCookieFindsItsSessionAgainAndANewBrowserGetsOneSentBack()
 		{
-			Hosted.Run(() =>
+			PageHost.Run(() =>
 			{
 				var response = new FakeResponse();
 				SessionData first = SessionData.FindOrCreateSessionData(new FakeRequest(), response, Make.User("carol").Identity);
@@ -31,7 +31,7 @@ namespace FenleTia.Tests
 		[Fact]
 		public void UnusedSessionIsReleasedButOneWithAConnectionIsKept()
 		{
-			Hosted.Run(() =>
+			PageHost.Run(() =>
 			{
 				SessionData idle = Make.Session("carol");
 				SessionData connected = Make.Session("carol");
@@ -53,7 +53,7 @@ namespace FenleTia.Tests
 		[Fact]
 		public void IdentityWithoutNameIsNobodyAndHasNoGroups()
 		{
-			Hosted.Run(() =>
+			PageHost.Run(() =>
 			{
 				SessionData session = Make.Session("");
 				Assert.Equal("", session.IdentityName);
@@ -65,7 +65,7 @@ namespace FenleTia.Tests
 		[Fact]
 		public void PermissionsAreTheUnionOfTheUsersGroupsOnTheJob()
 		{
-			Hosted.Run(() =>
+			PageHost.Run(() =>
 			{
 				SessionData carol = Make.Session("carol");
 				Assert.Equal(new[] { "Operators", "Auditors" }, carol.GroupsForUser);
@@ -84,7 +84,7 @@ namespace FenleTia.Tests
 		[InlineData("Payroll*", "Viewers", false)]
 		public void SavedFiltersDecideWhetherTheSessionViewsAJob(string JobFilters, string GroupFilters, bool Views)
 		{
-			Hosted.Run((JobFilters, GroupFilters, Views) =>
+			PageHost.Run((JobFilters, GroupFilters, Views) =>
 			{
 				SessionData carol = Make.Session("carol");
 				var job = Make.Job("Payroll Nightly", ("Operators", P.ViewPermission));
@@ -99,7 +99,7 @@ namespace FenleTia.Tests
 		[Fact]
 		public void SavedFiltersGoToTheBrowserAndANewSessionReadsThemBack()
 		{
-			Hosted.Run(() =>
+			PageHost.Run(() =>
 			{
 				var response = new FakeResponse();
 				Make.Session("carol").SaveFilters(new FakeRequest(), response, "Payroll*\r\n\r\n Sales? \r\n", "Operators");
@@ -116,7 +116,7 @@ namespace FenleTia.Tests
 		[Fact]
 		public void PermissionsAreKeptForTheirTimeToLive()
 		{
-			Hosted.Run(() =>
+			PageHost.Run(() =>
 			{
 				SessionData carol = Make.Session("carol");
 				var job = Make.Job("Payroll", ("Operators", P.ViewPermission));

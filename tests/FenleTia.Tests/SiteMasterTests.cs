@@ -12,7 +12,7 @@ namespace FenleTia.Tests
 		[Fact]
 		public void EveryPageShowsTheLicensedOrgAndTheCopyrightYears()
 		{
-			Hosted.Run(() =>
+			PageHost.Run(() =>
 			{
 				OwinHttpModule.EnsureStarted();
 				var master = new Site { Page = new Page() };

@@ -13,7 +13,7 @@ namespace FenleTia.Tests
 		[Fact]
 		public void OwinStartupMapsTheHubsAndReadsTheSchedulersJobs()
 		{
-			Hosted.Run(() =>
+			PageHost.Run(() =>
 			{
 				OwinHttpModule.EnsureStarted();
 

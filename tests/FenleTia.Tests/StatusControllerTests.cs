@@ -19,7 +19,7 @@ namespace FenleTia.Tests
 		[Fact]
 		public void AnonymousUserIsSentToTheLogin()
 		{
-			Hosted.Run(() =>
+			PageHost.Run(() =>
 			{
 				var result = Assert.IsType<RedirectToRouteResult>(Controller(new FakeRequest(), "").EntStatus());
 				Assert.Equal("Login", result.RouteValues["action"]);
@@ -33,7 +33,7 @@ namespace FenleTia.Tests
 		[InlineData("Payroll*\r\nSales?", "Operators", "3 Filters Active")]
 		public void StatusLineShowsTheVersionAndTheFiltersSavedForTheSession(string JobFilters, string GroupFilters, string FilterMsg)
 		{
-			Hosted.Run((JobFilters, GroupFilters, FilterMsg) =>
+			PageHost.Run((JobFilters, GroupFilters, FilterMsg) =>
 			{
 				SessionData session = Make.Session("carol");
 				session.SaveFilters(new FakeRequest(), new FakeResponse(), JobFilters, GroupFilters);
