@@ -71,7 +71,9 @@ namespace FenleTia.Tests
 
 		static Remote Start(string Data)
 		{
-			string root = Path.Combine(Path.GetTempPath(), "FenleTia.Tests-" + Guid.NewGuid().ToString("N"));
+			// Beside the test output, one folder a setup, made anew at each run.
+			string root = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "hosted", s_Apps.Count.ToString());
+			if (Directory.Exists(root)) Directory.Delete(root, true);
 			Directory.CreateDirectory(Path.Combine(root, "bin"));
 			foreach (string file in Directory.GetFiles(AppDomain.CurrentDomain.BaseDirectory))
 			{
@@ -90,7 +92,6 @@ namespace FenleTia.Tests
 				}
 				File.WriteAllText(Path.Combine(root, "bin", "SchedulerStandInData.xml"), Data);
 			}
-			AppDomain.CurrentDomain.ProcessExit += (s, e) => { try { Directory.Delete(root, true); } catch (IOException) { } };
 			var host = (Remote)ApplicationHost.CreateApplicationHost(typeof(Remote), "/", root);
 			// The first request starts the application (and its scheduler connection) before the tests ask.
 			if (Data != null) host.Send("GET", "/Account/Login", null, "");
