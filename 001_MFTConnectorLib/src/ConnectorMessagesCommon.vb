@@ -275,8 +275,8 @@ Public Class MFTJobStatistics
         End Get
     End Property
 
-    Public Function Clone() As MFTRuleSetStatus
-        Dim NewRuleSetStatus As MFTRuleSetStatus = CType(Me.MemberwiseClone(), MFTRuleSetStatus)
+    Public Function Clone() As MFTJobStatistics
+        Dim NewRuleSetStatus As MFTJobStatistics = CType(Me.MemberwiseClone(), MFTJobStatistics)
         Return NewRuleSetStatus
     End Function
 End Class

@@ -43,6 +43,7 @@ Public Class CloneTests
         Dim Group As New MFTRuleSetGroupStatus With {.GroupName = "G", .GroupStatistics = Stats("G")}
         Dim Subfolder As New MFTSubfolderStatus With {.Subfolder = "docs", .ActionsQueued = New MFTActionsQueued With {.Priority = 3}}
         Dim Connection As New MFTConnectionStatus With {.ClientMachineName = "c", .exData = New SPICommonLib4.SPIExceptionData("down")}
+        Dim JobStats As New MFTJobStatistics With {.ExecId = 7}
 
         Assert.NotSame(RuleSetItem.RuleSetStatistics, RuleSetItem.Clone().RuleSetStatistics)
         Assert.NotSame(Server.ServerStatistics, Server.Clone().ServerStatistics)
@@ -53,6 +54,8 @@ Public Class CloneTests
         Assert.Equal(3, Subfolder.Clone().ActionsQueued.Priority)
         Assert.NotSame(Connection.exData, Connection.Clone().exData)
         Assert.Equal("down", Connection.Clone().exData.Message)
+        Assert.NotSame(JobStats, JobStats.Clone())
+        Assert.Equal(7, JobStats.Clone().ExecId)
     End Sub
 
     <Fact>
