@@ -289,7 +289,6 @@ namespace FenleTia.Views.Alerts
                         ScheduleId = ScheduleId,
                         PermissionsGranted = SPIEnums.PermissionGrantedFlags.None,
                         RelationId = 0,
-                        RequestorUserId = SPISession.IdentityName,
                         RequestorGroups = string.Join(",", SPISession.GroupsForUser)
                     };
 
@@ -335,7 +334,6 @@ namespace FenleTia.Views.Alerts
                         ScheduleId = ScheduleId,
                         PermissionsGranted = SPIEnums.PermissionGrantedFlags.None,
                         RelationId = 0,
-                        RequestorUserId = SPISession.IdentityName,
                         RequestorGroups = string.Join(",", SPISession.GroupsForUser)
                     };
 
