@@ -10,10 +10,9 @@ Public Module SPICommonSource
     Private m_cSPI As SPICommon
 
     ''' <summary>
-    ''' Created on first read. Once an instance exists, another non-null instance is logged and
-    ''' ignored; assigning Nothing clears it so a new one can be set.
+    ''' Created on first read.
     ''' </summary>
-    Public Property cSPI As SPICommon
+    Public ReadOnly Property cSPI As SPICommon
         Get
             If m_cSPI Is Nothing Then
                 Dim Version As FileVersionInfo = FileVersionInfo.GetVersionInfo(Assembly.GetExecutingAssembly().Location)
@@ -21,16 +20,6 @@ Public Module SPICommonSource
             End If
             Return m_cSPI
         End Get
-        Set(value As SPICommon)
-            If value IsNot Nothing AndAlso m_cSPI IsNot Nothing Then
-                If value IsNot m_cSPI Then
-                    m_cSPI.cSPILog.InsertMsg(String.Format("Attempt to change instance of SPICommon from Instance={0} to {1} ignored. {2}{3}",
-                            m_cSPI.InstanceId, value.InstanceId, Environment.NewLine, SPICommon.StackTrace(True, 1)), True, True)
-                End If
-            Else
-                m_cSPI = value
-            End If
-        End Set
     End Property
 
     ''' <summary>
