@@ -11,8 +11,8 @@ namespace SPICommonLib4
 	{
 		public enum ProductIds { None = 0, SPISync, SPISyncWeb, MFTHub, CollectionExportTelerik }
 		public enum SPIProgramIds { None = 0, SPISyncMon }
-		public enum EventSeverity { None = 0, Debug, Info, Warning, Err, Error = Err, Critical }
-		public enum EventCategory { None = 0, Debug, General }
+		public enum EventSeverity { None = 0, Info, Err, Error = Err }
+		public enum EventCategory { None = 0, Debug }
 
 		/// <summary>Lowest and highest dates a database column holds safely.</summary>
 		public static readonly DateTime DBDateZero = new DateTime(1900, 1, 1);
@@ -24,22 +24,18 @@ namespace SPICommonLib4
 
 		public SPICommon(string ProductName, ProductIds ProductId, string ProductVersion, string FileVersion, bool DebugMode, SPIProgramIds ProgramId)
 		{
-			this.ProductName = ProductName;
 			SPI_ProductId = ProductId;
 			this.ProductVersion = ProductVersion;
 			this.FileVersion = FileVersion;
 			this.DebugMode = DebugMode;
-			this.ProgramId = ProgramId;
 			cSPILog = new SPILog();
 		}
 
 		public Guid InstanceId { get; } = Guid.NewGuid();
-		public string ProductName { get; }
 		public ProductIds SPI_ProductId { get; }
 		public string ProductVersion { get; }
 		public string FileVersion { get; }
 		public bool DebugMode { get; }
-		public SPIProgramIds ProgramId { get; }
 		public SPILog cSPILog { get; }
 
 		/// <summary>The last error attached on this thread; an empty record when none was.</summary>

@@ -16,15 +16,15 @@ namespace SPIEnumLib
 
 		public enum SyncObjectTypes { None = 0, Scheduler, Schedule, Mirror }
 
-		public enum LogDetailLevels { None = 0, Errors, Normal, Detailed, Debug }
+		public enum LogDetailLevels { None = 0 }
 	}
 
 	public class MFTEnums
 	{
-		[Flags] public enum QueuedFolderScan_Flags { None = 0, Full = 1, Incremental = 2 }
-		[Flags] public enum DesktopFolders_Flags { None = 0, Enabled = 1 }
-		[Flags] public enum Server_Flags { None = 0, Enabled = 1, Offline = 2 }
-		[Flags] public enum Volume_Flags { None = 0, Enabled = 1, ReadOnly = 2 }
+		[Flags] public enum QueuedFolderScan_Flags { None = 0, Full = 1 }
+		[Flags] public enum DesktopFolders_Flags { None = 0 }
+		[Flags] public enum Server_Flags { None = 0 }
+		[Flags] public enum Volume_Flags { None = 0 }
 		[Flags] public enum RuleSet_Flags { None = 0, Enabled = 1, HoldActions = 2 }
 		[Flags] public enum AgentConfig_Flags { None = 0, Audit = 1 }
 		[Flags] public enum Server_ServiceConfigsFlags { None = 0 }
@@ -40,7 +40,7 @@ namespace SPIEnumLib
 			Folder_FailedSynchronization, Folder_FreeSpaceCheckFailed
 		}
 
-		public enum EnabledState { None = 0, Enabled, Disabled }
+		public enum EnabledState { None = 0, Enabled }
 		[Flags] public enum Alert_Flags { None = 0 }
 		[Flags] public enum CompletedActions_Flags { None = 0 }
 		[Flags] public enum FileState_Flags { None = 0 }

@@ -12,7 +12,6 @@ namespace SPICommonLib4
 		public string LogFolder { get; set; } = Path.Combine(Path.GetTempPath(), "SPILogs");
 		public string LogFileNamePrefix { get; set; } = "SPI";
 		public bool StartFileNameWithDate { get; set; } = true;
-		public string LogFilePath { get; private set; }
 
 		/// <summary>True while the log is started; lines are written only then.</summary>
 		public bool LogIsActive => m_Writer != null;
@@ -27,18 +26,9 @@ namespace SPICommonLib4
 				if (m_Writer != null) return;
 				Directory.CreateDirectory(LogFolder);
 				string name = (StartFileNameWithDate ? DateTime.Now.ToString("yyyyMMdd") + "_" : "") + LogFileNamePrefix + ".log";
-				LogFilePath = Path.Combine(LogFolder, name);
+				string path = Path.Combine(LogFolder, name);
 				// Shared, so that another application (domain) of the same program can append to the same log.
-				m_Writer = new StreamWriter(new FileStream(LogFilePath, Append ? FileMode.Append : FileMode.Create, FileAccess.Write, FileShare.ReadWrite)) { AutoFlush = AutoFlush };
-			}
-		}
-
-		public void LogStop()
-		{
-			lock (m_Lock)
-			{
-				m_Writer?.Dispose();
-				m_Writer = null;
+				m_Writer = new StreamWriter(new FileStream(path, Append ? FileMode.Append : FileMode.Create, FileAccess.Write, FileShare.ReadWrite)) { AutoFlush = AutoFlush };
 			}
 		}
 

@@ -46,11 +46,5 @@ namespace SPIComServiceSetLib
 					break;
 			}
 		}
-
-		/// <summary>The answer of a command kind this stand-in does not carry out yet.</summary>
-		private void NotCarriedOut(CommandRequest Command)
-		{
-			Command.ExData = new SPIExceptionData(string.Format("The scheduler stand-in does not carry out {0} yet. ", Command.CommandType));
-		}
 	}
 }

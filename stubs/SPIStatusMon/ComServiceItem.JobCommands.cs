@@ -24,13 +24,13 @@ namespace SPIComServiceSetLib
 		}
 
 		/// <summary>
-		/// Starts the job named by /M (mirror), /S (scheduler) or /R (any other kind) for the user of /U: the job
-		/// becomes busy and executing.
+		/// Starts the job named by /M (mirror), /S (scheduler) or /R (any other kind): the job becomes busy and
+		/// executing.
 		/// </summary>
 		private void StartJobCommand(CommandRequest Command)
 		{
 			lock (m_JobCommands) m_JobCommands.Add(Command);
-			string name = null, user = "";
+			string name = null;
 			SPIEnums.SyncObjectTypes? type = null;
 			foreach (Match m in s_Switch.Matches(Command.CommandText ?? ""))
 			{
@@ -40,7 +40,6 @@ namespace SPIComServiceSetLib
 					case 'M': name = value; type = SPIEnums.SyncObjectTypes.Mirror; break;
 					case 'S': name = value; type = SPIEnums.SyncObjectTypes.Scheduler; break;
 					case 'R': name = value; type = null; break;
-					case 'U': user = value; break;
 				}
 			}
 
@@ -56,7 +55,6 @@ namespace SPIComServiceSetLib
 			{
 				j.IsBusy = true;
 				j.JobStatus = SPIEnums.JobObjectStatus.Executing;
-				j.StartedBy = user;
 			});
 		}
 
@@ -75,7 +73,6 @@ namespace SPIComServiceSetLib
 				j.IsBusy = false;
 				if (j.JobStatus == SPIEnums.JobObjectStatus.Executing || j.JobStatus == SPIEnums.JobObjectStatus.Executing_Late)
 					j.JobStatus = SPIEnums.JobObjectStatus.Enabled;
-				j.StartedBy = "";
 			});
 		}
 	}

@@ -85,8 +85,6 @@ namespace SPIComServiceSetLib
 			PageSize = Sched.PageSize;
 			Data = Sched.Data;
 		}
-
-		public override string ToString() => ComputerName;
 	}
 }
 
@@ -115,7 +113,7 @@ namespace SPIComConfigLib
 
 		public SPICommon.ProductIds ProductId { get; }
 
-		/// <summary>The configuration of that computer; a new one with these values (and no tracing) when there is none.</summary>
+		/// <summary>The configuration of that computer; a new one (with no tracing) when there is none.</summary>
 		public ServiceConfig FindOrCreateServiceConfig(string ComputerName, string Address, MFTEnums.AgentConfig_Flags Flags, MFTEnums.BindingTypes BindingType,
 			MFTEnums.EncryptionTypes EncryptionType, int Port, MFTEnums.Server_ServiceConfigsFlags ServiceConfigsFlags)
 		{
@@ -127,12 +125,6 @@ namespace SPIComConfigLib
 					cfg = new ServiceConfig { ComputerName = ComputerName };
 					m_Configs.Add(cfg);
 				}
-				cfg.Address = Address;
-				cfg.Flags = Flags;
-				cfg.BindingType = BindingType;
-				cfg.EncryptionType = EncryptionType;
-				cfg.Port = Port;
-				cfg.ServiceConfigsFlags = ServiceConfigsFlags;
 				return cfg;
 			}
 		}
@@ -141,12 +133,6 @@ namespace SPIComConfigLib
 	public class ServiceConfig
 	{
 		public string ComputerName { get; set; } = "";
-		public string Address { get; set; } = "";
-		public MFTEnums.AgentConfig_Flags Flags { get; set; }
-		public MFTEnums.BindingTypes BindingType { get; set; }
-		public MFTEnums.EncryptionTypes EncryptionType { get; set; }
-		public int Port { get; set; }
-		public MFTEnums.Server_ServiceConfigsFlags ServiceConfigsFlags { get; set; }
 		/// <summary>Folder for the log; empty keeps the current one.</summary>
 		public string TracePath { get; set; } = "";
 		public bool TraceTrayApp { get; set; }

@@ -2,7 +2,6 @@
 // status monitor reports it. Filled from the stand-in's XML data (StandInData.cs).
 using System;
 using System.Collections.Generic;
-using System.Xml.Linq;
 using SPICommonLib4;
 using SPIEnumLib;
 
@@ -28,13 +27,8 @@ namespace SPIStatusMonLib
 		public bool IsBusy { get; set; }
 		public bool IsSyncEndpoint { get; set; }
 		public bool PromptForStopComment { get; set; }
-		/// <summary>Who started the running execution; empty when none did by hand.</summary>
-		public string StartedBy { get; set; } = "";
 		/// <summary>Permissions each directory group has on this job, by group name.</summary>
 		public Dictionary<string, SPIEnums.PermissionGrantedFlags> GroupPermissions { get; set; }
-
-		/// <summary>The job's element in the data file, for the command handlers that read more of it.</summary>
-		internal XElement Data { get; set; }
 
 		public JobStatusItem Clone() => (JobStatusItem)MemberwiseClone();
 

@@ -76,7 +76,6 @@ namespace SPIStatusMonLib
 				IsSyncEndpoint = (bool?)Job.Attribute("SyncEndpoint") ?? false,
 				PromptForStopComment = (bool?)Job.Attribute("PromptForStopComment") ?? false,
 				GroupPermissions = new Dictionary<string, SPIEnums.PermissionGrantedFlags>(StringComparer.OrdinalIgnoreCase),
-				Data = Job,
 			};
 			// A job without an id keeps the same one on every read: it is made from its scheduler and name.
 			item.JobId = ParseGuid((string)Job.Attribute("JobId"));

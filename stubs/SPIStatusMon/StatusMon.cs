@@ -26,14 +26,11 @@ namespace SPIStatusMonLib
 
 		public StatusMon(SPICommon cSPI, List<SPICommon.ProductIds> ProductList)
 		{
-			this.cSPI = cSPI;
 			StandInData data = StandInData.Load(CurrentDataFile());
 			LicensedOrgName = data.LicensedOrgName;
 			foreach (var product in ProductList)
 				ServiceSets.Add(new ComServiceSet(this, product, data));
 		}
-
-		public SPICommon cSPI { get; }
 
 		public List<ComServiceSet> ServiceSets { get; } = new List<ComServiceSet>();
 

@@ -13,19 +13,14 @@ using Newtonsoft.Json;
 
 namespace Microsoft.AspNet.SignalR
 {
-	public abstract class Hub : IDisposable
+	public abstract class Hub
 	{
 		/// <summary>Who called: set by the host's part before it calls the hub.</summary>
 		public HubCallerContext Context { get; set; }
 
-		public IHubConnectionContext<dynamic> Clients { get; set; }
-
 		public virtual Task OnConnected() => Task.FromResult(0);
 		public virtual Task OnDisconnected(bool stopCalled) => Task.FromResult(0);
 		public virtual Task OnReconnected() => Task.FromResult(0);
-
-		public void Dispose() { Dispose(true); }
-		protected virtual void Dispose(bool disposing) { }
 	}
 
 	public class Cookie
@@ -43,8 +38,6 @@ namespace Microsoft.AspNet.SignalR
 		public Cookie this[string Name] => m_Cookies.TryGetValue(Name, out Cookie c) ? c : null;
 
 		public void Add(Cookie Cookie) { m_Cookies[Cookie.Name] = Cookie; }
-
-		public int Count => m_Cookies.Count;
 	}
 
 	public interface IHubContext
@@ -53,19 +46,17 @@ namespace Microsoft.AspNet.SignalR
 	}
 
 	/// <summary>
-	/// One call the server made on a client: the method name, its arguments and, as the client receives them, the
-	/// arguments in JSON taken at the time of the call.
+	/// One call the server made on a client: the method name and, as the client receives them, its arguments in JSON
+	/// taken at the time of the call.
 	/// </summary>
 	public class ClientCall
 	{
 		public ClientCall(string Method, object[] Args)
 		{
 			this.Method = Method;
-			this.Args = Args;
 			Json = Args.Select(a => JsonConvert.SerializeObject(a)).ToArray();
 		}
 		public string Method { get; }
-		public object[] Args { get; }
 		public string[] Json { get; }
 		public override string ToString() => Method + "(" + string.Join(", ", Json) + ")";
 	}
@@ -158,8 +149,7 @@ namespace Microsoft.AspNet.SignalR.Hubs
 	[AttributeUsage(AttributeTargets.Class, AllowMultiple = false)]
 	public sealed class HubNameAttribute : Attribute
 	{
-		public HubNameAttribute(string hubName) { HubName = hubName; }
-		public string HubName { get; }
+		public HubNameAttribute(string hubName) { }
 	}
 
 	public class HubCallerContext

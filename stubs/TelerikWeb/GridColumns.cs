@@ -1,4 +1,4 @@
-// Stand-in for the Telerik.Web.UI grid columns: bound columns (a data field or a path like "A.B", formatted) and
+// Stand-in for the Telerik.Web.UI grid columns: bound columns (a data field or a path like "A.B") and
 // template columns.
 using System;
 using System.Collections.ObjectModel;
@@ -19,8 +19,6 @@ namespace Telerik.Web.UI
 
 		public string HeaderText { get; set; } = "";
 		public bool Visible { get; set; } = true;
-		public bool Display { get; set; } = true;
-		public string HeaderTooltip { get; set; }
 
 		/// <summary>The name GetColumn finds the column by; its data field when not set.</summary>
 		public string UniqueName
@@ -38,7 +36,6 @@ namespace Telerik.Web.UI
 	public class GridBoundColumn : GridColumn
 	{
 		public string DataField { get; set; } = "";
-		public string DataFormatString { get; set; } = "{0}";
 		public bool HtmlEncode { get; set; } = true;
 
 		protected override string DefaultUniqueName => DataField;
@@ -49,7 +46,7 @@ namespace Telerik.Web.UI
 			cell.DataBinding += (sender, e) =>
 			{
 				object value = DataBinder.Eval(Item.DataItem, DataField);
-				string text = string.Format(string.IsNullOrEmpty(DataFormatString) ? "{0}" : DataFormatString, value);
+				string text = Convert.ToString(value);
 				cell.Text = HtmlEncode ? HttpUtility.HtmlEncode(text) : text;
 			};
 			return cell;

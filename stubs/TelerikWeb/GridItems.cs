@@ -31,14 +31,12 @@ namespace Telerik.Web.UI
 		}
 
 		public object DataItem { get; }
-		public int DataItemIndex => ItemIndex;
-		public int DisplayIndex => ItemIndex;
+		// Asked by ASP.NET's data binding through the interface.
+		int IDataItemContainer.DataItemIndex => ItemIndex;
+		int IDataItemContainer.DisplayIndex => ItemIndex;
 
 		/// <summary>One cell per column of the table, in column order.</summary>
 		public List<TableCell> Cells { get; } = new List<TableCell>();
-
-		/// <summary>The cell of the column with that unique name.</summary>
-		public TableCell this[string ColumnUniqueName] => Cells[OwnerTableView.Columns.IndexOf(OwnerTableView.GetColumn(ColumnUniqueName))];
 
 		protected override void CreateChildControls()
 		{
@@ -66,7 +64,7 @@ namespace Telerik.Web.UI
 
 		protected override void Render(HtmlTextWriter writer)
 		{
-			RenderRow(writer, OwnerTableView.Columns.Where(c => c.Visible && c.Display).ToArray());
+			RenderRow(writer, OwnerTableView.Columns.Where(c => c.Visible).ToArray());
 		}
 	}
 
@@ -76,7 +74,6 @@ namespace Telerik.Web.UI
 		internal void Add(GridDataItem item) { m_Items.Add(item); }
 		internal void Clear() { m_Items.Clear(); }
 		public int Count => m_Items.Count;
-		public GridDataItem this[int index] => m_Items[index];
 		public IEnumerator<GridDataItem> GetEnumerator() => m_Items.GetEnumerator();
 		IEnumerator IEnumerable.GetEnumerator() => GetEnumerator();
 	}

@@ -92,7 +92,7 @@ namespace Telerik.Web.UI
 
 		protected override void RenderContents(HtmlTextWriter writer)
 		{
-			GridColumn[] visible = Columns.Where(c => c.Visible && c.Display).ToArray();
+			GridColumn[] visible = Columns.Where(c => c.Visible).ToArray();
 			writer.RenderBeginTag(HtmlTextWriterTag.Thead);
 			writer.RenderBeginTag(HtmlTextWriterTag.Tr);
 			foreach (GridColumn column in visible)

@@ -11,7 +11,6 @@ namespace Telerik.Web.UI
 {
 	public class RadComboBoxItem
 	{
-		public RadComboBoxItem() { }
 		public RadComboBoxItem(string text, string value) { Text = text; Value = value; }
 		public string Text { get; set; } = "";
 		public string Value { get; set; } = "";
@@ -31,22 +30,12 @@ namespace Telerik.Web.UI
 
 	public class RadComboBoxSelectedIndexChangedEventArgs : EventArgs
 	{
-		public RadComboBoxSelectedIndexChangedEventArgs(string text, string oldText, string value, string oldValue)
-		{
-			Text = text; OldText = oldText; Value = value; OldValue = oldValue;
-		}
-		public string Text { get; }
-		public string OldText { get; }
-		public string Value { get; }
-		public string OldValue { get; }
 	}
 
 	public delegate void RadComboBoxSelectedIndexChangedEventHandler(object sender, RadComboBoxSelectedIndexChangedEventArgs e);
 
 	public class RadComboBox : WebControl, IPostBackDataHandler
 	{
-		private RadComboBoxItem m_OldItem;
-
 		public RadComboBox() : base(HtmlTextWriterTag.Select) { }
 
 		public RadComboBoxItemCollection Items { get; } = new RadComboBoxItemCollection();
@@ -64,8 +53,6 @@ namespace Telerik.Web.UI
 		}
 
 		public string SelectedValue => SelectedIndex >= 0 && SelectedIndex < Items.Count ? Items[SelectedIndex].Value : "";
-
-		public string Text => SelectedIndex >= 0 && SelectedIndex < Items.Count ? Items[SelectedIndex].Text : "";
 
 		public event RadComboBoxSelectedIndexChangedEventHandler SelectedIndexChanged;
 
@@ -132,14 +119,13 @@ namespace Telerik.Web.UI
 			if (posted == null) return false;
 			int index = Items.FindIndexByValue(posted);
 			if (index == SelectedIndex) return false;
-			m_OldItem = SelectedIndex >= 0 && SelectedIndex < Items.Count ? Items[SelectedIndex] : null;
 			SelectedIndex = index;
 			return true;
 		}
 
 		public void RaisePostDataChangedEvent()
 		{
-			SelectedIndexChanged?.Invoke(this, new RadComboBoxSelectedIndexChangedEventArgs(Text, m_OldItem?.Text ?? "", SelectedValue, m_OldItem?.Value ?? ""));
+			SelectedIndexChanged?.Invoke(this, new RadComboBoxSelectedIndexChangedEventArgs());
 		}
 	}
 }

@@ -21,8 +21,6 @@ namespace Telerik.Web.UI
 			set { ViewState["SelectedDate"] = value; }
 		}
 
-		public event EventHandler SelectedDateChanged;
-
 		protected override void OnPreRender(EventArgs e)
 		{
 			base.OnPreRender(e);
@@ -45,14 +43,10 @@ namespace Telerik.Web.UI
 				posted = exact;
 			else if (DateTime.TryParse(text, CultureInfo.InvariantCulture, DateTimeStyles.None, out DateTime loose))
 				posted = loose;
-			if (posted == SelectedDate) return false;
 			SelectedDate = posted;
-			return true;
+			return false;
 		}
 
-		public void RaisePostDataChangedEvent()
-		{
-			SelectedDateChanged?.Invoke(this, EventArgs.Empty);
-		}
+		public void RaisePostDataChangedEvent() { }
 	}
 }

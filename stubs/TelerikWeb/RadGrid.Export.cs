@@ -67,13 +67,7 @@ namespace Telerik.Web.UI
 			return string.IsNullOrEmpty(field) ? null : DataBinder.GetPropertyValue(Item.DataItem, field);
 		}
 
-		/// <summary>The value as text: through the column's DataFormatString for a bound column.</summary>
-		private static string ExportText(GridColumn Column, GridDataItem Item)
-		{
-			object value = ExportValue(Column, Item);
-			string format = (Column as GridBoundColumn)?.DataFormatString;
-			return string.Format(string.IsNullOrEmpty(format) ? "{0}" : format, value);
-		}
+		private static string ExportText(GridColumn Column, GridDataItem Item) => Convert.ToString(ExportValue(Column, Item));
 
 		private static string CsvQuote(string Text) => "\"" + (Text ?? "").Replace("\"", "\"\"") + "\"";
 	}
@@ -84,7 +78,7 @@ namespace Telerik.Web.UI
 		internal void BindForExport()
 		{
 			if (!m_Bound)
-				BindGrid(GridRebindReason.ExplicitRebind);
+				BindGrid();
 		}
 
 		internal void RaiseBiffExporting(GridBiffExportingEventArgs e) { OnBiffExporting(e); }

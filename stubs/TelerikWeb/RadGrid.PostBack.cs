@@ -19,7 +19,7 @@ namespace Telerik.Web.UI
 		private void BindOnPostBack(object sender, EventArgs e)
 		{
 			if (!m_Bound)
-				BindGrid(GridRebindReason.PostBackEvent);
+				BindGrid();
 		}
 	}
 }

@@ -27,13 +27,14 @@ namespace Telerik.Web.UI
 		public bool AutoGenerateColumns { get; set; }
 
 		public event GridNeedDataSourceEventHandler NeedDataSource;
+		/// <summary>Wired by the pages; the stand-in shows no command items, so nothing raises it.</summary>
 		public event GridCommandEventHandler ItemCommand;
 		public event GridBiffExportingEventHandler BiffExporting;
 
 		/// <summary>Asks for the data again (NeedDataSource) and makes the rows from it.</summary>
 		public void Rebind()
 		{
-			BindGrid(GridRebindReason.ExplicitRebind);
+			BindGrid();
 		}
 
 		/// <summary>The table is in the control tree from the start, so its rows come back with the view state.</summary>
@@ -47,18 +48,17 @@ namespace Telerik.Web.UI
 		{
 			base.OnPreRender(e);
 			if (!m_Bound && Page != null && !Page.IsPostBack)
-				BindGrid(GridRebindReason.InitialLoad);
+				BindGrid();
 		}
 
-		private void BindGrid(GridRebindReason Reason)
+		private void BindGrid()
 		{
 			m_Bound = true;
-			OnNeedDataSource(new GridNeedDataSourceEventArgs(Reason));
+			OnNeedDataSource(new GridNeedDataSourceEventArgs());
 			MasterTableView.DataBindRows(DataSource);
 		}
 
 		protected virtual void OnNeedDataSource(GridNeedDataSourceEventArgs e) { NeedDataSource?.Invoke(this, e); }
-		protected virtual void OnItemCommand(GridCommandEventArgs e) { ItemCommand?.Invoke(this, e); }
 		protected virtual void OnBiffExporting(GridBiffExportingEventArgs e) { BiffExporting?.Invoke(this, e); }
 
 		protected override void CreateChildControls()
@@ -74,24 +74,13 @@ namespace Telerik.Web.UI
 		}
 	}
 
-	public enum GridRebindReason { InitialLoad, ExplicitRebind, PostBackEvent }
-
 	public class GridNeedDataSourceEventArgs : EventArgs
 	{
-		public GridNeedDataSourceEventArgs(GridRebindReason RebindReason) { this.RebindReason = RebindReason; }
-		public GridRebindReason RebindReason { get; }
-		public bool IsFromDetailTable => false;
 	}
 
 	public class GridCommandEventArgs : CommandEventArgs
 	{
-		public GridCommandEventArgs(GridItem Item, object CommandSource, CommandEventArgs Args) : base(Args)
-		{
-			this.Item = Item; this.CommandSource = CommandSource;
-		}
-		public GridItem Item { get; }
-		public object CommandSource { get; }
-		public bool Canceled { get; set; }
+		public GridCommandEventArgs(CommandEventArgs Args) : base(Args) { }
 	}
 
 	public delegate void GridNeedDataSourceEventHandler(object sender, GridNeedDataSourceEventArgs e);
