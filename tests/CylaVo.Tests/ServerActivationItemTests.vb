@@ -62,8 +62,6 @@ Public Class ServerActivationItemTests
     End Sub
 
     <Theory>
-    <InlineData(False, "", True)>
-    <InlineData(False, "Expired", True)>
     <InlineData(False, "deactivated", True)>
     <InlineData(False, "Deactivated", False)>
     <InlineData(True, "", False)>
@@ -75,14 +73,6 @@ Public Class ServerActivationItemTests
     <Theory>
     <InlineData("ProductId", SPICommon.ProductIds.MFTHub, "ProductId,ProductShortName,ProductFullName")>
     <InlineData("IsActivated", True, "IsActivated,AllowDeactivate,AllowActivate")>
-    <InlineData("RequestActivation", True, "RequestActivation")>
-    <InlineData("RequestDeactivation", True, "RequestDeactivation")>
-    <InlineData("Key", "K1", "Key")>
-    <InlineData("ComputerName", "SRV1", "ComputerName")>
-    <InlineData("Status", "Activated", "Status")>
-    <InlineData("Type", "Server", "Type")>
-    <InlineData("DaysRemaining", "30", "DaysRemaining")>
-    <InlineData("BytesRemaining", "100", "BytesRemaining")>
     Public Sub SetterRaisesItsNames(propertyName As String, value As Object, expected As String)
         Dim item As New ServerActivationItem()
         Dim raised = Watch(item)

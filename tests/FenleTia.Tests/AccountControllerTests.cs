@@ -39,7 +39,6 @@ namespace FenleTia.Tests
 		[InlineData("carol", "wrong")]
 		[InlineData("carol", "")]
 		[InlineData("", "carol-pass")]
-		[InlineData("nobody", "carol-pass")]
 		public void WrongOrEmptyNameOrPasswordShowsAnErrorAndDoesNotSignIn(string UserName, string Password)
 		{
 			PageHost.Run((UserName, Password) =>

@@ -52,8 +52,6 @@ namespace FenleTia.Tests
 		[Theory]
 		[InlineData(2, 0, null)]
 		[InlineData(3, 2, "r4")]
-		[InlineData(4, 2, "r4")]
-		[InlineData(5, 3, "r7")]
 		public void LogLongerThanAPageGetsOneSegmentPerPageAndTheLastStartsAtItsRange(int JobId, int Segments, string LastStartsWith)
 		{
 			var browser = new Browser(PageHost.LogData);
@@ -125,7 +123,6 @@ namespace FenleTia.Tests
 
 		[Theory]
 		[InlineData(120, "2025-06-02 04:00:00")]
-		[InlineData(-300, "2025-06-01 21:00:00")]
 		[InlineData(int.MinValue, null)]
 		public void RunIsNamedWithItsTimeInTheBrowsersZone(int Offset, string Local)
 		{

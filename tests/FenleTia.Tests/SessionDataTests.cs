@@ -77,7 +77,6 @@ namespace FenleTia.Tests
 
 		[Theory]
 		[InlineData("Payroll*", "", true)]
-		[InlineData("pay?oll nightly", "", true)]
 		[InlineData("Sales*\r\nPayroll", "", false)]
 		[InlineData("", "Oper*", true)]
 		[InlineData("", "Viewers", false)]

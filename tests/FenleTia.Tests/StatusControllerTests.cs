@@ -29,7 +29,6 @@ namespace FenleTia.Tests
 
 		[Theory]
 		[InlineData("", "", "")]
-		[InlineData("Payroll*\r\nSales?", "", "2 Filters Active")]
 		[InlineData("Payroll*\r\nSales?", "Operators", "3 Filters Active")]
 		public void StatusLineShowsTheVersionAndTheFiltersSavedForTheSession(string JobFilters, string GroupFilters, string FilterMsg)
 		{

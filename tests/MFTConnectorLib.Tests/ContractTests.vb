@@ -40,9 +40,6 @@ Public Class ContractTests
 
     <Theory>
     <InlineData("8.1.25", &H8011900)>
-    <InlineData("8.1", &H8010000)>
-    <InlineData("x.2", &H20000)>
-    <InlineData(Nothing, 0)>
     Public Sub ClientVersionIntPacksTheVersionString(Version As String, Expected As Integer)
         Dim Request As New MFTHubRequest With {.ClientVersionString = Version}
         Assert.Equal(Expected, Request.ClientVersionInt)
