@@ -1,10 +1,3 @@
-Imports System.ServiceModel
-Imports System.Threading
-Imports MFTConnectorLib.SPIHubProxy
-Imports MFTHubStandIn
-Imports SPICommonLib4
-Imports SPIFileIOShared
-
 ' The example's hub mode: starts the stand-in MFT hub on 127.0.0.1, opens MELRADEXHubClient with a
 ' callback object, makes each call of the hub contract and prints every reply and callback.
 Module HubMode

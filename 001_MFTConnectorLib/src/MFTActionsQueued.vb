@@ -1,6 +1,3 @@
-Imports System.Runtime.Serialization
-Imports System.Text
-
 ''' <summary>
 ''' The actions queued at one priority. Status records hold these in a dictionary keyed by
 ''' Priority.

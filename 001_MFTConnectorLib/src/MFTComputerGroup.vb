@@ -1,6 +1,3 @@
-Imports System.Runtime.Serialization
-Imports System.Text
-
 ''' <summary>
 ''' A group of computers in a status reply (MFTFileStatusPkg.ComputerGroups).
 ''' </summary>

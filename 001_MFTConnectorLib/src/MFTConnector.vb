@@ -1,6 +1,3 @@
-Imports System.IO
-Imports System.Runtime.Serialization
-
 ''' <summary>
 ''' Settings shared by the connector's message classes.
 ''' </summary>

@@ -1,6 +1,3 @@
-Imports System.Reflection
-Imports SPICommonLib4
-
 ''' <summary>
 ''' The library's SPICommon instance, created on first use, and the error report that goes
 ''' through it.

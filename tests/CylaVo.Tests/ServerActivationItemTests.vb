@@ -1,8 +1,3 @@
-Imports CylaVo
-Imports SPICommonLib4
-Imports SPILicenseLib4
-Imports Xunit
-
 Public Class ServerActivationItemTests
 
     Private Shared Function Watch(item As ServerActivationItem) As List(Of String)

@@ -1,9 +1,3 @@
-Imports System.Collections.Concurrent
-Imports System.ServiceModel
-Imports MFTConnectorLib.SPIHubProxy
-Imports MFTHubStandIn
-Imports SPIFileIOShared
-
 Public Class HubClientTests
 
     ' The client's callback contract is SPIHubProxy.ISPIHubCallback; a plain ISPIHubCallback here would

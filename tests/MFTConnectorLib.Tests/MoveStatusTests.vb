@@ -1,5 +1,3 @@
-Imports Flags = MFTConnectorLib.MFTFileStatusPkg.MFTFileStatusPkg_Flags
-
 Public Class MoveStatusTests
 
     Private Shared Function Sample() As MFTFileStatusPkg

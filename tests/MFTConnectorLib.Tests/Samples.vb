@@ -1,6 +1,3 @@
-Imports System.IO
-Imports System.Runtime.Serialization
-
 ' Small sample records and helpers shared by the tests.
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)> ' MFTConnector.TraceSerializedSizes is shared
 

@@ -1,5 +1,3 @@
-Imports System.Text.RegularExpressions
-
 Public Class TraceTests
 
     Public Shared ReadOnly Property Records As IEnumerable(Of Object())
