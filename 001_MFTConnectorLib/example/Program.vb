@@ -58,10 +58,6 @@ Module Program
             Console.WriteLine("--- packet {0} ---", Number)
             Console.WriteLine(Packet.ToString)
             If (Packet.Flags And MFTFileStatusPkg.MFTFileStatusPkg_Flags.EndOfReply) <> 0 Then Exit Do
-            If Number >= 100 Then
-                Console.Error.WriteLine("a record is larger than the budget; stopping")
-                Return 1
-            End If
         Loop
         Return 0
     End Function

@@ -271,9 +271,9 @@ Public Class MFTFileStatusPkg
     End Property
 
     ''' <summary>
-    ''' Splits off one reply packet that fits BytesAvail and removes what it took from Me. Callers
-    ''' call it again on the same instance until the returned packet carries EndOfReply. Items keep
-    ''' their order across packets.
+    ''' Splits off one reply packet that fits BytesAvail and removes what it took from Me; an item
+    ''' larger than BytesAvail goes first in a packet of its own. Callers call it again on the same
+    ''' instance until the returned packet carries EndOfReply. Items keep their order across packets.
     ''' </summary>
     Public Function MoveStatus(ByVal BytesAvail As Integer) As MFTFileStatusPkg
         ' MemberwiseClone is a shallow copy, so the clone and Me share the same list and object
@@ -328,6 +328,10 @@ Public Class MFTFileStatusPkg
                 ' 10-byte org name it is 144 + 4 + 10 = 158, so a 1,000-byte budget leaves 842 for
                 ' items.
                 BytesAvail -= .ClassSize 'class overhead, flags etc.
+                ' While BytesAvail is still itemBudget, the packet holds no item yet. An item larger
+                ' than the budget is then taken anyway, so every packet moves something and the reply
+                ' ends.
+                Dim itemBudget As Integer = BytesAvail
 
                 'serialize any RuleSetGroups that will fit
                 If Me.RuleSetGroups IsNot Nothing AndAlso Me.RuleSetGroups.Count > 0 Then
@@ -336,13 +340,13 @@ Public Class MFTFileStatusPkg
                     ' Nothing.
                     .RuleSetGroups = New List(Of MFTRuleSetGroupStatus)
                     Dim idx As Integer = -1
-                    ' Items are taken from the front. The first one that does not fit ends this
-                    ' list, and the remaining budget passes to the next list, so a later list can
-                    ' still add smaller items to this packet.
+                    ' Items are taken from the front. The first one that does not fit in a packet
+                    ' that already holds an item ends this list, and the remaining budget passes to
+                    ' the next list, so a later list can still add smaller items to this packet.
                     For i As Integer = 0 To Me.RuleSetGroups.Count - 1
                         Dim gi As MFTRuleSetGroupStatus = Me.RuleSetGroups.Item(i)
                         Dim gs As Integer = gi.ClassSize
-                        If gs > BytesAvail Then Exit For
+                        If gs > BytesAvail AndAlso BytesAvail < itemBudget Then Exit For
                         .RuleSetGroups.Add(gi)
                         idx = i
                         BytesAvail -= gs
@@ -360,7 +364,7 @@ Public Class MFTFileStatusPkg
                     For i As Integer = 0 To Me.RuleSets.Count - 1
                         Dim rs As MFTRuleSetStatus = Me.RuleSets.Item(i)
                         Dim rss As Integer = rs.ClassSize
-                        If rss > BytesAvail Then Exit For
+                        If rss > BytesAvail AndAlso BytesAvail < itemBudget Then Exit For
                         .RuleSets.Add(rs)
                         idx = i
                         BytesAvail -= rss
@@ -375,7 +379,7 @@ Public Class MFTFileStatusPkg
                     For i As Integer = 0 To Me.ComputerGroups.Count - 1
                         Dim cg As MFTComputerGroup = Me.ComputerGroups.Item(i)
                         Dim cgs As Integer = cg.ClassSize
-                        If cgs > BytesAvail Then Exit For
+                        If cgs > BytesAvail AndAlso BytesAvail < itemBudget Then Exit For
                         .ComputerGroups.Add(cg)
                         idx = i
                         BytesAvail -= cgs
@@ -391,7 +395,7 @@ Public Class MFTFileStatusPkg
                     For i As Integer = 0 To Me.ServerItems.Count - 1
                         Dim server As MFTServerStatus = Me.ServerItems.Item(i)
                         Dim serverlen As Integer = server.ClassSize
-                        If serverlen > BytesAvail Then Exit For
+                        If serverlen > BytesAvail AndAlso BytesAvail < itemBudget Then Exit For
                         .ServerItems.Add(server)
                         idx = i
                         BytesAvail -= serverlen
@@ -408,7 +412,7 @@ Public Class MFTFileStatusPkg
                     For i As Integer = 0 To Me.VolumeItems.Count - 1
                         Dim vol As MFTVolStats = Me.VolumeItems.Item(i)
                         Dim vollen As Integer = vol.ClassSize
-                        If vollen > BytesAvail Then Exit For
+                        If vollen > BytesAvail AndAlso BytesAvail < itemBudget Then Exit For
                         .VolumeItems.Add(vol)
                         vidx = i
                         BytesAvail -= vollen
@@ -424,7 +428,7 @@ Public Class MFTFileStatusPkg
                     For i As Integer = 0 To Me.RootPathItems.Count - 1
                         Dim rtp As MFTRootStats = Me.RootPathItems.Item(i)
                         Dim lenrtp As Integer = rtp.ClassSize
-                        If lenrtp > BytesAvail Then Exit For
+                        If lenrtp > BytesAvail AndAlso BytesAvail < itemBudget Then Exit For
                         .RootPathItems.Add(rtp)
                         idx = i
                         BytesAvail -= lenrtp
@@ -440,7 +444,7 @@ Public Class MFTFileStatusPkg
                     For i As Integer = 0 To Me.FileItems.Count - 1
                         Dim sts As MFTFileStatus = Me.FileItems.Item(i)
                         Dim leninfo As Integer = sts.ClassSize
-                        If leninfo > BytesAvail Then Exit For
+                        If leninfo > BytesAvail AndAlso BytesAvail < itemBudget Then Exit For
                         .FileItems.Add(sts)
                         idx = i
                         BytesAvail -= leninfo
@@ -457,7 +461,7 @@ Public Class MFTFileStatusPkg
                     For i As Integer = 0 To Me.SubfolderItems.Count - 1
                         Dim fld As MFTSubfolderStatus = Me.SubfolderItems.Item(i)
                         Dim lenfld As Integer = fld.ClassSize
-                        If lenfld > BytesAvail Then Exit For
+                        If lenfld > BytesAvail AndAlso BytesAvail < itemBudget Then Exit For
                         .SubfolderItems.Add(fld)
                         idx = i
                         BytesAvail -= lenfld
@@ -474,7 +478,7 @@ Public Class MFTFileStatusPkg
                     For i As Integer = 0 To Me.Alerts.Count - 1
                         Dim a As MFTAlert = Me.Alerts.Item(i)
                         Dim aln As Integer = a.ClassSize
-                        If aln > BytesAvail Then Exit For
+                        If aln > BytesAvail AndAlso BytesAvail < itemBudget Then Exit For
                         .Alerts.Add(a)
                         idx = i
                         BytesAvail -= aln
@@ -491,7 +495,7 @@ Public Class MFTFileStatusPkg
                     For i As Integer = 0 To Me.CompletedActions.Count - 1
                         Dim a As MFTCompletedAction = Me.CompletedActions.Item(i)
                         Dim aln As Integer = a.ClassSize
-                        If aln > BytesAvail Then Exit For
+                        If aln > BytesAvail AndAlso BytesAvail < itemBudget Then Exit For
                         .CompletedActions.Add(a)
                         idx = i
                         BytesAvail -= aln
@@ -508,7 +512,7 @@ Public Class MFTFileStatusPkg
                     For i As Integer = 0 To Me.JobStatistics.Count - 1
                         Dim js As MFTJobStatistics = Me.JobStatistics.Item(i)
                         Dim jsn As Integer = js.ClassSize
-                        If jsn > BytesAvail Then Exit For
+                        If jsn > BytesAvail AndAlso BytesAvail < itemBudget Then Exit For
                         .JobStatistics.Add(js)
                         jdx = i
                         BytesAvail -= jsn
@@ -519,10 +523,11 @@ Public Class MFTFileStatusPkg
                 End If
 
                 ' The single statistics object moves only when its size is strictly below the
-                ' remaining budget. Otherwise it stays in Me for a later packet.
+                ' remaining budget or the packet holds no item yet. Otherwise it stays in Me for a
+                ' later packet.
                 If Me.SystemStatistics IsNot Nothing Then
                     Dim systemStatsLen As Integer = Me.SystemStatistics.ClassSize
-                    If systemStatsLen < BytesAvail Then
+                    If systemStatsLen < BytesAvail OrElse BytesAvail = itemBudget Then
                         .SystemStatistics = Me.SystemStatistics
                         Me.SystemStatistics = Nothing
                         BytesAvail -= systemStatsLen
@@ -532,7 +537,7 @@ Public Class MFTFileStatusPkg
                     ' This estimate must match the one in ClassSize, or the size check and the
                     ' budget subtraction will disagree.
                     Dim spiExDataLen As Integer = 256 + Len(Me.SPIExData.ToString) * 2
-                    If spiExDataLen < BytesAvail Then
+                    If spiExDataLen < BytesAvail OrElse BytesAvail = itemBudget Then
                         .SPIExData = Me.SPIExData
                         Me.SPIExData = Nothing
                         BytesAvail -= spiExDataLen

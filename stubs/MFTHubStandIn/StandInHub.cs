@@ -109,7 +109,7 @@ namespace MFTHubStandIn
 			}
 		}
 
-		/// <summary>QueryRuleSets is answered through CallbackStatuses in packets of at most PacketBudget bytes.</summary>
+		/// <summary>QueryRuleSets is answered through CallbackStatuses in packets of at most PacketBudget bytes (a larger rule set goes alone).</summary>
 		public SPIExceptionData FileStatusRequest(MFTFileStatusRequest Request)
 		{
 			if (Request.CommandType != MFTFileStatusRequest.CommandTypes.QueryRuleSets)
@@ -122,8 +122,6 @@ namespace MFTHubStandIn
 				{
 					MFTFileStatusPkg packet = reply.MoveStatus(PacketBudget);
 					bool last = (packet.Flags & PkgFlags.EndOfReply) != 0;
-					if (!last && (packet.RuleSets == null || packet.RuleSets.Count == 0))
-						return new SPIExceptionData("A rule set's status is larger than the packet budget of " + PacketBudget + " bytes.");
 					callback.CallbackStatuses(packet);
 					if (last) return null;
 				}

@@ -46,17 +46,30 @@ Public Class MoveStatusTests
     <InlineData(0, False)>
     <InlineData(1, True)>
     Public Sub SystemStatisticsMoveOnlyWhenSmallerThanWhatIsLeft(Extra As Integer, Moves As Boolean)
-        Dim SysStats = Stats("system")
-        Dim Pkg As New MFTFileStatusPkg With {.SystemStatistics = SysStats,
+        ' The rule set goes first, so the packet is no longer empty and the large file waits.
+        Dim SysStats = Stats("system"), First = RuleSet("RS1")
+        Dim Pkg As New MFTFileStatusPkg With {.SystemStatistics = SysStats, .RuleSets = New List(Of MFTRuleSetStatus) From {First},
             .FileItems = New List(Of MFTFileStatus) From {FileItem(New String("x"c, 400))}}
         Dim Header = New MFTFileStatusPkg().ClassSize
 
-        Dim Packet = Pkg.MoveStatus(Header + SysStats.ClassSize + Extra)
+        Dim Packet = Pkg.MoveStatus(Header + First.ClassSize + SysStats.ClassSize + Extra)
 
         Assert.Empty(Packet.FileItems)
         Assert.Equal(Moves, Packet.SystemStatistics Is SysStats)
         Assert.Equal(Moves, Pkg.SystemStatistics Is Nothing)
         Assert.False(Packet.Flags.HasFlag(Flags.EndOfReply))
+    End Sub
+
+    <Fact>
+    Public Sub ItemLargerThanTheBudgetGoesAloneAndTheReplyEnds()
+        Dim Big = FileItem(New String("x"c, 400))
+        Dim Pkg As New MFTFileStatusPkg With {.FileItems = New List(Of MFTFileStatus) From {FileItem("f1.txt"), Big, FileItem("f3.txt")}}
+
+        Dim Packets = Split(Pkg, New MFTFileStatusPkg().ClassSize + Big.ClassSize - 1)
+
+        Assert.Equal("F|F|F", Layout(Packets))
+        Assert.Same(Big, Packets(1).FileItems.Single)
+        Assert.True(Packets.Last.Flags.HasFlag(Flags.EndOfReply))
     End Sub
 
 End Class
