@@ -115,10 +115,10 @@ Public Class MELRADEXHubClient
       Channel.SendSPISerialized(SPISerialized)
    End Sub
 
-   Public Sub SendSPISerializedAsync(SPISerialized As SPISerialized) _
+   Public Function SendSPISerializedAsync(SPISerialized As SPISerialized) As Task _
                                                                             Implements ISPIHub.SendSPISerializedAsync
-      Channel.SendSPISerializedAsync(SPISerialized)
-   End Sub
+      Return Channel.SendSPISerializedAsync(SPISerialized)
+   End Function
 
    ''' <summary>
    ''' Returns the hub's reply object.

@@ -63,11 +63,11 @@ Namespace SPIHubProxy
         Sub SendSPISerialized(ByVal SPISerialized As SPIFileIOShared.SPISerialized)
         
         ''' <summary>
-        ''' Despite the suffix, this is a one-way Sub, not a Task. Callers cannot await it, and it
-        ''' shares the Action of SendSPISerialized.
+        ''' The Async twin of SendSPISerialized: its Task completes once the message is handed to the
+        ''' channel, and it shares the Action of SendSPISerialized.
         ''' </summary>
         <System.ServiceModel.OperationContractAttribute(IsOneWay:=true, Action:="http://BravaDor.com/SPIHub/ISPIHub/SendSPISerialized")>  _
-        Sub SendSPISerializedAsync(ByVal SPISerialized As SPIFileIOShared.SPISerialized)
+        Function SendSPISerializedAsync(ByVal SPISerialized As SPIFileIOShared.SPISerialized) As System.Threading.Tasks.Task
         
         ''' <summary>
         ''' This is the request-reply counterpart: the caller waits for an SPISerialized answer, and
