@@ -97,7 +97,7 @@ Public Class MFTHubResponse
     Public Overrides Function ToString() As String
         Dim sb As New StringBuilder(2048)
 
-        sb.Append("MFTHubRequest ")
+        sb.Append("MFTHubResponse ")
         sb.AppendFormat("RequestType={0}", RequestType)
         sb.AppendFormat(", HubId={0}", ReplyHubId)
         sb.AppendFormat(", RequestId={0}", RequestId)
