@@ -39,6 +39,7 @@ namespace FenleTia.Tests
 			Browser page = Open(Payroll);
 			Assert.Contains("Payroll Copy", page.Last.Body);
 			Assert.Contains("Reported from sched1", page.Last.Body);
+			Assert.Contains("Reported from R&amp;D", Open(Payroll + "?Scheduler=R%26D").Last.Body);
 			Assert.Equal(new[] { "Aborted in exec 3", "Scan failed in exec 2" }, Rows(page));
 			Assert.Contains("value=\"" + new DateTime(Now.Year, Now.Month, 1).AddMonths(-3).ToString(DateFormat) + "\"", page.Last.Body);
 		}

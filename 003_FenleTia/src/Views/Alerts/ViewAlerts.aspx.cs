@@ -151,7 +151,7 @@ namespace FenleTia.Views.Alerts
                     timeHigh.SelectedDate = SPICommon.DBDateSafeMax;
 
                     lblJobName.Text = Hubs.JobStatusHub.FindJobName(ScheduleId, RelationId, RuleSetIdOut, SchedulerString.ToUpperInvariant());
-                    lblServer.Text = $"Reported from {SchedulerString}";
+                    lblServer.Text = $"Reported from {HttpUtility.HtmlEncode(SchedulerString)}";
                 }
             }
             catch (System.Threading.ThreadAbortException) 
