@@ -56,8 +56,8 @@ static class SPIMsgManager // NOTE: must remain global or namespace App
 		{
 			if (static_TextResourceMgr_MsgInit)
 			{
-				// ForceInit clears the cached manager; the flag stays set, so later calls return
-				// whatever is held at that point without locking again past the check.
+				// ForceInit replaces the cached manager with a new one; the flag stays set, so later
+				// calls return whatever is held at that point without locking again past the check.
 				if (ForceInit)
 				{
 					m_TextResourceMgr = null;
@@ -70,6 +70,7 @@ static class SPIMsgManager // NOTE: must remain global or namespace App
 			// The flag is set before the lookup below, so the nested TextResourceMgr call made by
 			// SPI_Msg returns the current manager instead of recursing.
 			static_TextResourceMgr_MsgInit = true;
+			m_TextResourceMgr = new ResourceManager("FenleTia.SPIMsgManager", typeof(SPIMsgManager).Assembly); // SPIMsgManager.resx
 		} // END lock
 
 		SPI_Msg("xlxll");
