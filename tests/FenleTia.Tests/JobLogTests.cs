@@ -73,6 +73,14 @@ namespace FenleTia.Tests
 			Assert.EndsWith("|b1", page.Rows().Single());
 		}
 
+		[Fact]
+		public void MFTLogShowsARunWhoseIdIsPastTheIntRange()
+		{
+			PageHost.Answer page = new Browser(PageHost.LogData).Get(LogPath("MFTLog", 7));
+			Assert.Equal("", page.Message);
+			Assert.EndsWith("|big1", page.Rows().Single());
+		}
+
 		[Theory]
 		[InlineData("JobLog")]
 		[InlineData("MFTLog")]

@@ -751,8 +751,7 @@ namespace FenleTia.Views.JobLog {
                 iCallID = SPIMsgManager.cSPI.SPI_RoutinePush(ModuleName + ".gridLog_ItemCommand", -2);
 
                 // This mirrors the column swaps of the export buttons for exports started from the
-                // grid's own command items. In the Excel branch the on-screen description column
-                // stays visible.
+                // grid's own command items.
                 if (e.CommandName == "ExportToCsv") {
                     this.gridLog.MasterTableView.GetColumn("EventIconPath").Visible = false;
                     this.gridLog.MasterTableView.GetColumn("EventDesc").Visible = false;
@@ -764,6 +763,8 @@ namespace FenleTia.Views.JobLog {
                     this.gridLog.MasterTableView.GetColumn("EventIconPath").Visible = false;
                     this.gridLog.MasterTableView.GetColumn("EventTimeMultiLine").Visible = false;
                     this.gridLog.MasterTableView.GetColumn("EventTime").Visible = true;
+                    this.gridLog.MasterTableView.GetColumn("EventDesc").Visible = false;
+                    this.gridLog.MasterTableView.GetColumn("EventDescForExport").Visible = true;
                 }
                 else if (e.CommandName == "ExportToPdf" || e.CommandName == "ExportToWord") {
                     this.gridLog.MasterTableView.GetColumn("EventIconPath").Visible = false;

@@ -218,7 +218,7 @@ namespace FenleTia.Views.JobLog
                 // or route.
                 if (comboJobs.SelectedIndex>=0)
                 {
-                    execId = System.Convert.ToInt32(comboJobs.SelectedValue);                    
+                    execId = System.Convert.ToInt64(comboJobs.SelectedValue);                    
                 }
 
                 // query for the log
@@ -616,6 +616,8 @@ namespace FenleTia.Views.JobLog
                     gridLog.MasterTableView.GetColumn("EventIconPath").Visible = false;
                     gridLog.MasterTableView.GetColumn("EventTimeMultiLine").Visible = false;
                     gridLog.MasterTableView.GetColumn("EventTime").Visible = true;
+                    gridLog.MasterTableView.GetColumn("EventDesc").Visible = false;
+                    gridLog.MasterTableView.GetColumn("EventDescForExport").Visible = true;
                 }
                 else if (e.CommandName == "ExportToPdf" || e.CommandName == "ExportToWord")
                 {
