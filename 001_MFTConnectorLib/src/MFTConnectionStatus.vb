@@ -10,7 +10,7 @@ Imports System.Runtime.Serialization
 
     <DataMember(Order:=2)> Public Property DestMachineName As String
 
-    <DataMember(Order:=3)> Public Property ak As ConnectionStatuses
+    <DataMember(Order:=3)> Public Property ConnectionStatus As ConnectionStatuses
 
     <DataMember(Order:=4)> Public Property exData As SPICommonLib4.SPIExceptionData
 
@@ -29,7 +29,7 @@ Imports System.Runtime.Serialization
         sb.Append(Environment.NewLine)
         sb.Append("    ")
         sb.AppendFormat("ViaMachineName={0}", ViaMachineName)
-        sb.AppendFormat(", MFTConnectionStatus={0}", ak.ToString)
+        sb.AppendFormat(", MFTConnectionStatus={0}", ConnectionStatus.ToString)
         sb.AppendFormat(", RequestId={0}", RequestId)
         If exData IsNot Nothing Then
             sb.Append(Environment.NewLine)
