@@ -276,8 +276,7 @@ Public Class MFTJobStatistics
     End Property
 
     Public Function Clone() As MFTJobStatistics
-        Dim NewRuleSetStatus As MFTJobStatistics = CType(Me.MemberwiseClone(), MFTJobStatistics)
-        Return NewRuleSetStatus
+        Return CType(Me.MemberwiseClone(), MFTJobStatistics)
     End Function
 End Class
 
