@@ -313,11 +313,11 @@ End Class
     End Function
 
     Public Sub New()
-        ' All three dates go through their setters, so they start from the same tick value with
+        ' All three dates go through their setters, so they start from the database's zero date with
         ' Kind Unspecified rather than DateTime.MinValue.
-        CurrentUTCTime = New DateTime(599266080000000000)
-        DBDateZero = New DateTime(599266080000000000)
-        ServiceStartTime = New DateTime(599266080000000000)
+        CurrentUTCTime = SPICommon.DBDateZero
+        DBDateZero = SPICommon.DBDateZero
+        ServiceStartTime = SPICommon.DBDateZero
     End Sub
 End Class
 
