@@ -377,10 +377,7 @@ End Class
             ' 1 integer, 2 bytes, 2 int64
             Dim cSize As Integer = 12
 
-            cSize += 0
-            cSize += 0
             cSize += 16
-            cSize += 0
             cSize += 16
 
             Dim cutf8 As New System.Text.UTF8Encoding()
