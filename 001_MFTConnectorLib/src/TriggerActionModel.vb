@@ -107,19 +107,19 @@ Public Class TriggerActionModel
    ''' </summary>
    Public ReadOnly Property ClassSize() As Integer
       Get
-         Dim m_Size As Integer = 32
+         Dim size As Integer = 32
 
-         m_Size += 5 * 8
-         m_Size += 4 * 8
+         size += 5 * 8
+         size += 4 * 8
 
-         Dim decoder As New System.Text.UTF8Encoding()
+         Dim encoding As New System.Text.UTF8Encoding()
 
-         m_Size += 5 * 2
+         size += 5 * 2
          ' Nothing concatenates as an empty string, so null text adds nothing. UTF-8 counts
          ' non-ASCII characters as more than one byte.
-         m_Size += decoder.GetByteCount(ActionName & ActionDescription & ActionText & SourcePath & DestPath & "")
+         size += encoding.GetByteCount(ActionName & ActionDescription & ActionText & SourcePath & DestPath & "")
 
-         Return m_Size
+         Return size
       End Get
    End Property
 

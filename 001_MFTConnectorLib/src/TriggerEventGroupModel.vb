@@ -51,17 +51,17 @@ Public Class TriggerEventGroupModel
    ''' </summary>
    Public ReadOnly Property ClassSize() As Integer
       Get
-         Dim m_Size As Integer = 8
+         Dim size As Integer = 8
 
-         m_Size += 1 * 16       ' Guid size is 16
-         m_Size += 1 * 16       ' Guid size is 16
+         size += 1 * 16       ' Guid size is 16
+         size += 1 * 16       ' Guid size is 16
 
-         Dim decoder As New System.Text.UTF8Encoding()
+         Dim encoding As New System.Text.UTF8Encoding()
 
-         m_Size += 2 * 2
-         m_Size += decoder.GetByteCount(GroupName & GroupDescription & "")
+         size += 2 * 2
+         size += encoding.GetByteCount(GroupName & GroupDescription & "")
 
-         Return m_Size
+         Return size
       End Get
    End Property
 
