@@ -31,7 +31,7 @@ Public Class ServerActivationItem
     Private m_Key As String = ""
     Private _ActivationFlags As SPILicenseLib4.SPILicense.Activations_Flags
     Private _RequestActivation As Boolean
-    Private _RequestDectivation As Boolean
+    Private _RequestDeactivation As Boolean
     Private _FromPrimaryLicense As Boolean
     Private _ExpirationString As String = ""
 
@@ -116,10 +116,10 @@ Public Class ServerActivationItem
 
     Public Property RequestDeactivation As Boolean
         Get
-            Return _RequestDectivation
+            Return _RequestDeactivation
         End Get
         Set(value As Boolean)
-            _RequestDectivation = value
+            _RequestDeactivation = value
             OnPropertyChanged("RequestDeactivation")
         End Set
     End Property
