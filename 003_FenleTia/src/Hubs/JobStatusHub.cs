@@ -566,9 +566,8 @@ namespace FenleTia.Hubs
             try
             {
                 routineHandle = cSPI.SPI_RoutinePush(ModuleName + ".OnConnected", -2);
-                // Called for its side effect of creating or looking up the connection's context;
-                // the result is not used.
-                var model = SignalRContext.GetInstance(Context);
+                // Called for its side effect of creating or looking up the connection's context.
+                SignalRContext.GetInstance(Context);
             }
             catch (Exception ex)
             {
@@ -607,7 +606,7 @@ namespace FenleTia.Hubs
             try
             {
                 routineHandle = cSPI.SPI_RoutinePush(ModuleName + ".OnReconnected", -2);
-                var model = SignalRContext.GetInstance(Context);
+                SignalRContext.GetInstance(Context);
             }
             catch (Exception ex)
             {
