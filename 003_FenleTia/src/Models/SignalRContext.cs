@@ -53,9 +53,9 @@ namespace FenleTia.Models
 
                 // A missing or unparsable cookie leaves the id at Guid.Empty, which is then passed
                 // to FindOrCreateSessionData.
-                if (HubContext.RequestCookies["SPISessionId"] != null)
+                if (HubContext.RequestCookies[SessionData.SessionCookieName] != null)
                 {
-                    Guid.TryParse(HubContext.RequestCookies["SPISessionId"].Value, out SPISessionId);
+                    Guid.TryParse(HubContext.RequestCookies[SessionData.SessionCookieName].Value, out SPISessionId);
                 }
 
                 SessionData SPISession = SessionData.FindOrCreateSessionData(SPISessionId, HubContext.User.Identity);
