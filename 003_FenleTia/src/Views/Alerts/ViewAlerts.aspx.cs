@@ -115,11 +115,11 @@ namespace FenleTia.Views.Alerts
                     DBGuid = DBGuidOut;
 
                     Guid RuleSetIdOut = Guid.Empty;
-                    DBGuidString = Request.QueryString["JobId"];
-                    if (string.IsNullOrEmpty(DBGuidString))
-                        DBGuidString = SPIMsgManager.cSPI.SPI_StringFromObj(this.Page.RouteData.Values["JobId"]);
+                    string JobIdString = Request.QueryString["JobId"];
+                    if (string.IsNullOrEmpty(JobIdString))
+                        JobIdString = SPIMsgManager.cSPI.SPI_StringFromObj(this.Page.RouteData.Values["JobId"]);
 
-                    if (Guid.TryParse(DBGuidString, out RuleSetIdOut))
+                    if (Guid.TryParse(JobIdString, out RuleSetIdOut))
                     {
                         RuleSetId = RuleSetIdOut;
                     }
@@ -127,7 +127,7 @@ namespace FenleTia.Views.Alerts
                     {
                         int ScheduleIdOut = 0;
                         int RelationIdOut = 0;
-                        int.TryParse(DBGuidString, out ScheduleIdOut);
+                        int.TryParse(JobIdString, out ScheduleIdOut);
 
                         if (ScheduleIdOut < 0)
                         {
