@@ -721,10 +721,10 @@ namespace FenleTia.Views.JobLog {
                 int DateColNum = 0;
                 // The export structure is 1-based, and row 1 holds the column headers. The loop
                 // widens every column and records which column is headed "Local Time".
-                for (int ImpIdx = 1; ImpIdx <= e.ExportStructure.Tables[0].Columns.Count; ImpIdx++) {
-                    e.ExportStructure.Tables[0].Columns[ImpIdx].Width *= 2;
-                    if (e.ExportStructure.Tables[0].Cells[ImpIdx, 1].Text == "Local Time") {
-                        DateColNum = ImpIdx;
+                for (int ColIdx = 1; ColIdx <= e.ExportStructure.Tables[0].Columns.Count; ColIdx++) {
+                    e.ExportStructure.Tables[0].Columns[ColIdx].Width *= 2;
+                    if (e.ExportStructure.Tables[0].Cells[ColIdx, 1].Text == "Local Time") {
+                        DateColNum = ColIdx;
                     }
                 }
                 for (int RecIdx = 1; RecIdx <= e.ExportStructure.Tables[0].Rows.Count; RecIdx++) {
