@@ -92,24 +92,24 @@ namespace FenleTia.Views.JobLog
                     }
                     DBGuid = gDBGuid;
 
-                    string relationio = Request.QueryString["JobId"];
-                    int relationInt = 0;                    
-                    int.TryParse(relationio, out relationInt);
-                    if (relationInt == 0)
+                    string jobidstr = Request.QueryString["JobId"];
+                    int jobId = 0;                    
+                    int.TryParse(jobidstr, out jobId);
+                    if (jobId == 0)
                     {
-                        int.TryParse(SPIMsgManager.cSPI.SPI_StringFromObj(this.Page.RouteData.Values["JobId"]), out relationInt);
+                        int.TryParse(SPIMsgManager.cSPI.SPI_StringFromObj(this.Page.RouteData.Values["JobId"]), out jobId);
                     }
                     int relationId = 0;
                     // A negative JobId carries a relation id rather than a schedule id. For
                     // example, JobId=-42 gives RelationId=42 and ScheduleId=0, and a positive
                     // JobId gives ScheduleId with RelationId=0, so the two are never both set from
                     // the URL.
-                    if (relationInt < 0)
+                    if (jobId < 0)
                     {
-                        relationId = -relationInt;
-                        relationInt = 0;
+                        relationId = -jobId;
+                        jobId = 0;
                     }
-                    ScheduleId = relationInt;                    
+                    ScheduleId = jobId;                    
                     RelationId = relationId;
 
                     string execidstr = Request.QueryString["ExecId"];
@@ -131,7 +131,7 @@ namespace FenleTia.Views.JobLog
                     
                     if (SPIMsgManager.cSPI.cSPILog.LogIsActive)
                     {
-                        SPIMsgManager.cSPI.cSPILog.InsertMsg($"Scheduler={scheduler}, ScheduleId={relationInt:n0}, RelationId={relationId:n0}, ExecId={execId:n0}, DBGuid={gDBGuid.ToString()}", true, true);
+                        SPIMsgManager.cSPI.cSPILog.InsertMsg($"Scheduler={scheduler}, ScheduleId={jobId:n0}, RelationId={relationId:n0}, ExecId={execId:n0}, DBGuid={gDBGuid.ToString()}", true, true);
                     }
 
                     // figure out the display
@@ -312,11 +312,11 @@ namespace FenleTia.Views.JobLog
                         // page, ((1200-1)/500)+1 = 3 pages. RangeCount is read here as the total
                         // reported back by the scheduler, the same value shown in the record-count
                         // label above.
-                        int brkSegments = ((cmdReq.RangeCount - 1) / MaxRecordsPerQuery) + 1;
+                        int segmentCount = ((cmdReq.RangeCount - 1) / MaxRecordsPerQuery) + 1;
                         comboSegments.Items.Clear();
-                        for (int i = 1; i <= brkSegments; i++)
+                        for (int i = 1; i <= segmentCount; i++)
                         {
-                            RadComboBoxItem newItem = new RadComboBoxItem($"{i:n0} of {brkSegments:n0}", i.ToString());
+                            RadComboBoxItem newItem = new RadComboBoxItem($"{i:n0} of {segmentCount:n0}", i.ToString());
                             comboSegments.Items.Add(newItem);
                         }
                         comboSegments.SelectedIndex = 0;
@@ -646,7 +646,7 @@ namespace FenleTia.Views.JobLog
                 panelSegments.Visible = false;
                 panelSegments2.Visible = panelSegments.Visible;
                 comboSegments.Items.Clear();
-                RadComboBoxItem newItem = new RadComboBoxItem($"1 of 1", $"1");
+                RadComboBoxItem newItem = new RadComboBoxItem("1 of 1", "1");
                 comboSegments.Items.Add(newItem);
                 comboSegments.SelectedIndex = 0;
                 lblRecordCount.Text = "";
